@@ -1,0 +1,225 @@
+Imports System.Data.SqlClient
+Imports System.Web.UI
+
+Imports System.Drawing
+Imports System.Web.UI.DataVisualization.Charting
+Imports System.Collections
+
+Imports ElriTec.modFormat
+
+
+
+Namespace ElriTec
+Partial Public Class Dashboard
+
+    Inherits System.Web.UI.Page
+#Region "Methods"
+    Private Function fp_BuildAccountsRecievableChart()
+
+        Dim DR, DR2, DR3, DR5 As SqlDataReader
+
+
+        Dim f_AR_Filter As String
+        DR = Nothing
+        DR2 = Nothing
+        DR3 = Nothing
+        DR5 = Nothing
+        Try
+            f_sql = "SELECT chart.chart_id,chart.chart_name,chart_series.series_sql_query,chart_series.series_label from chart INNER JOIN chart_series ON chart.chart_id=chart_series.chart_id " _
+                & "WHERE chart.chart_id='3B3B98B5-875A-40C0-8699-CFB5E29BA0A7' " _
+                & "ORDER By chart_name ASC;"
+            f_dt = gf_GetDataTable2(CType(Session("cnGlobal"), SqlConnection), f_sql)
+            Dim dtAR As DataTable = CType(f_dt, DataTable)
+            If Not Page.IsPostBack Then
+                ViewState("dt_AR") = f_dt
+                'initialize filter
+                fp_LoadFilterData("3B3B98B5-875A-40C0-8699-CFB5E29BA0A7") 'should load AR filter
+            End If
+            If dtAR Is Nothing OrElse dtAR.Rows.Count = 0 Then Exit Try
+            Dim Series0_20, Series21_40, Series41_60, Series61_Up As New Series
+            f_AR_Filter = "WHERE"
+            Series0_20.LegendText = "0-30"
+            Series0_20.Color = ColorTranslator.FromHtml("#2F9143")
+            Series0_20.ChartType = SeriesChartType.StackedColumn
+            Series0_20.BackSecondaryColor = ColorTranslator.FromHtml("#96C440")
+            Series0_20.BackGradientStyle = GradientStyle.TopBottom
+
+            Series41_60.LegendText = "31-60"
+            Series41_60.Color = ColorTranslator.FromHtml("#3D89C8")
+            Series41_60.ChartType = SeriesChartType.StackedColumn
+            Series41_60.BackSecondaryColor = ColorTranslator.FromHtml("#28AAE6")
+            Series41_60.BackGradientStyle = GradientStyle.TopBottom
+
+
+            Series61_Up.LegendText = "61-90"
+            Series61_Up.Color = ColorTranslator.FromHtml("#E46E17")
+            Series61_Up.ChartType = SeriesChartType.StackedColumn
+            Series61_Up.BackSecondaryColor = Color.SandyBrown
+            Series61_Up.BackGradientStyle = GradientStyle.TopBottom
+
+            Series21_40.LegendText = ">90"
+            Series21_40.Color = ColorTranslator.FromHtml("#EF3124")
+            Series21_40.ChartType = SeriesChartType.StackedColumn
+            Series21_40.BorderWidth = 5
+
+            ViewState("Current") = dtAR.Select("series_label='Current'")(0).ItemArray(2).ToString
+            ViewState("31-60") = dtAR.Select("series_label='31-60'")(0).ItemArray(2).ToString
+            ViewState("61-90") = dtAR.Select("series_label='61-90'")(0).ItemArray(2).ToString
+            ViewState(">90") = dtAR.Select("series_label='>90'")(0).ItemArray(2).ToString
+
+            If (Not Request(postEventSourceID) Is Nothing AndAlso Request(postEventSourceID).Equals("btnSaveFilters")) OrElse CBool(ViewState("DashBoard_HasFiltersSaved")) Then
+
+                If ChartsDateRange.FromDate IsNot Nothing AndAlso ChartsDateRange.ToDate IsNot Nothing AndAlso ChartsDateRange.FromDate.Value.ToString <> "" AndAlso ChartsDateRange.ToDate.Value.ToString <> "" Then
+                    ViewState("Current") = ViewState("Current").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
+                    ViewState("31-60") = ViewState("31-60").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
+                    ViewState("61-90") = ViewState("61-90").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
+                    ViewState(">90") = ViewState(">90").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
+                    f_AR_Filter = f_AR_Filter.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
+                End If
+                If chkExcludeCM.Checked Then
+                    ViewState("Current") = ViewState("Current").ToString.Replace("WHERE", "WHERE CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & Date.Now.Month & "-" & Date.Now.Year & "' AND ")
+                    ViewState("31-60") = ViewState("31-60").ToString.Replace("WHERE", "WHERE CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & Date.Now.Month & "-" & Date.Now.Year & "' AND ")
+                    ViewState("61-90") = ViewState("61-90").ToString.Replace("WHERE", "WHERE CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & Date.Now.Month & "-" & Date.Now.Year & "' AND ")
+                    ViewState(">90") = ViewState(">90").ToString.Replace("WHERE", "WHERE CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & Date.Now.Month & "-" & Date.Now.Year & "' AND ")
+
+                    f_AR_Filter = f_AR_Filter.Replace("WHERE", "WHERE CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & Date.Now.Month & "-" & Date.Now.Year & "' AND ")
+                End If
+                If chkPrincipal.SelectedItem IsNot Nothing Then
+                    Dim principalString As String = ""
+                    For Each item In chkPrincipal.Items
+                        If item.Selected Then
+                            If principalString = "" Then
+                                principalString += "'" & Replace(CStr(item.Value), "'", "''") & "'"
+                            Else
+                                principalString += ",'" & Replace(CStr(item.Value), "'", "''") & "'"
+                            End If
+                        End If
+                    Next
+
+                    ViewState("Current") = ViewState("Current").ToString.Replace("WHERE", "WHERE  p.principle_id  IN(" & principalString & " ) AND ")
+                    ViewState("31-60") = ViewState("31-60").ToString.Replace("WHERE", "WHERE  p.principle_id  IN(" & principalString & " ) AND ")
+                    ViewState("61-90") = ViewState("61-90").ToString.Replace("WHERE", "WHERE  p.principle_id  IN(" & principalString & " ) AND ")
+                    ViewState(">90") = ViewState(">90").ToString.Replace("WHERE", "WHERE  p.principle_id  IN(" & principalString & " ) AND ")
+                    f_AR_Filter = f_AR_Filter.Replace("WHERE", "left join project p on p.project_id=i.project_id " & "WHERE  p.principle_id  IN(" & principalString & " ) AND ")
+                End If
+
+                If chkDepartment.SelectedItem IsNot Nothing Then
+                    Dim departmentString As String = ""
+                    For Each item In chkDepartment.Items
+                        If item.Selected Then
+                            If departmentString = "" Then
+                                departmentString += "'" & Replace(CStr(item.text), "'", "''") & "'"
+                            Else
+                                departmentString += ",'" & Replace(CStr(item.text), "'", "''") & "'"
+                            End If
+                        End If
+                    Next
+
+                    ViewState("Current") = ViewState("Current").ToString.Replace("WHERE", "WHERE  P.department  IN(" & departmentString & " ) AND ")
+                    ViewState("31-60") = ViewState("31-60").ToString.Replace("WHERE", "WHERE  P.department  IN(" & departmentString & " ) AND ")
+                    ViewState("61-90") = ViewState("61-90").ToString.Replace("WHERE", "WHERE  P.department  IN(" & departmentString & " ) AND ")
+                    ViewState(">90") = ViewState(">90").ToString.Replace("WHERE", "WHERE  P.department  IN(" & departmentString & " ) AND ")
+                    If chkPrincipal.SelectedItem IsNot Nothing Then
+                        f_AR_Filter = f_AR_Filter.Replace("WHERE", "WHERE  P.department  IN(" & departmentString & " ) AND ")
+                    Else
+                        f_AR_Filter = f_AR_Filter.Replace("WHERE", " left join project p on p.project_id=i.project_id " & "WHERE  P.department  IN(" & departmentString & " ) AND ")
+                    End If
+                End If
+
+
+                If chkActiveProjects.Checked Then
+                    ViewState("Current") = ViewState("Current").ToString.Replace("WHERE", "  INNER JOIN PROJECT_MEMBER PM ON PM.user_ID='" & Session("gs_user_id") & "' AND PM.Project_ID=P.Project_ID  WHERE P.Status = 'Active' AND ")
+                    ViewState("31-60") = ViewState("31-60").ToString.Replace("WHERE", "  INNER JOIN PROJECT_MEMBER PM ON PM.user_ID='" & Session("gs_user_id") & "' AND PM.Project_ID=P.Project_ID  WHERE P.Status = 'Active' AND ")
+                    ViewState("61-90") = ViewState("61-90").ToString.Replace("WHERE", "  INNER JOIN PROJECT_MEMBER PM ON PM.user_ID='" & Session("gs_user_id") & "' AND PM.Project_ID=P.Project_ID  WHERE P.Status = 'Active' AND ")
+                    ViewState(">90") = ViewState(">90").ToString.Replace("WHERE", "  INNER JOIN PROJECT_MEMBER PM ON PM.user_ID='" & Session("gs_user_id") & "' AND PM.Project_ID=P.Project_ID  WHERE P.Status = 'Active' AND ")
+                End If
+                Series0_20.Points.Clear()
+                Series41_60.Points.Clear()
+                Series61_Up.Points.Clear()
+                Series21_40.Points.Clear()
+                AR_Chart.Series.Clear()
+            Else
+
+                ViewState("Current") = ViewState("Current").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & DateAdd(DateInterval.Year, -1, Today) & "' AND '" & Today & "' AND ")
+                ViewState("31-60") = ViewState("31-60").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & DateAdd(DateInterval.Year, -1, Today) & "' AND '" & Today & "' AND ")
+                ViewState("61-90") = ViewState("61-90").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & DateAdd(DateInterval.Year, -1, Today) & "' AND '" & Today & "' AND ")
+                ViewState(">90") = ViewState(">90").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & DateAdd(DateInterval.Year, -1, Today) & "' AND '" & Today & "' AND ")
+                f_AR_Filter = f_AR_Filter.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & DateAdd(DateInterval.Year, -1, Today) & "' AND '" & Today & "' AND ")
+            End If
+
+            Dim o As New ArrayList()
+            o.Add("0-30")
+            o.Add("31-60")
+            o.Add("61-90")
+            o.Add(">90")
+
+            Dim i As Integer
+            For i = 0 To o.Count - 1
+                Series0_20.Points.AddXY(o(i), 0)
+                Series41_60.Points.AddXY(o(i), 0)
+                Series61_Up.Points.AddXY(o(i), 0)
+                Series21_40.Points.AddXY(o(i), 0)
+
+            Next
+
+            ' DataReader
+            DR = sqlNative.ExecuteSqlReader(ViewState("Current"))
+            While DR.Read
+                Series0_20.Points(0).SetValueY(DR.Item("TOTAL"))
+                Series0_20.Points(0).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR.Item("TOTAL"), 2)
+            End While
+            DR.Close()
+
+
+            DR2 = sqlNative.ExecuteSqlReader(ViewState("31-60"))
+            While DR2.Read
+                Series41_60.Points(1).SetValueY(DR2.Item("TOTAL"))
+                Series41_60.Points(1).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR2.Item("TOTAL"), 2)
+            End While
+            DR2.Close()
+
+            DR3 = sqlNative.ExecuteSqlReader(ViewState("61-90"))
+            While DR3.Read
+                Series61_Up.Points(2).SetValueY(DR3.Item("TOTAL"))
+                Series61_Up.Points(2).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR3.Item("TOTAL"), 2)
+            End While
+            DR3.Close()
+
+            DR5 = sqlNative.ExecuteSqlReader(ViewState(">90"))
+            While DR5.Read
+                Series21_40.Points(3).SetValueY(DR5.Item("TOTAL"))
+                Series21_40.Points(3).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR5.Item("TOTAL"), 2)
+            End While
+            DR5.Close()
+
+            'Add all the series in sequence, It is necessary
+            AR_Chart.Series.Add(Series0_20)
+            AR_Chart.Series.Add(Series41_60)
+            AR_Chart.Series.Add(Series61_Up)
+            AR_Chart.Series.Add(Series21_40)
+            If f_AR_Filter = "WHERE" Then
+                f_AR_Filter = "where flag_finalized=1"
+            Else
+                f_AR_Filter += "  flag_finalized=1"
+            End If
+            Dim arTotal As String = mdlData.gf_ExecuteQueryScalar("SELECT CASE WHEN ROUND(SUM(invoice_remaining),2) IS NULL THEN 0 ELSE ROUND(SUM(invoice_remaining),2) END AS TOTAL FROM invoice I  " & f_AR_Filter, Session("cnGlobal"))
+            If Not IsNumeric(arTotal) Then arTotal = "0"
+            arTotal = AOCulture.gf_ApplyCurrencyFormat(arTotal, 2)
+
+            AR_Chart.ChartAreas("chartArea").AxisX.Title = "Total Receivables: " & arTotal
+            AR_Chart.ChartAreas("chartArea").AxisY.Title = AOCulture.gf_getCurrencySymbol() & " Invoiced"
+            AR_Chart.ChartAreas("chartArea").AxisX.MajorGrid.Enabled = False
+        Catch ex As Exception
+
+        Finally
+            f_dt = Nothing
+            If DR IsNot Nothing Then DR.Close()
+            If DR2 IsNot Nothing Then DR2.Close()
+            If DR3 IsNot Nothing Then DR3.Close()
+            If DR5 IsNot Nothing Then DR5.Close()
+        End Try
+    End Function
+
+#End Region
+End Class
+End Namespace
