@@ -62,8 +62,8 @@ namespace AOConvert
                     }
                     else
                     {
-                        strSourceConn = "Provider=SQLOLEDB;;Integrated Security=SSPI;Persist Security Info=False;Data Source=" + gs_ServerName +
-                                  ";Initial Catalog=" + gs_SQLDB + ";";
+                        strSourceConn = "Provider=SQLOLEDB;;Integrated Security=SSPI;Persist Security Info=False;Data Source=" + gs_NetServerName +
+                                  ";Initial Catalog=" + gs_NetSQLDB + ";";
                     }
                 }
 
@@ -1157,12 +1157,12 @@ namespace AOConvert
                                 {
 
                                     #region copy picture from MS Access .Mdb to MS SQL
-                                    // Binary columns are copied only for the table named
-                                    // ol_Client. For every other table the column is skipped and
+                                    // Binary columns are copied only for the table
+                                    // ol_client. For every other table the column is skipped and
                                     // keeps its default.
                                     if (col.DataType.FullName == "System.Byte[]")
                                     {
-                                        if (ls_TableName == "ol_Client")
+                                        if (ls_TableName == "ol_client")
                                         {
                                             drNew[col.ColumnName] = row[col];
                                         }
