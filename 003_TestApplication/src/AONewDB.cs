@@ -29,6 +29,10 @@ namespace ArchiOffice2013NewDB
             try
             {
                 string ls_Script = File.ReadAllText(gs_ScriptPath);
+                // A conversion copies the seed rows from its source, so the script stops where they start.
+                int li_Seed = ls_Script.IndexOf("\n-- NEW DATABASE ONLY");
+                if (gb_FromConversion && li_Seed >= 0)
+                    ls_Script = ls_Script.Substring(0, li_Seed);
                 using (SqlConnection cnMaster = new SqlConnection(fs_ConnectionString("master")))
                 {
                     cnMaster.Open();
