@@ -7,6 +7,7 @@ Imports System.Data.SqlClient
 Namespace ArchiOffice
 Partial Public Class report
   Private _dsViewReport As DataView
+  Private _rptDoc_view_report As ReportDocument
   Private _ReportPath As String
   Private _Type As Boolean
   Private _Totals As String

@@ -371,6 +371,26 @@ Partial Public Class ReportView
             Return String.Empty
         End If
     End Function
+
+    ''' <summary>
+    ''' This gives every table of the report the database logon of this session (server, database,
+    ''' user and password). Any error is returned in pMessage, which is empty otherwise.
+    ''' </summary>
+    Private Sub Use_in_proc_RAS(ByVal pReport As CrystalDecisions.CrystalReports.Engine.ReportDocument, ByRef pMessage As String)
+        Try
+            Dim crTableLogOnInfo As New CrystalDecisions.Shared.TableLogOnInfo
+            crTableLogOnInfo.ConnectionInfo.ServerName = Session.Item("gs_ServerName")
+            crTableLogOnInfo.ConnectionInfo.DatabaseName = Session.Item("gs_InitialCatalog")
+            crTableLogOnInfo.ConnectionInfo.UserID = Session.Item("gs_saUID")
+            crTableLogOnInfo.ConnectionInfo.Password = Session.Item("gs_saPWD")
+            For iTable As Integer = 0 To pReport.Database.Tables.Count - 1
+                pReport.Database.Tables(iTable).ApplyLogOnInfo(crTableLogOnInfo)
+            Next
+            pMessage = ""
+        Catch excepLogOn As Exception
+            pMessage = excepLogOn.Message
+        End Try
+    End Sub
 #End Region
 
     Private Sub fp_AddSessionArray(ByRef pSession As String)
