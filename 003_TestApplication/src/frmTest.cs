@@ -128,7 +128,7 @@ namespace Test_Application
                 {
                     // Entries take the form server\instance, e.g. SRV and SQLEXPRESS give
                     // "SRV\SQLEXPRESS".
-                    sInstanceName = table.Rows[i]["ServerName"] + @"\" + table.Rows[i]["InstanceName"];
+                    sInstanceName = table.Rows[i]["ServerName"] + (table.Rows[i]["InstanceName"].ToString() == "" ? "" : @"\" + table.Rows[i]["InstanceName"]);
                     // FindStringExact ignores case and stops repeated refreshes from adding the
                     // same entry twice.
                     if (this.txtServer.FindStringExact(sInstanceName) < 0)
@@ -661,7 +661,7 @@ namespace Test_Application
             {
                 for (int i = 0; i <= table.Rows.Count - 1; i++)
                 {
-                    sInstanceName = table.Rows[i]["ServerName"] + @"\" + table.Rows[i]["InstanceName"];
+                    sInstanceName = table.Rows[i]["ServerName"] + (table.Rows[i]["InstanceName"].ToString() == "" ? "" : @"\" + table.Rows[i]["InstanceName"]);
                     if (this.cmbSQLServer.FindStringExact(sInstanceName) < 0)
                     {
                         this.cmbSQLServer.Items.Add(sInstanceName);
