@@ -46,6 +46,8 @@ namespace SqlServerStandIn
         public string Name = "";        // with its leading @
         public string SqlType = "nvarchar";
         public object Value;            // null for NULL
+        /// <summary>Output (or input/output) parameter of an RPC. After ExecuteRpc returns, the engine leaves the parameter's
+        /// final value in Value of the same SqlParam object it was given; the TDS layer sends it back as RETURNVALUE.</summary>
         public bool IsOutput;
     }
 

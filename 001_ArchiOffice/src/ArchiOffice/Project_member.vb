@@ -307,7 +307,7 @@ Public Class Project_member
     ''' </summary>
     Function Insert_project_member() As Boolean
         ' WHERE 1=2 loads only the schema that NewRow and the command builder need.
-        _da_project_member = New SqlDataAdapter("SELECT * FROM project_member WHERE 1=2;", CStr(HttpContext.Current.Session("cnGlobal")))
+        _da_project_member = New SqlDataAdapter("SELECT * FROM project_member WHERE 1=2;", CType(HttpContext.Current.Session("cnGlobal"), SqlConnection))
         _ds_project_member = New DataSet()
 
         _da_project_member.Fill(_ds_project_member)
@@ -353,14 +353,14 @@ Public Class Project_member
 
     ''' <summary>
     ''' Looks up the row by project_member_id. False means either that no row matched or that some
-    ''' step threw, such as a missing session connection string or a concurrency conflict.
+    ''' step threw, such as a missing session connection or a concurrency conflict.
     ''' </summary>
     Function Update_project_member(p_id As Guid) As Boolean
         ' A Guid declared without a value is Guid.Empty, so these checks match the Nothing checks
         ' used by Insert.
         Dim emptyId As Guid
         Try
-            Me._da_project_member = New SqlDataAdapter("SELECT * FROM project_member WHERE project_member_id = '" & p_id.ToString & "';", CStr(HttpContext.Current.Session("cnGlobal")))
+            Me._da_project_member = New SqlDataAdapter("SELECT * FROM project_member WHERE project_member_id = '" & p_id.ToString & "';", CType(HttpContext.Current.Session("cnGlobal"), SqlConnection))
             Me._ds_project_member = New DataSet()
             Me._da_project_member.Fill(Me._ds_project_member)
             Me._cmdBuilder = New SqlCommandBuilder(Me._da_project_member)
@@ -414,7 +414,7 @@ Public Class Project_member
     Function Update_project_member(p_id As Guid, u_id As Guid) As Boolean
         Dim emptyId As Guid
         Try
-            Me._da_project_member = New SqlDataAdapter("SELECT * FROM project_member WHERE project_id = '" & p_id.ToString & "' and user_id = '" & u_id.ToString & "';", CStr(HttpContext.Current.Session("cnGlobal")))
+            Me._da_project_member = New SqlDataAdapter("SELECT * FROM project_member WHERE project_id = '" & p_id.ToString & "' and user_id = '" & u_id.ToString & "';", CType(HttpContext.Current.Session("cnGlobal"), SqlConnection))
             Me._ds_project_member = New DataSet()
             Me._da_project_member.Fill(Me._ds_project_member)
             Me._cmdBuilder = New SqlCommandBuilder(Me._da_project_member)
@@ -431,7 +431,7 @@ Public Class Project_member
             If Me.role_id <> emptyId Then dr.Item("role_id") = Me._role_id
             If Me._ol_client_id.HasValue Then dr.Item("ol_client_id") = Me._ol_client_id
             If Me._shuffle.HasValue Then dr.Item("shuffle") = Me._shuffle
-            If Me.sort_order <> Nothing Then dr.Item("sort_order") = Me._sort_order
+            If Me._sort_order.HasValue Then dr.Item("sort_order") = Me._sort_order
             If Me._bill_rate.HasValue Then dr.Item("bill_rate") = Me._bill_rate
             If Me._flag_active.HasValue Then dr.Item("flag_active") = Me._flag_active
             If Me._flag_approve_slips.HasValue Then dr.Item("flag_approve_slips") = Me._flag_approve_slips
@@ -457,7 +457,7 @@ Public Class Project_member
             Me._da_project_member.Update(Me._ds_project_member)
             Return True
         Catch ex As Exception
-            Return True
+            Return False
         End Try
     End Function
 

@@ -65,11 +65,15 @@ Module mdlGlobalDeclarations
     Public gs_ProductMode As String = "ArchiOffice"
 
     'CREATING GLOBAL VARIABLE FOR CHECK FOR UPDATE URL 
-    Public gs_PatchUpdateURL As String = "http://www.updates.example/UserService/AO2013Updates.txt"
+    ''' <summary>
+    ''' The update server's files come from web.config appSettings gs_PatchUpdateURL and gc_NewsURL,
+    ''' else from the addresses below.
+    ''' </summary>
+    Public gs_PatchUpdateURL As String = If(ConfigurationManager.AppSettings("gs_PatchUpdateURL"), "http://www.updates.example/UserService/AO2013Updates.txt")
     ''' <summary>
     ''' Despite the gc_ prefix, this is a variable and can be reassigned.
     ''' </summary>
-    Public gc_NewsURL As String = "http://www.updates.example/userservice/ao2013_news.txt"
+    Public gc_NewsURL As String = If(ConfigurationManager.AppSettings("gc_NewsURL"), "http://www.updates.example/userservice/ao2013_news.txt")
 
 End Module
 End Namespace

@@ -116,7 +116,7 @@ Public Class project_address
         Try
             ' The WHERE 1=2 filter returns no rows but still loads the column schema, which NewRow
             ' and the command builder need to build the INSERT.
-            _da_project_address = New SqlDataAdapter("SELECT * FROM project_address WHERE 1=2;", CStr(HttpContext.Current.Session("cnGlobal")))
+            _da_project_address = New SqlDataAdapter("SELECT * FROM project_address WHERE 1=2;", CType(HttpContext.Current.Session("cnGlobal"), SqlConnection))
             _ds_project_address = New DataSet()
 
             _da_project_address.Fill(_ds_project_address)
@@ -147,14 +147,14 @@ Public Class project_address
             _da_project_address.Update(_ds_project_address)
             Return True
         Catch ex As Exception
-            Return True
+            Return False
         End Try
     End Function
 
     Public Function Update_project_address(p_id As Guid) As Boolean
         ' Guid.ToString gives the 36-character hyphenated form, which SQL Server accepts as a
         ' uniqueidentifier literal.
-        _da_project_address = New SqlDataAdapter("SELECT * FROM project_address WHERE project_address_id = '" & p_id.ToString & "';", CStr(HttpContext.Current.Session("cnGlobal")))
+        _da_project_address = New SqlDataAdapter("SELECT * FROM project_address WHERE project_address_id = '" & p_id.ToString & "';", CType(HttpContext.Current.Session("cnGlobal"), SqlConnection))
         _ds_project_address = New DataSet()
         _da_project_address.Fill(_ds_project_address)
         _cmdBuilder = New SqlCommandBuilder(_da_project_address)

@@ -781,6 +781,7 @@ CREATE TABLE transaction_table (
     transaction_date datetime,
     flag_payment_to_retainer int,
     flag_payment_from_retainer int,
+    amount float,
     ol_client_id int,
     create_date datetime
 )
