@@ -284,6 +284,9 @@ namespace SqlServerStandIn.Engine
                 sql = "(" + vsql + ") AS " + Q(a);
                 return new Source { Alias = a, Cols = vcols };
             }
+            var db = n.DatabaseIdentifier?.Value;
+            if (db != null && !db.Equals(S.Database, StringComparison.OrdinalIgnoreCase) && !(db.Equals("tempdb", StringComparison.OrdinalIgnoreCase) && name.StartsWith("#")))
+                throw Err(208, $"Invalid object name '{ObjName(n)}'.");   // no cross-database queries here
             var t = S.FindTable(name) ?? throw Err(208, $"Invalid object name '{ObjName(n)}'.");
             sql = Q(t.Name) + (alias != null ? " AS " + Q(alias) : "");
             return new Source { Alias = alias ?? name, Table = t.Name, Cols = TableCols(t) };
