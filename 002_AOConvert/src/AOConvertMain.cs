@@ -1097,6 +1097,17 @@ namespace AOConvert
                                     continue;
                                 }
                                 #endregion
+                                #region Save actual transaction no in tansaction no
+                                // The numeric transaction id is kept in trans_no as well,
+                                // because trans_id itself becomes a GUID below.
+                                if ((sSQLNew == "transaction_table") && (col.ColumnName == "trans_id"))
+                                {
+                                    if (!String.IsNullOrEmpty(row[col].ToString()))
+                                    {
+                                        drNew["trans_no"] = int.Parse(row[col].ToString());
+                                    }
+                                } 
+                                #endregion
                                 #region For Invoice Number
                                 // This path is taken when the destination column is a GUID and the
                                 // source holds a number, and also for payment_terms even when the
@@ -1211,17 +1222,6 @@ namespace AOConvert
                                         #endregion
                                     }
 
-                                    #region Save actual transaction no in tansaction no
-                                    // The numeric transaction id is kept in trans_no as well,
-                                    // because trans_id itself has become a GUID above.
-                                    if ((sSQLNew == "transaction_table") && (col.ColumnName == "trans_id"))
-                                    {
-                                        if (!String.IsNullOrEmpty(row[col].ToString()))
-                                        {
-                                            drNew["trans_no"] = int.Parse(row[col].ToString());
-                                        }
-                                    } 
-                                    #endregion
                                 }
                             }
                             catch (Exception Excep)
@@ -2237,10 +2237,10 @@ namespace AOConvert
                     iRecOld = int.Parse(cmdApply.ExecuteScalar().ToString());
                     DataRowCollection reportsOld = gf_GetDataRows("SELECT report_id FROM report where report_id IN ('00000099-0000-0000-0000-000000000000',   '00000100-0000-0000-0000-000000000000', '00000101-0000-0000-0000-000000000000') ORDER BY report_id ;");
                     string rep_idOld = "";
-                    // Grants reports 99 to 101 to every security group only when no group has any
-                    // of them yet. User grants follow the same rule below, with g_AdminUser used
-                    // for a blank user id.
-                    if (iRecOld == 0)
+                    // Grants reports 99 to 101, when the database has them, to every security group
+                    // only when no group has any of them yet. User grants follow the same rule below,
+                    // with g_AdminUser used for a blank user id.
+                    if (iRecOld == 0 && reportsOld != null)
                     {
                         DataRowCollection seGroup = gf_GetDataRows("SELECT * FROM security_group;");
                         for (int m = 0; m < seGroup.Count; m++)
@@ -2273,7 +2273,7 @@ namespace AOConvert
 
                     cmdApply.CommandText = "SELECT COUNT(*) FROM user_security_report WHERE report_id IN('00000099-0000-0000-0000-000000000000',   '00000100-0000-0000-0000-000000000000', '00000101-0000-0000-0000-000000000000');";
                     iRecOld = int.Parse(cmdApply.ExecuteScalar().ToString());
-                    if (iRecOld == 0)
+                    if (iRecOld == 0 && reportsOld != null)
                     {
                         string sUsrId = string.Empty;
                         DataRowCollection users = gf_GetDataRows("SELECT user_id FROM user_table ORDER BY user_id;");
@@ -2444,8 +2444,8 @@ namespace AOConvert
                 cmdApply.CommandText = "DELETE FROM user_security_report WHERE ol_client_id IS NULL; ";
                 cmdApply.ExecuteNonQuery();
 
-                // Reports 102 to 105 and 112 to 116 are granted to every group and every user only
-                // when none of them are granted yet.
+                // Reports 102 to 105 and 112 to 116, when the database has them, are granted to every
+                // group and every user only when none of them are granted yet.
                 cmdApply.CommandText = "SELECT COUNT(*) FROM security_group_report WHERE report_id IN('00000102-0000-0000-0000-000000000000', ";
                 cmdApply.CommandText += "'00000103-0000-0000-0000-000000000000', '00000104-0000-0000-0000-000000000000', '00000105-0000-0000-0000-000000000000', ";
                 cmdApply.CommandText += "'00000112-0000-0000-0000-000000000000', '00000113-0000-0000-0000-000000000000', '00000114-0000-0000-0000-000000000000', ";
@@ -2455,7 +2455,7 @@ namespace AOConvert
                 iRec = int.Parse(cmdApply.ExecuteScalar().ToString());
                 DataRowCollection reports = gf_GetDataRows("SELECT report_id FROM report where report_id IN ('00000102-0000-0000-0000-000000000000', '00000103-0000-0000-0000-000000000000', '00000104-0000-0000-0000-000000000000', '00000105-0000-0000-0000-000000000000', '00000112-0000-0000-0000-000000000000', '00000113-0000-0000-0000-000000000000', '00000114-0000-0000-0000-000000000000', '00000115-0000-0000-0000-000000000000', '00000116-0000-0000-0000-000000000000') ORDER BY report_id ;");
                 string rep_id = "";
-                if (iRec == 0)
+                if (iRec == 0 && reports != null)
                 {
                     DataRowCollection seGroup = gf_GetDataRows("SELECT * FROM security_group;");
                     for (int m = 0; m < seGroup.Count; m++)
@@ -2488,7 +2488,7 @@ namespace AOConvert
 
                 cmdApply.CommandText = "SELECT COUNT(*) FROM user_security_report WHERE report_id IN('00000102-0000-0000-0000-000000000000', '00000103-0000-0000-0000-000000000000', '00000104-0000-0000-0000-000000000000', '00000105-0000-0000-0000-000000000000', '00000112-0000-0000-0000-000000000000', '00000113-0000-0000-0000-000000000000', '00000114-0000-0000-0000-000000000000', '00000115-0000-0000-0000-000000000000', '00000116-0000-0000-0000-000000000000');";
                 iRec = int.Parse(cmdApply.ExecuteScalar().ToString());
-                if (iRec == 0)
+                if (iRec == 0 && reports != null)
                 {
                     string sUsrId = string.Empty;
                     DataRowCollection users = gf_GetDataRows("SELECT user_id FROM user_table ORDER BY user_id;");

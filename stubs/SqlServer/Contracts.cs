@@ -10,7 +10,7 @@ namespace SqlServerStandIn
     {
         public string Name = "";
         /// <summary>Lower-case SQL Server type name: int, bigint, smallint, tinyint, bit, float, real, decimal, numeric,
-        /// money, datetime, uniqueidentifier, varchar, nvarchar, char, nchar, text, ntext, varbinary, image.</summary>
+        /// money, datetime, datetime2, uniqueidentifier, varchar, nvarchar, char, nchar, text, ntext, varbinary, image.</summary>
         public string SqlType = "nvarchar";
         /// <summary>Declared length in characters/bytes; -1 for max.</summary>
         public int MaxLength = -1;

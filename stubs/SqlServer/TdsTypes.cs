@@ -19,7 +19,7 @@ namespace SqlServerStandIn
             Ansi = Encoding.GetEncoding(1252);
         }
 
-        enum Kind { Guid, Int, Bit, Float, Decimal, Money, DateTime, Ansi, Unicode, Binary }
+        enum Kind { Guid, Int, Bit, Float, Decimal, Money, DateTime, DateTime2, Ansi, Unicode, Binary }
 
         static Kind KindOf(string sqlType, out int size)
         {
@@ -36,7 +36,8 @@ namespace SqlServerStandIn
                 case "real": size = 4; return Kind.Float;
                 case "decimal": case "numeric": return Kind.Decimal;
                 case "money": case "smallmoney": return Kind.Money;
-                case "datetime": case "smalldatetime": case "date": case "datetime2": return Kind.DateTime;
+                case "datetime": case "smalldatetime": case "date": return Kind.DateTime;
+                case "datetime2": return Kind.DateTime2;   // any year: the 2010/2011 source's dates before 1753
                 case "varchar": case "char": size = 8000; return Kind.Ansi;
                 case "text": return Kind.Ansi;
                 case "nvarchar": case "nchar": case "sysname": case "xml": size = 4000; return Kind.Unicode;
@@ -81,6 +82,7 @@ namespace SqlServerStandIn
                     w.Byte(0x6A); w.Byte(17); w.Byte(prec); w.Byte(scale); break;
                 case Kind.Money: w.Byte(0x6E); w.Byte(8); break;
                 case Kind.DateTime: w.Byte(0x6F); w.Byte(8); break;
+                case Kind.DateTime2: w.Byte(0x2A); w.Byte(7); break;
                 case Kind.Ansi: w.Byte(0xA7); w.UShort(plp ? 0xFFFF : c.MaxLength); w.Bytes(TdsTokens.Collation); break;
                 case Kind.Unicode: w.Byte(0xE7); w.UShort(plp ? 0xFFFF : c.MaxLength * 2); w.Bytes(TdsTokens.Collation); break;
                 case Kind.Binary: w.Byte(0xA5); w.UShort(plp ? 0xFFFF : c.MaxLength); break;
@@ -136,6 +138,12 @@ namespace SqlServerStandIn
                     if (ticks >= 300L * 86400) { days++; ticks = 0; }
                     if (!fix) w.Byte(8);
                     w.Int(days); w.Int((int)ticks);
+                    break;
+                case Kind.DateTime2: // scale 7: 100 ns units of the day (5 bytes), days since 0001-01-01 (3 bytes)
+                    var d2 = ToDateTime(v);
+                    w.Byte(8);
+                    for (int i = 0; i < 5; i++) w.Byte((int)((d2.TimeOfDay.Ticks >> (8 * i)) & 0xFF));
+                    for (int i = 0; i < 3; i++) w.Byte(((d2.Date - DateTime.MinValue).Days >> (8 * i)) & 0xFF);
                     break;
                 default:
                     var bytes = k == Kind.Binary ? ToBytes(v) : k == Kind.Ansi ? Ansi.GetBytes(ToStr(v)) : Encoding.Unicode.GetBytes(ToStr(v));

@@ -118,7 +118,7 @@ namespace SqlServerStandIn.Engine
             switch (Name)
             {
                 case "null": c.SqlType = "nvarchar"; c.MaxLength = 1; break;
-                case "smalldatetime": case "date": case "datetime2": case "datetimeoffset": c.SqlType = "datetime"; break;
+                case "smalldatetime": case "date": case "datetimeoffset": c.SqlType = "datetime"; break;
                 case "time": c.SqlType = "nvarchar"; c.MaxLength = 16; break;
                 case "smallmoney": c.SqlType = "money"; break;
                 case "sysname": c.SqlType = "nvarchar"; c.MaxLength = 128; break;
