@@ -5,7 +5,10 @@ source "$(dirname "$0")/common.sh"
 build_all || { echo "build failed"; exit 1; }
 ensure_display
 start_sqlserver "$RUN/test-data-$$" || exit 1
-trap 'stop_sqlserver' EXIT
+trap 'stop_site; stop_sqlserver' EXIT
+# The site for the HTTP tests, on a database from the create script only (each test makes its own data).
+{ make_database ArchiOffice && start_site; } || echo "the site did not start: its HTTP tests will fail" >&2
+export AO_TEST_BASE_URL="$WEB_URL/" AO_SITE_DIR="$SITE"
 passed=0; failed=0; status=0
 for dll in tests/App.Tests/bin/Debug/net48/App.Tests.dll tests/Tool.Tests/bin/Debug/net48/Tool.Tests.dll; do
     xml="$RUN/$(basename "$dll" .dll).xml"

@@ -25,7 +25,8 @@ Public Class CalendarFilter
         JS.RegisterHiddenField("hdnMode", gs_ProductMode)
 
         If Not Page.IsPostBack Then
-
+            If Session("CalenderSec") Is Nothing Then Session("CalenderSec") = gf_getSecurity(SecModules.Calendar)
+            fp_FillFilters()
             Try
                 If Session("CalendarFilter_txtevent") & "" <> "" Then
                     txtevent.Text = Session("CalendarFilter_txtevent")
@@ -64,7 +65,6 @@ Public Class CalendarFilter
             End Try
 
             fpFillGrid(True)
-            fp_FillFilters()
 
         End If
 

@@ -164,12 +164,12 @@ Partial Public Class Contact_Transaction
                 End If
             End If
 
-            ' The current page is kept only if it is at most the rounded rows/page ratio;
-            ' otherwise the grid returns to page 0, for example after a filter shrinks the list.
-            ' With 25 rows and a page size of 10, CInt(2.5) is 2, so pages 0–2 are kept.
+            ' The current page is kept only if it still holds rows; otherwise the grid returns
+            ' to page 0, for example after a filter shrinks the list.
+            ' With 25 rows and a page size of 10, pages 0–2 are kept.
             If ldt_trans_list.Rows.Count <= grid_Transaction.PageSize Then
                 grid_Transaction.CurrentPageIndex = 0
-            ElseIf grid_Transaction.CurrentPageIndex <= CInt(ldt_trans_list.Rows.Count / grid_Transaction.PageSize) Then
+            ElseIf grid_Transaction.CurrentPageIndex * grid_Transaction.PageSize < ldt_trans_list.Rows.Count Then
                 grid_Transaction.CurrentPageIndex = grid_Transaction.CurrentPageIndex
             Else
                 grid_Transaction.CurrentPageIndex = 0

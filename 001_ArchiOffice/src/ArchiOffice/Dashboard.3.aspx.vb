@@ -202,7 +202,8 @@ Partial Public Class Dashboard
         taskEvent.clc_eventstatus = "Done"
         taskEvent.ProjectNumber = taskParts(1)
         taskEvent.ProjectName = taskParts(2)
-        taskEvent.ProjectID = Guid.Parse(taskParts(3))
+        ' A to-do without a project has "&nbsp;" there: its project is left as it is.
+        Guid.TryParse(taskParts(3), taskEvent.ProjectID)
         taskEvent.Event_Type_ID = Guid.Parse("00000002-0000-0000-0000-000000000000")
         saved = taskEvent.SaveRecord(taskParts(0).Trim(), "")
     End Sub

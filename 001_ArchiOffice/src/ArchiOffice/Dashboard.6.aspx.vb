@@ -357,16 +357,16 @@ Partial Public Class Dashboard
 
             grid_project_performance.DataSource = Nothing
 
-            dtProjects = mdlData.gf_GetDataTable(CType(Session("cnGlobal"), SqlConnection), f_sql, grid_Projects.PageIndex, 4, Session("MaximumRecords"), True)
+            dtProjects = mdlData.gf_GetDataTable(CType(Session("cnGlobal"), SqlConnection), f_sql, grid_project_performance.PageIndex, 4, Session("MaximumRecords"), True)
 
             grid_project_performance.DataSource = dtProjects
             grid_project_performance.DataBind()
             hndGrdSortExp.Value &= "," & "grid_project_performance:" & orderBy
 
             If dtProjects.Rows.Count > 0 Then
-                divInfoProjects.Style.Add("display", "none")
+                div5.Style.Add("display", "none")
             Else
-                divInfoProjects.Style.Add("display", "block")
+                div5.Style.Add("display", "block")
             End If
         Catch ex As Exception
         Finally

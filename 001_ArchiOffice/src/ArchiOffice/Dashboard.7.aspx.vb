@@ -28,6 +28,12 @@ Partial Public Class Dashboard
         ' Reset first so the flag ends True only when at least one saved value was actually
         ' applied.
         ViewState("DashBoard_HasFiltersSaved") = False
+        ' The filter controls are shared by the charts: each chart starts from none, so one chart's
+        ' saved filter does not stay on for the next.
+        chkExcludeCM.Checked = False : chkActiveProjects.Checked = False
+        chkPrincipal.ClearSelection() : chkDepartment.ClearSelection()
+        txtPrincipal.Text = "" : txtDepartment.Text = ""
+        rdlCharge.SelectedIndex = 0 : rdlReimbursable.SelectedIndex = 0
         ' Quotes are doubled so the user id and chart id stay inside their SQL string literals.
         Dim sSQL As String = "SELECT * FROM ChartFilters where user_id = '" + Session("gs_user_id").ToString.Replace("'", "''") + "' AND  form_name='Dashboard' AND  chart_id = '" + chart_id.ToString.Replace("'", "''") + "'"
 
@@ -75,10 +81,10 @@ Partial Public Class Dashboard
             sFilterValue = dt.Rows(0).Item("userfilter") & ""
             If sFilterValue <> "" Then
                 ' The count comes from the comma split, so "a,b,c" shows "3 Principal(s)
-                ' Selected". Saved items are added to any existing selection.
+                ' Selected". A saved value no longer in the list is skipped.
                 txtPrincipal.Text = sFilterValue.Split(",").Length.ToString & " Principal(s) Selected"
                 For l As Integer = 0 To sFilterValue.Split(",").Length - 1
-                    chkPrincipal.Items(chkPrincipal.Items.IndexOf(chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)))).Selected = True
+                    If chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)) IsNot Nothing Then chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)).Selected = True
                     ViewState("DashBoard_HasFiltersSaved") = True
                 Next
             Else
@@ -97,7 +103,7 @@ Partial Public Class Dashboard
             If sFilterValue2 <> "" Then
                 txtDepartment.Text = sFilterValue2.Split(",").Length.ToString & " Department(s) Selected"
                 For l As Integer = 0 To sFilterValue2.Split(",").Length - 1
-                    chkDepartment.Items(chkDepartment.Items.IndexOf(chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)))).Selected = True
+                    If chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)) IsNot Nothing Then chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)).Selected = True
                     ViewState("DashBoard_HasFiltersSaved") = True
                 Next
             End If
@@ -236,7 +242,7 @@ Partial Public Class Dashboard
         If e.Row.RowType = DataControlRowType.DataRow Then
             ' The number and name are read into the link before cells 1 and 2 are truncated below.
             ' Moving the truncation above this line would put cut text in the URL.
-            e.Row.Cells(1).Attributes.Add("onclick", "javascript:window.location.href='../Project/ProjectDetailView.aspx?pid=" & HttpUtility.JavaScriptStringEncode(e.Row.Cells(0).Text) & "&pnum= " & HttpUtility.JavaScriptStringEncode(e.Row.Cells(1).Text) & "&pname= " & HttpUtility.JavaScriptStringEncode(e.Row.Cells(2).Text) & "&page=Project'")
+            e.Row.Cells(1).Attributes.Add("onclick", "javascript:window.location.href='../Project/ProjectDetailView.aspx?pid=" & HttpUtility.JavaScriptStringEncode(e.Row.Cells(0).Text) & "&pnum=" & HttpUtility.JavaScriptStringEncode(e.Row.Cells(1).Text) & "&pname=" & HttpUtility.JavaScriptStringEncode(e.Row.Cells(2).Text) & "&page=Project'")
             e.Row.Cells(1).Attributes.Add("onMouseOver", "this.style.cursor='pointer'")
             e.Row.Cells(1).ToolTip = "Edit Project"
             e.Row.Cells(1).Text = TypeHelper.TruncateString(e.Row.Cells(1).Text, 15, True)
@@ -427,8 +433,8 @@ Partial Public Class Dashboard
 
         Try
             ' Only the rows currently rendered in the grid are included, as a comma-separated list
-            ' of the ids in cell 0.
-            Session("slipsid") = String.Join(",", grid_TimeAndExpense_Dashboard.Rows.Cast(Of Object).Select(Function(x) x.Cells(0).Text).ToArray())
+            ' of the quoted ids in cell 0 (TEList builds an IN (...) from it).
+            Session("slipsid") = String.Join(",", grid_TimeAndExpense_Dashboard.Rows.Cast(Of Object).Select(Function(x) CStr(GetQuotedFirstCell(x))).ToArray())
             Response.Redirect("../TimeExpense/TEList.aspx?page=Time")
 
         Catch ex As Exception

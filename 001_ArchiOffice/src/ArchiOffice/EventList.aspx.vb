@@ -106,8 +106,8 @@ Partial Public Class EventList
                 If (Me.Page.Request.QueryString("requestFromSearch") Is Nothing) And pFind = False Then
                     Call Search.gf_BindGrid(gridEventList, "event", True, lSelectClause & lSortClause, 18)
                 ElseIf pFind = True Then
-                    lObjectDetailSortFields = {"clc_eventstatus", "clc_project_number", "clc_project_name", "event_type", "name", "clc_assigned_contact", _
-                                               "clc_assigned_user"}
+                    lObjectDetailSortFields = {"clc_eventstatus", "clc_project_number", "clc_project_name", "event_type", "name", "UC.contactname", _
+                                               "UC.username"}
                     gridEventList.DataSource = gf_QuickSearchTable(lPrevSQL, " event", lObjectDetailSortFields, txtFind.Text.Trim)
                     gridEventList.DataBind()
                 Else
@@ -148,12 +148,12 @@ Partial Public Class EventList
             Dim lRecordCount As Single
             If Not gridEventList.DataSource Is Nothing Then
                 Dim lDataTable1 As New DataTable
-                lDataTable1 = CType(gridEventList.DataSource, DataTable)
+                lDataTable1 = lDataTable
 
                 lRecordCount = lDataTable1.Rows.Count
 
             End If
-            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "Tot", "gf_SetGridTotalRecords('gridEventList', " & lRecordCount & ", 25)", True)
+            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "Tot", "gf_SetGridTotalRecords('gridEventList', " & lRecordCount & ", 25);", True)
 
         Catch ex As Exception
         Finally
@@ -199,10 +199,10 @@ Partial Public Class EventList
         gpAddIn_sync_deleted_items(hiddenEventRecurrenceID.Value, True, "", False, False)
 
         gf_ExecuteQuery(clsEvents.Connection(), "DELETE FROM user_sync_event where event_id in (select event_id from event where event_recurrence_id='" & lRecurrenceID & "')")
-        gf_ExecuteQuery(clsEvents.Connection(), "delete from event where event_recurrence_id = '" & lRecurrenceID & "'")
         gf_ExecuteQuery(clsEvents.Connection(), "delete from event_attendee where event_id in (select event_id from event where event_recurrence_id='" & lRecurrenceID & "')")
         gf_ExecuteQuery(clsEvents.Connection(), "delete from event_recurrence where event_recurrence_id = '" & lRecurrenceID & "'")
         gf_ExecuteQuery(clsEvents.Connection(), "delete from [event_document] where event_id in (select event_id from event where event_recurrence_id='" & lRecurrenceID & "')")
+        gf_ExecuteQuery(clsEvents.Connection(), "delete from event where event_recurrence_id = '" & lRecurrenceID & "'")
 
         fp_FillListGrid(Not Page.Request.QueryString("List") Is Nothing)
         Me.ViewState("action") = ""

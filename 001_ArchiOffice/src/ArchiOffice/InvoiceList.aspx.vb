@@ -12,8 +12,7 @@ Partial Class InvoiceList
 
     ''' <summary>
     ''' The query ends in "from " so callers append the table name and then gs_JoinClaus. The
-    ''' aliases AMT, clc_leader_name and contact_name are what the grid, the total and the quick
-    ''' search refer to.
+    ''' aliases AMT, clc_leader_name and contact_name are what the grid and the total refer to.
     ''' </summary>
     Public Shared gs_SQL As String = "select distinct invoice_id,flag_fully_paid,invoice.invoice_date,project.clc_project_leader_name as clc_leader_name,invoice.invoice_number,invoice.invoice_method, project.project_number,project.project_name,project.clc_contact_name as contact_name,isnull(invoice_amount,0) as AMT,invoice.created_by_id from "
     Public Shared gs_JoinClaus = " left outer join project on project.project_id = invoice.project_id"
@@ -104,7 +103,7 @@ Partial Class InvoiceList
                 ElseIf pFind Then
                     ' ReDim (4) gives five slots, indices 0 to 4.
                     ReDim aryQuickSearchColumns(4)
-                    aryQuickSearchColumns(0) = "clc_leader_name"
+                    aryQuickSearchColumns(0) = "project.clc_project_leader_name"
                     aryQuickSearchColumns(1) = "invoice_number"
                     aryQuickSearchColumns(2) = "project.project_number"
                     aryQuickSearchColumns(3) = "project.project_name"
@@ -435,7 +434,7 @@ Partial Class InvoiceList
             ' Re-applies the saved header style after any rebind that reset it.
             fp_getGridSortOrder()
             ' The script key "Tot" means only one total-records call is registered per request.
-            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "Tot", "gf_SetGridTotalRecords('grdInvoices', " & totalrec & ", 25)", True)
+            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "Tot", "gf_SetGridTotalRecords('grdInvoices', " & totalrec & ", 25);", True)
         Catch ex As Exception
 
         End Try
@@ -454,7 +453,7 @@ Partial Class InvoiceList
             sSessionName = "ReportDocument_" & reportname
 
             ' An empty return string is treated as success.
-            If PrintReport(reportname, 0, controlstring, Nothing, Nothing, Nothing, Nothing, filterstring) = String.Empty Then
+            If report.PrintReport(reportname, 0, controlstring, Nothing, Nothing, Nothing, Nothing, filterstring) = String.Empty Then
                 'Only call script if report DLL was successfully called
                 If Not (Session(sSessionName)) Is Nothing Then
                     ' The session name contains a space, so it is URL-encoded before going into

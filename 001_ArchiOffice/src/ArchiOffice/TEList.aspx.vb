@@ -352,7 +352,7 @@ Partial Public Class TEList
                     fv_dTotal = hndslipCount.Value
                 End If
 
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "Tot2", "gf_SetGridTotalRecords('gridTE', " & fv_dTotal & ", 25)", True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "Tot2", "gf_SetGridTotalRecords('gridTE', " & fv_dTotal & ", 25);", True)
             End If
 
         Catch ex As Exception
@@ -578,7 +578,7 @@ Partial Public Class TEList
                 Exit Sub
             End If
             Dim updateParamValue As New Time_Expense.UpdateParamValue()
-            filterwhere = " (upper(completion_image) not like '%BILLED%' or upper(completion_image) not like '%DRAFT%' ) "
+            filterwhere = " (upper(completion_image) not like '%BILLED%' and upper(completion_image) not like '%DRAFT%' ) "
             If fs_optionChoosed = "0" Then
                 updateParamValue.NewPhaseName = txtPhase.Text
                 updateParamValue.NewJobCodeName = txtjobCode.Text
@@ -632,7 +632,7 @@ Partial Public Class TEList
             Dim strsql As String = ""
             Dim updateType As Time_Expense.UpdateType
             Dim Invoiceoption As Boolean = False
-            Dim updateParamValue As Time_Expense.UpdateParamValue
+            Dim updateParamValue As New Time_Expense.UpdateParamValue()
             strsql = " (upper(completion_image)  like '%COMPLETE%' or upper(completion_image)  like '%APPROVED%' or upper(completion_image)  like '%HOLD%' )  "
             Select Case fs_lnkButton.ID
                 Case "lnkUnBill"
@@ -646,6 +646,9 @@ Partial Public Class TEList
                     strsql = " upper(completion_image) like '%SLIP_APPROVED%'"
                 Case "lnkBillRate"
                     updateType = Time_Expense.UpdateType.BILLRATE
+                Case "lnkCostRate"
+                    updateType = Time_Expense.UpdateType.COSTRATE
+                    updateParamValue.NewValue = txtCostRate.Text
                 Case "lnkChrgStatus"
                     updateType = Time_Expense.UpdateType.CHARGESTATUS
                 Case "lnkReimb"
@@ -674,12 +677,10 @@ Partial Public Class TEList
                     Invoiceoption = True
                 Case "lnkApplyMarkUP"
                     updateType = Time_Expense.UpdateType.APPLYMARKUP
-                    updateType = Time_Expense.UpdateType.EMP_NOTPAIDOUT
                     strsql = "Update Time_Expense set flag_markup=1 Where slip_type_id=2 and " & strsql
                     Invoiceoption = True
                 Case "lnkRemoveMarkUp"
                     updateType = Time_Expense.UpdateType.REMOVEMARKUP
-                    updateType = Time_Expense.UpdateType.EMP_NOTPAIDOUT
                     strsql = "Update Time_Expense set flag_markup=0 Where slip_type_id=2 and " & strsql
                     Invoiceoption = True
             End Select
@@ -705,7 +706,7 @@ Partial Public Class TEList
 
             gf_ExecuteQuery(Session("cnGlobal"), query)
             Dim sliplist As DataTable = TypeHelper.gf_GetDataTable(gs_SQL & " Time_Expense " & gs_JoinSQL & " where Time_expense_id in(" & selectedid & ")")
-            If Not sliplist Is Nothing OrElse sliplist.Rows.Count = 0 Then
+            If sliplist Is Nothing OrElse sliplist.Rows.Count = 0 Then
                 AOCulture.gf_SaveUserPageView(Me, Security.SecModules.TimeExpense, "Time", "")
             End If
             gridTE.DataSource = sliplist
@@ -753,7 +754,7 @@ Partial Public Class TEList
                 fv_dTotal = hndslipCount.Value
             End If
 
-            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "Tot", "gf_SetGridTotalRecords('gridTE', " & fv_dTotal & ", 25)", True)
+            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "Tot", "gf_SetGridTotalRecords('gridTE', " & fv_dTotal & ", 25);", True)
 
         Catch ex As Exception
 

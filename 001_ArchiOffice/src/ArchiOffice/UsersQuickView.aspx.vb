@@ -119,7 +119,7 @@ Partial Public Class UsersQuickView
         End If
 
         Dim sMinDate As Date
-        Dim sDateOffSet As String
+        Dim sDateOffSet As Integer
         If hdnRange.Value = "" Then
             sDateOffSet = Weekday(Now.Date) * -1
             hdnRange.Value = "Last Week"

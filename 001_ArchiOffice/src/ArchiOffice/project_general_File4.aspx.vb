@@ -27,7 +27,7 @@ Partial Public Class ProjectGeneral
 
     End Sub
 
-    Private Sub btnOk_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub btnOk_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnOk.Click
         Try
             Dim projectId = CStr(Session("pid"))
             Dim nodepath As String
@@ -43,10 +43,10 @@ Partial Public Class ProjectGeneral
             End If
             Dim Str_project_misc As String = "SELECT project_misc.project_misc_id FROM project_misc WHERE project_misc.project_id = '" & projectId & "' ORDER BY project_misc.project_misc_id ASC"
             project_miscId = gf_ExecuteQueryScalar(Str_project_misc, CType(HttpContext.Current.Session("cnGlobal"), SqlConnection))
+            Str_project_misc = "SELECT document_id FROM document WHERE file_unc_path ='" & nodepath & "'"
+            nodepath = gf_ExecuteQueryScalar(Str_project_misc, CType(HttpContext.Current.Session("cnGlobal"), SqlConnection))
 
             If project_miscId <> "" Then
-                Str_project_misc = "SELECT document_id FROM document WHERE file_unc_path ='" & nodepath & "'"
-                nodepath = gf_ExecuteQueryScalar(Str_project_misc, CType(HttpContext.Current.Session("cnGlobal"), SqlConnection))
                 Data_project_misc.project_misc_id = Guid.Parse(project_miscId)
                 Data_project_misc.photo_folder_id = Guid.Parse(nodepath)
                 Data_project_misc.Update_project_misc(Guid.Parse(project_miscId))
@@ -88,7 +88,7 @@ Partial Public Class ProjectGeneral
         End Try
     End Sub
 
-    Private Sub gridProjectPhoto_ItemCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+    Private Sub gridProjectPhoto_ItemCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs) Handles gridProjectPhoto.ItemCommand
         If e.CommandName = "Update" Then
             Dim docform As New Document
             docform.document_id = Guid.Parse(e.Item.Cells.Item(0).Text)
@@ -99,7 +99,7 @@ Partial Public Class ProjectGeneral
         End If
     End Sub
 
-    Private Sub gridProjectPhoto_ItemDataBound(ByVal sender As System.Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs)
+    Private Sub gridProjectPhoto_ItemDataBound(ByVal sender As System.Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles gridProjectPhoto.ItemDataBound
         If Not (e.Item.ItemType = ListItemType.Footer Or e.Item.ItemType = ListItemType.Header) Then
             Dim strDocId As String
             strDocId = e.Item.Cells.Item(0).Text
@@ -117,7 +117,7 @@ Partial Public Class ProjectGeneral
         End If
     End Sub
 
-    Private Sub gridBasicServices_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs)
+    Private Sub gridBasicServices_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles gridBasicServices.RowDataBound
         If e.Row.DataItem Is Nothing Then
             Exit Sub
         End If
@@ -158,7 +158,7 @@ Partial Public Class ProjectGeneral
         End If
     End Sub
 
-    Private Sub gridAdditionalServices_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs)
+    Private Sub gridAdditionalServices_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles gridAdditionalServices.RowDataBound
         If e.Row.DataItem Is Nothing Then
             Exit Sub
         End If

@@ -9,7 +9,7 @@ Imports ElriTec.modFormat
 
 
 
-Namespace ElriTec
+Namespace ArchiOffice
 Partial Public Class Dashboard
 
     Inherits System.Web.UI.Page

@@ -2,48 +2,10 @@ Imports System.Data.SqlClient
 Imports System.Drawing
 Imports System.Web.UI.DataVisualization.Charting
 
-Namespace ElriTec
+Namespace ArchiOffice
 Partial Public Class Dashboard
     Inherits System.Web.UI.Page
 
-    Private sqlNative As SQLNative
-    Private f_dt As System.Data.DataTable
-    Private f_sql As String
-
-    '''<summary>
-    '''Realization_Chart control.
-    '''</summary>
-    Protected WithEvents Realization_Chart As Global.System.Web.UI.DataVisualization.Charting.Chart
-
-    '''<summary>
-    '''ChartsDateRange control.
-    '''</summary>
-    Protected WithEvents ChartsDateRange As Global.ElriTec.DateTimeRangeSelector
-
-    '''<summary>
-    '''chkExcludeCM control.
-    '''</summary>
-    Protected WithEvents chkExcludeCM As Global.System.Web.UI.WebControls.CheckBox
-
-    '''<summary>
-    '''chkPrincipal control.
-    '''</summary>
-    Protected WithEvents chkPrincipal As Global.System.Web.UI.WebControls.CheckBoxList
-
-    '''<summary>
-    '''chkDepartment control.
-    '''</summary>
-    Protected WithEvents chkDepartment As Global.System.Web.UI.WebControls.CheckBoxList
-
-    '''<summary>
-    '''chkActiveProjects control.
-    '''</summary>
-    Protected WithEvents chkActiveProjects As Global.System.Web.UI.WebControls.CheckBox
-
-    '''<summary>
-    '''btnSaveFilters control.
-    '''</summary>
-    Protected WithEvents btnSaveFilters As Global.System.Web.UI.WebControls.Button
 
     Private Function fp_BuildRealizationChart()
         Dim dr_Project As SqlDataReader = Nothing

@@ -25,12 +25,12 @@ Public Class ProjectSlipsFilters
         JS.RegisterHiddenField("hdnMode", gs_ProductMode)
 
         If Page.IsPostBack = False Then
-            bindBottomGrid()
             Fill_dropdownList()
             If Not Session("dtfrom") Is Nothing Then
                 txtFrom.Text = Session("dtfrom").ToString()
                 txtTo.Text = Session("dtto").ToString()
             End If
+            bindBottomGrid()
             If Not Session("EmpName") Is Nothing Then
                 lbldisplayEmpName.Text = Session("EmpName")
             End If
@@ -98,6 +98,7 @@ Public Class ProjectSlipsFilters
                 sqlQuery = "SELECT T.time_expense_id,A.name, T.slip_date as slip_date,T.hours,T.total,T.user_id,T.account_code_id,T.clc_slip_code,T.clc_display_phasename,T.clc_display_jobcodename,T.description,T.clc_display_taskname,T.Completion_Image FROM time_expense T"
                 sqlQuery += " LEFT OUTER JOIN account_code A "
                 sqlQuery += " on T.account_code_id=A.account_code_id"
+                sqlQuery += " LEFT OUTER JOIN project_job_code pjc ON T.job_code_id = pjc.project_job_code_id"
             End If
             sqlQuery += " where T.project_id= "
             sqlQuery = sqlQuery + "'" + SqlText(Pid) + "'"
@@ -175,7 +176,7 @@ Public Class ProjectSlipsFilters
                         End If
 
                     Case "UnApproved"
-                        If Request.QueryString("requiresApproval").ToString() = "checked" And Not ddInvStatus.Text = "" Then
+                        If Not ddInvStatus.Text = "" Then
                             sqlQuery += "AND ( T.completion_image = '../AO_Images/slip_complete.png'"
                         Else
                             sqlQuery += "AND T.completion_image = '../AO_Images/slip_complete.png'"
