@@ -12,7 +12,9 @@ XUNIT=$(ls "$HOME"/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit
 ensure_display() {
     if [ -z "${DISPLAY:-}" ]; then
         export DISPLAY=:97
-        if [ ! -e /tmp/.X11-unix/X97 ]; then
+        # A server left by an earlier run is reused; a stale lock of a dead one is cleared.
+        if ! kill -0 "$(cat /tmp/.X97-lock 2>/dev/null | tr -d ' ')" 2>/dev/null; then
+            rm -f /tmp/.X97-lock /tmp/.X11-unix/X97
             Xvfb :97 -screen 0 1280x1024x24 >"$RUN/xvfb.log" 2>&1 &
             sleep 2
         fi
@@ -43,7 +45,11 @@ PY
 }
 
 stop_sqlserver() {
-    [ -f "$RUN/sqlserver.pid" ] && kill "$(cat "$RUN/sqlserver.pid")" 2>/dev/null
+    local pid
+    pid=$(cat "$RUN/sqlserver.pid" 2>/dev/null) || return 0
+    kill "$pid" 2>/dev/null
+    # Waits for it to let go of its ports.
+    for _ in $(seq 1 50); do kill -0 "$pid" 2>/dev/null || break; sleep 0.2; done
     rm -f "$RUN/sqlserver.pid"
 }
 

@@ -39,6 +39,9 @@ Public NotInheritable Class HostedSite
                 If Directory.Exists(copy) Then Directory.Delete(copy, True)
                 CopyFolder(source, copy)
                 File.Copy(GetType(HostedSite).Assembly.Location, Path.Combine(copy, "bin", Path.GetFileName(GetType(HostedSite).Assembly.Location)), True)
+                ' Once a site is hosted, this domain's own configuration reads no longer see App.config:
+                ' the site classes called directly in the tests read their connection string first.
+                Dim read As String = ArchiOffice.SQLNative.ConnectionString
                 _host = CType(ApplicationHost.CreateApplicationHost(GetType(SiteHost), "/", copy), SiteHost)
             End If
             Return _host

@@ -121,12 +121,9 @@ namespace Tool.Tests
                 .Select(b => Regex.Replace(Regex.Replace(b, @"\buniqueidentifier\b", "int"), @"\bdatetime\b", "datetime2").Replace("DEFAULT (newid())", "")
                     .Replace("CREATE TABLE user_table ", "CREATE TABLE [user] ")
                     .Replace("CREATE TABLE transaction_table ", "CREATE TABLE [transaction] ").Replace("trans_no int,", ""));
-            using (var cn = Connect("master"))
-            {
-                try { new SqlCommand("DROP DATABASE archioffice", cn).ExecuteNonQuery(); } catch (SqlException) { }
-                new SqlCommand("CREATE DATABASE archioffice", cn).ExecuteNonQuery();
-            }
-            Exec("archioffice", tables.Concat(rows));
+            // The database may be held open (the tool's failed source check leaves its connection open): its tables are made anew.
+            var drops = new[] { "DROP TABLE user_security_privilege" }.Concat(tables.Select(t => "DROP TABLE " + Regex.Match(t, @"CREATE TABLE (\S+)").Groups[1].Value));
+            OleDbTests.Database("archioffice", drops.Concat(tables).Concat(rows).ToArray());
         }
 
         // --- the user at the tool -----------------------------------------------------------------------

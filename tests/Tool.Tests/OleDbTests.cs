@@ -21,7 +21,7 @@ namespace Tool.Tests
         const string Login = "sa", Password = "admin";
 
         // Makes a database afresh and runs each statement in it.
-        static string Database(string name, params string[] sql)
+        internal static string Database(string name, params string[] sql)
         {
             SqlConnection.ClearAllPools();
             using (var cn = new SqlConnection($"Data Source=localhost;Initial Catalog=master;User ID={Login};Password={Password}"))
