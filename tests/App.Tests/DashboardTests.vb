@@ -84,12 +84,12 @@ Public Class DashboardTests
         ' The session's user, connection and privileges: the user's own rows, charts not locked.
         Assert.Contains(d.Name, c.Element("grid_Projects"))
         Assert.Contains("Contact ", c.Element("grid_Contacts"))
-        Assert.DoesNotContain("ShowSecurityMessage('Use Charts on Home Screen'", Web.HttpUtility.HtmlDecode(c.Html))
+        Assert.DoesNotContain("ShowSecurityMessage('Use Charts on Home Screen'", Net.WebUtility.HtmlDecode(c.Html))
         Assert.Contains("Your session has expired", New PageClient().GetPage("Home/Dashboard.aspx"))
 
         ' A user without the chart privilege sees the chart boxes locked.
         Dim locked As PageClient = SignedIn(SiteData.NewUser("Locked " & SiteData.Tag(), allowAll:=False))
-        Assert.Contains("ShowSecurityMessage('Use Charts on Home Screen','Charts'); return false;", Web.HttpUtility.HtmlDecode(locked.Html))
+        Assert.Contains("ShowSecurityMessage('Use Charts on Home Screen','Charts'); return false;", Net.WebUtility.HtmlDecode(locked.Html))
     End Sub
 
     <Fact>
@@ -173,7 +173,7 @@ Public Class DashboardTests
     Private Shared Function ChartSeries(ByVal c As PageClient, ByVal chartControl As String) As Dictionary(Of String, Dictionary(Of String, Double))
         Dim result As New Dictionary(Of String, Dictionary(Of String, Double))
         For Each table As Match In Regex.Matches(c.Element(chartControl), "<table\b.*?</table>", RegexOptions.Singleline)
-            Dim legend As String = Web.HttpUtility.HtmlDecode(Regex.Match(table.Value, "<caption>\s*(.*?)\s*</caption>", RegexOptions.Singleline).Groups(1).Value)
+            Dim legend As String = Net.WebUtility.HtmlDecode(Regex.Match(table.Value, "<caption>\s*(.*?)\s*</caption>", RegexOptions.Singleline).Groups(1).Value)
             result(legend) = PageClient.Rows(table.Value).Where(Function(r) r.Length = 2 AndAlso Not table.Value.Contains("<th>" & r(0))).
                 ToDictionary(Function(r) r(0), Function(r) Double.Parse(r(1), CultureInfo.InvariantCulture))
         Next

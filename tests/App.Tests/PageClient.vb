@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports System.Web
 
 ''' <summary>
 ''' A browser-like client for the page tests. It keeps the session cookie, GETs pages (following
@@ -115,7 +114,7 @@ Public Class PageClient
             Next
         End If
         Dim action As Match = Regex.Match(Html, "<form\b[^>]*\baction=""([^""]*)""", RegexOptions.IgnoreCase)
-        Dim target As Uri = If(action.Success, New Uri(Url, HttpUtility.HtmlDecode(action.Groups(1).Value)), Url)
+        Dim target As Uri = If(action.Success, New Uri(Url, Net.WebUtility.HtmlDecode(action.Groups(1).Value)), Url)
         Dim body As String = String.Join("&", form.Select(Function(p) Uri.EscapeDataString(p.Key) & "=" & Uri.EscapeDataString(p.Value)))
         Return Navigate("POST", target, "application/x-www-form-urlencoded", Encoding.UTF8.GetBytes(body))
     End Function
@@ -151,7 +150,7 @@ Public Class PageClient
             Dim chosen As String = Nothing
             For Each opt As Match In Regex.Matches(sel.Groups(2).Value, "<option\b([^>]*)>([^<]*)", RegexOptions.IgnoreCase)
                 Dim o = Attributes(opt.Groups(1).Value)
-                Dim value As String = If(o.ContainsKey("value"), o("value"), HttpUtility.HtmlDecode(opt.Groups(2).Value))
+                Dim value As String = If(o.ContainsKey("value"), o("value"), Net.WebUtility.HtmlDecode(opt.Groups(2).Value))
                 If chosen Is Nothing OrElse o.ContainsKey("selected") Then chosen = value
                 If o.ContainsKey("selected") Then Exit For
             Next
@@ -159,7 +158,7 @@ Public Class PageClient
         Next
         For Each area As Match In Regex.Matches(page, "<textarea\b([^>]*)>(.*?)</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim a = Attributes(area.Groups(1).Value)
-            If a.ContainsKey("name") Then form(a("name")) = HttpUtility.HtmlDecode(area.Groups(2).Value)
+            If a.ContainsKey("name") Then form(a("name")) = Net.WebUtility.HtmlDecode(area.Groups(2).Value)
         Next
         Return form
     End Function
@@ -170,7 +169,7 @@ Public Class PageClient
         For Each m As Match In Regex.Matches(tag, "([\w:-]+)\s*(?:=\s*(?:""([^""]*)""|'([^']*)'|([^\s>""']+)))?")
             Dim name As String = m.Groups(1).Value.ToLowerInvariant()
             If name = "input" OrElse name = "select" OrElse name = "textarea" OrElse a.ContainsKey(name) Then Continue For
-            a(name) = HttpUtility.HtmlDecode(m.Groups(2).Value & m.Groups(3).Value & m.Groups(4).Value)
+            a(name) = Net.WebUtility.HtmlDecode(m.Groups(2).Value & m.Groups(3).Value & m.Groups(4).Value)
         Next
         Return a
     End Function
@@ -201,7 +200,7 @@ Public Class PageClient
         Dim result As New List(Of String())
         For Each tr As Match In Regex.Matches(table, "<tr\b[^>]*>(.*?)</tr>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             result.Add((From cell As Match In Regex.Matches(tr.Groups(1).Value, "<t[dh]\b[^>]*>(.*?)</t[dh]>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-                        Select HttpUtility.HtmlDecode(Regex.Replace(cell.Groups(1).Value, "<[^>]+>", "")).Replace(ChrW(160), " ").Trim()).ToArray())
+                        Select Net.WebUtility.HtmlDecode(Regex.Replace(cell.Groups(1).Value, "<[^>]+>", "")).Replace(ChrW(160), " ").Trim()).ToArray())
         Next
         Return result
     End Function
