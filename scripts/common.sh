@@ -6,7 +6,6 @@ export MONO_IOMAP=all
 # The pages put dates into SQL and parse typed dates with the process culture: keep it the invariant one
 # (MM/dd/yyyy) whatever the machine's locale.
 export LC_ALL=C.UTF-8
-XUNIT=$(ls "$HOME"/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe 2>/dev/null)
 
 # A display for the Windows Forms tool: Xvfb when none is set.
 ensure_display() {
@@ -51,6 +50,15 @@ stop_sqlserver() {
     # Waits for it to let go of its ports.
     for _ in $(seq 1 50); do kill -0 "$pid" 2>/dev/null || break; sleep 0.2; done
     rm -f "$RUN/sqlserver.pid"
+}
+
+# find_xunit: sets XUNIT to xunit's console runner in the package folder the restore used (NUGET_PACKAGES
+# when set); run after build_all, which restores it.
+find_xunit() {
+    local pkgs
+    pkgs=$(dotnet nuget locals global-packages --list | sed -n 's/^global-packages: *//p')
+    XUNIT="${pkgs%/}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
+    [ -f "$XUNIT" ] || { echo "xunit's console runner is not at $XUNIT" >&2; return 1; }
 }
 
 build_all() {

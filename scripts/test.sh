@@ -3,6 +3,7 @@
 set -u
 source "$(dirname "$0")/common.sh"
 build_all || { echo "build failed"; exit 1; }
+find_xunit || { echo "no test runner: no test was run"; exit 1; }
 ensure_display
 trap 'stop_site; stop_sqlserver' EXIT
 passed=0; failed=0; status=0
