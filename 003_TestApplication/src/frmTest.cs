@@ -127,7 +127,7 @@ namespace Test_Application
                 for (int i = 0; i <= table.Rows.Count - 1; i++)
                 {
                     // Entries take the form server\instance, e.g. SRV and SQLEXPRESS give
-                    // "SRV\SQLEXPRESS".
+                    // "SRV\SQLEXPRESS"; a default instance (no instance name) is the bare "SRV".
                     sInstanceName = table.Rows[i]["ServerName"] + (table.Rows[i]["InstanceName"].ToString() == "" ? "" : @"\" + table.Rows[i]["InstanceName"]);
                     // FindStringExact ignores case and stops repeated refreshes from adding the
                     // same entry twice.

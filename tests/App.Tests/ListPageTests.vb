@@ -299,8 +299,6 @@ Public Class ListPageTests
         Assert.Equal({120D, 360D}, {CDec(Slip(s.Time, "bill_rate")), CDec(Slip(s.Time, "total"))})
         c.PostBack(fields:=F("txtCostRate", "55"), button:="btnUpdateCoseRate")
         Assert.Equal(55D, CDec(Slip(s.Expense, "cost_rate")))
-        c.PostBack("lnkCostRate", fields:=F("txtCostRate", "60"))
-        Assert.Equal(60D, CDec(Slip(s.Time, "cost_rate")))
         c.PostBack(fields:=F("ddlchargestatus", "0"), button:="btnUpdateUpdateChrgStatus")
         Assert.Equal(0, CInt(Slip(s.Time, "charge_status_id")))
 

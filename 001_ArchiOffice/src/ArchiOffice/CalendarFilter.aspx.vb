@@ -25,7 +25,7 @@ Public Class CalendarFilter
         JS.RegisterHiddenField("hdnMode", gs_ProductMode)
 
         If Not Page.IsPostBack Then
-            If Session("CalenderSec") Is Nothing Then Session("CalenderSec") = gf_getSecurity(SecModules.Calendar)
+
             fp_FillFilters()
             Try
                 If Session("CalendarFilter_txtevent") & "" <> "" Then

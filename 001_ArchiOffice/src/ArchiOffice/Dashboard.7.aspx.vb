@@ -69,8 +69,7 @@ Partial Public Class Dashboard
                     ChartsDateRange.lf_Clear(DateTimeRangeSelector.DateType.ToDate)
                 End If
             End If
-            ' A stored "0" counts as not set. The checkbox is only ever turned on here, never
-            ' cleared.
+            ' A stored "0" counts as not set: the checkbox stays off from the reset above.
             If Not dt.Rows(0).Item("flagExcludeCurMonth") & "" = "" AndAlso Not dt.Rows(0).Item("flagExcludeCurMonth") & "" = "0" Then
                 chkExcludeCM.Checked = dt.Rows(0).Item("flagExcludeCurMonth")
                 ViewState("DashBoard_HasFiltersSaved") = True
@@ -81,10 +80,10 @@ Partial Public Class Dashboard
             sFilterValue = dt.Rows(0).Item("userfilter") & ""
             If sFilterValue <> "" Then
                 ' The count comes from the comma split, so "a,b,c" shows "3 Principal(s)
-                ' Selected". A saved value no longer in the list is skipped.
+                ' Selected". Saved items are added to any existing selection.
                 txtPrincipal.Text = sFilterValue.Split(",").Length.ToString & " Principal(s) Selected"
                 For l As Integer = 0 To sFilterValue.Split(",").Length - 1
-                    If chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)) IsNot Nothing Then chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)).Selected = True
+                    chkPrincipal.Items(chkPrincipal.Items.IndexOf(chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)))).Selected = True
                     ViewState("DashBoard_HasFiltersSaved") = True
                 Next
             Else
@@ -98,12 +97,11 @@ Partial Public Class Dashboard
             Dim sFilterValue2 As String = ""
             sFilterValue2 = dt.Rows(0).Item("departmentfilter") & ""
 
-            ' With no saved departments, the current department selections and text are left as
-            ' they are.
+            ' With no saved departments, none stays selected from the reset above.
             If sFilterValue2 <> "" Then
                 txtDepartment.Text = sFilterValue2.Split(",").Length.ToString & " Department(s) Selected"
                 For l As Integer = 0 To sFilterValue2.Split(",").Length - 1
-                    If chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)) IsNot Nothing Then chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)).Selected = True
+                    chkDepartment.Items(chkDepartment.Items.IndexOf(chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)))).Selected = True
                     ViewState("DashBoard_HasFiltersSaved") = True
                 Next
             End If
@@ -114,8 +112,8 @@ Partial Public Class Dashboard
             End If
 
             ' Charge status is restored only for the two chart ids listed here, and reimbursable
-            ' status only for the first of them. Other charts keep whatever the radio lists
-            ' already show.
+            ' status only for the first of them. Other charts keep the first item of each list,
+            ' selected by the reset above.
             If "281cd783-2a42-4f31-adab-7f29cc6c61ca 8f517a2f-664d-493f-8126-39b14deeb9be".Contains(chart_id) Then
                 If Not rdlCharge.Items.FindByValue(dt.Rows(0).Item("ChargeStatus")) Is Nothing Then
                     ' Clearing first leaves exactly one item selected. A saved value missing from
@@ -133,7 +131,7 @@ Partial Public Class Dashboard
 
         Else
             ' No saved row for this user and chart, so dates, principals, departments and both
-            ' flags return to their defaults. The charge and reimbursable lists are not touched.
+            ' flags return to their defaults, as the charge and reimbursable lists did above.
             chkExcludeCM.Checked = False
             ChartsDateRange.lf_Clear(DateTimeRangeSelector.DateType.FromDate)
             ChartsDateRange.lf_Clear(DateTimeRangeSelector.DateType.ToDate)
@@ -242,7 +240,7 @@ Partial Public Class Dashboard
         If e.Row.RowType = DataControlRowType.DataRow Then
             ' The number and name are read into the link before cells 1 and 2 are truncated below.
             ' Moving the truncation above this line would put cut text in the URL.
-            e.Row.Cells(1).Attributes.Add("onclick", "javascript:window.location.href='../Project/ProjectDetailView.aspx?pid=" & HttpUtility.JavaScriptStringEncode(e.Row.Cells(0).Text) & "&pnum=" & HttpUtility.JavaScriptStringEncode(e.Row.Cells(1).Text) & "&pname=" & HttpUtility.JavaScriptStringEncode(e.Row.Cells(2).Text) & "&page=Project'")
+            e.Row.Cells(1).Attributes.Add("onclick", "javascript:window.location.href='../Project/ProjectDetailView.aspx?pid=" & HttpUtility.JavaScriptStringEncode(e.Row.Cells(0).Text) & "&pnum= " & HttpUtility.JavaScriptStringEncode(e.Row.Cells(1).Text) & "&pname= " & HttpUtility.JavaScriptStringEncode(e.Row.Cells(2).Text) & "&page=Project'")
             e.Row.Cells(1).Attributes.Add("onMouseOver", "this.style.cursor='pointer'")
             e.Row.Cells(1).ToolTip = "Edit Project"
             e.Row.Cells(1).Text = TypeHelper.TruncateString(e.Row.Cells(1).Text, 15, True)

@@ -32,7 +32,9 @@ Public Class SignIn
         Dim ls_UserId As String = lstUsers.SelectedValue
         Dim ldt_User As DataTable = Nothing
         If ls_UserId <> "" Then
-            ldt_User = New SQLNative().ExecuteSqlDatatable(cs_Users & " AND user_id = '" & ls_UserId.Replace("'", "''") & "'")
+            Dim lo_Sql As New SQLNative()
+            lo_Sql.AddParameter("@user_id", SqlDbType.UniqueIdentifier, New Guid(ls_UserId))
+            ldt_User = lo_Sql.ExecuteSqlDatatable(cs_Users & " AND user_id = @user_id")
         End If
         If ldt_User Is Nothing OrElse ldt_User.Rows.Count = 0 Then
             lblMessage.Text = "Choose an active, licensed user."
@@ -55,6 +57,7 @@ Public Class SignIn
         Session("SecContact") = Security.gf_getSecurity(Security.SecModules.Contacts)
         Session("ProjectSec") = Security.gf_getSecurity(Security.SecModules.Projects)
         Session("DocSec") = Security.gf_getSecurity(Security.SecModules.Documents)
+        Session("CalenderSec") = Security.gf_getSecurity(Security.SecModules.Calendar)
         Session("AccessPreferences") = Security.gf_getSecurity(Security.SecModules.Preferances)(0) = "1"
         Session("gs_ServerName") = lcsb.DataSource
         Session("gs_InitialCatalog") = lcsb.InitialCatalog

@@ -632,7 +632,7 @@ Partial Public Class TEList
             Dim strsql As String = ""
             Dim updateType As Time_Expense.UpdateType
             Dim Invoiceoption As Boolean = False
-            Dim updateParamValue As New Time_Expense.UpdateParamValue()
+            Dim updateParamValue As Time_Expense.UpdateParamValue
             strsql = " (upper(completion_image)  like '%COMPLETE%' or upper(completion_image)  like '%APPROVED%' or upper(completion_image)  like '%HOLD%' )  "
             Select Case fs_lnkButton.ID
                 Case "lnkUnBill"
@@ -646,9 +646,6 @@ Partial Public Class TEList
                     strsql = " upper(completion_image) like '%SLIP_APPROVED%'"
                 Case "lnkBillRate"
                     updateType = Time_Expense.UpdateType.BILLRATE
-                Case "lnkCostRate"
-                    updateType = Time_Expense.UpdateType.COSTRATE
-                    updateParamValue.NewValue = txtCostRate.Text
                 Case "lnkChrgStatus"
                     updateType = Time_Expense.UpdateType.CHARGESTATUS
                 Case "lnkReimb"
