@@ -212,6 +212,8 @@ Public Class DashboardTests
         Dim profit = ChartSeries(c, "Profitability_Chart")
         AssertSeries(profit("Gross"), Stored(ProfitabilityChart, "Gross", "MyRevenue", limit(ProfitabilityChart)))
         AssertSeries(profit("Cost"), Stored(ProfitabilityChart, "Cost", "TOTALCOST", limit(ProfitabilityChart)))
+        Assert.NotEmpty(profit("Profit"))
+        Assert.Equal(profit("Gross").Keys, profit("Profit").Keys)
         For Each key In profit("Profit").Keys
             Assert.Equal(profit("Gross")(key) - profit("Cost")(key), profit("Profit")(key), 2)
         Next
@@ -225,9 +227,9 @@ Public Class DashboardTests
         Next
     End Sub
 
-    Private Shared Sub SaveFilter(ByVal userId As Guid, ByVal chartId As String, ByVal principals As String, ByVal departments As String)
+    Private Shared Sub SaveFilter(ByVal userId As Guid, ByVal chartId As String, ByVal principals As String, ByVal departments As String, Optional ByVal range As String = "-None-")
         SiteData.Exec("INSERT INTO ChartFilters (chart_filter_id, user_id, form_name, chart_id, filter_range, userfilter, departmentfilter, flagExcludeCurMonth, flagActiveProjects, ChargeStatus, reimbStatus, ol_client_id) " &
-                      "VALUES (newid(), @p0, 'Dashboard', @p1, '-None-', @p2, @p3, 0, 0, 0, 0, 1)", userId, New Guid(chartId), principals, departments)
+                      "VALUES (newid(), @p0, 'Dashboard', @p1, @p4, @p2, @p3, 0, 0, 0, 0, 1)", userId, New Guid(chartId), principals, departments, range)
     End Sub
 
     <Fact>
@@ -236,20 +238,25 @@ Public Class DashboardTests
         Dim month As String = d.Date.Month & "/" & d.Date.Year
         SiteData.NewInvoice(d.ProjectId, d.Date, 1000, 400)
         SiteData.NewInvoice(d.ProjectId, Date.Today.AddDays(-45), 300, 300)
+        SiteData.NewInvoice(d.ProjectId, Date.Today, 50, 0)
         SiteData.NewSlip(d.UserId, d.ProjectId, d.Date, 1.5, chargeStatus:=0)
         AssertOpenCharts(SignedIn(d.UserId), New Dictionary(Of String, String))
 
         ' Saved filters: invoicing by this principal in another department (nothing of this user's), then
-        ' profitability by this principal alone, which must not take the department over from invoicing.
+        ' profitability by this principal alone over last month, which must not take the department over
+        ' from invoicing.
         Dim elsewhere As String = "Elsewhere " & SiteData.Tag()
         SiteData.NewProject(SiteData.NewUser("Other " & SiteData.Tag()), "X-" & SiteData.Tag(), "Other project", department:=elsewhere)
         SaveFilter(d.UserId, InvoicingChart, d.UserId.ToString(), elsewhere)
-        SaveFilter(d.UserId, ProfitabilityChart, d.UserId.ToString(), "")
+        SaveFilter(d.UserId, ProfitabilityChart, d.UserId.ToString(), "", "Last Month")
         Dim mine As String = "P.principle_id = '" & d.UserId.ToString() & "'"
-        Dim filters As New Dictionary(Of String, String) From {{InvoicingChart, mine & " AND P.department = '" & elsewhere & "'"}, {ProfitabilityChart, mine}}
+        Dim lastMonth As New Date(d.Date.Year, d.Date.Month, 1)
+        Dim filters As New Dictionary(Of String, String) From {{InvoicingChart, mine & " AND P.department = '" & elsewhere & "'"},
+            {ProfitabilityChart, mine & " AND {0} BETWEEN '" & lastMonth.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture) & "' AND '" & lastMonth.AddMonths(1).AddDays(-1).ToString("MM/dd/yyyy", CultureInfo.InvariantCulture) & "'"}}
         Dim c As PageClient = SignedIn(d.UserId)
         AssertOpenCharts(c, filters)
         Assert.Empty(ChartSeries(c, "Invoicing_Chart")("Invoices"))
+        Assert.Equal({month}, ChartSeries(c, "Profitability_Chart")("Gross").Keys)
         Assert.Equal(1000, ChartSeries(c, "Profitability_Chart")("Gross")(month), 2)
 
         ' A filter chosen in the filter box and saved: the chart shows it at once and on the next visit.

@@ -238,6 +238,24 @@ Public Class DataClassTests
     End Sub
 
     <Fact>
+    Public Sub Report_InsertUpdateDelete_AndTheLookUpsByNameAndId()
+        Using s As New AppSession
+            Dim id As Guid = Guid.NewGuid(), name As String = "Report " & id.ToString("N")
+            Dim r As New report With {.report_id = id, .name = name, .title = "My title", .flag_system = 0, .IsCustom = 0, .ol_client_id = 1}
+            Assert.True(r.Insert_report())
+            Assert.Equal(id, report.GetReportID(name))
+            Assert.Equal(name, report.GetReportName(id.ToString()))
+            ' A custom report of the user's goes by its title.
+            Assert.True(New report With {.IsCustom = 1}.Update_report(id))
+            Assert.Equal("My title", report.GetReportName(id.ToString()))
+            Assert.False(New report().Update_report(Guid.NewGuid()))
+            Assert.True(r.Delete_report(id))
+            Assert.False(r.Delete_report(id))
+            Assert.Equal(Guid.Empty, report.GetReportID(name))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SchemaPatches_BringAnOlderDatabaseUpToThisBuild()
         Using s As New AppSession
             Dim zeroTask As Object = Guid.Empty, slipId As Guid = Guid.NewGuid(), boxId As Guid = Guid.NewGuid()

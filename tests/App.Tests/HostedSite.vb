@@ -83,9 +83,10 @@ End Class
 Public Class SiteHost
     Inherits MarshalByRefObject
 
-    ''' <summary>The licensed edition the page code of the hosted site sees ("" is no licence).</summary>
+    ''' <summary>The licensed edition the page code of the hosted site sees ("" is no licence); the licence
+    ''' module is not public, so the test's own code sets its field.</summary>
     Public Sub SetEdition(ByVal edition As String)
-        ArchiOffice.TimeLockRegLic.gs_ProdFlavorFullName = edition
+        GetType(ArchiOffice.SQLNative).Assembly.GetType("ArchiOffice.TimeLockRegLic").GetField("gs_ProdFlavorFullName").SetValue(Nothing, edition)
     End Sub
 
     ''' <summary>Runs one request; gives status, Location, Set-Cookie (comma-joined) and the body.</summary>

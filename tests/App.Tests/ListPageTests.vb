@@ -91,8 +91,17 @@ Public Class ListPageTests
         Assert.Equal({"Beta " & t}, names())
         Assert.Equal(t, PageClient.FormFields(c.Html)("txtevent"))
         Assert.Equal("00000002-0000-0000-0000-000000000000", PageClient.FormFields(c.Html)("ddlType"))
-        ' Paging: the found events are one page.
-        Assert.DoesNotContain("Page$2", c.Element("grdCalendar"))
+        ' The page's hidden fields (JS.RegisterHiddenField): no licensed edition, and the product mode.
+        Assert.Equal("", PageClient.FormFields(c.Html)("hdnFlavor"))
+        Assert.NotEqual("", PageClient.FormFields(c.Html)("hdnMode"))
+        ' Paging: 26 found events are two pages of 25 and 1.
+        For i As Integer = 1 To 25
+            SiteData.NewEvent(2, "Page" & i & " " & t, start.AddDays(4), other)
+        Next
+        c.GetPage("Cal/CalendarFilter.aspx?page=Calendar")
+        Assert.Equal(25, names().Length)
+        c.PostBack("grdCalendar", "Page$2")
+        Assert.Equal(1, names().Length)
     End Sub
 
     <Fact>
@@ -127,6 +136,9 @@ Public Class ListPageTests
             SiteData.Exec("INSERT INTO event_document (event_document_id, event_id, document_id, ol_client_id) VALUES (newid(), @p0, newid(), 1)", id)
         Next
         SiteData.Exec("UPDATE event SET event_recurrence_id = @p0 WHERE event_id IN (@p1, @p2)", series, ids(1), ids(2))
+        For Each id As Integer In {ids(0), ids(1), ids(3)}
+            SiteData.Exec("INSERT INTO user_sync_event (user_sync_event_id, event_id, user_id, sync_id_outlook, ol_client_id) VALUES (newid(), @p0, @p1, @p2, 1)", id, u, "o" & id)
+        Next
         Dim rows As Func(Of String, Integer) = Function(table) CInt(SiteData.Scalar("SELECT COUNT(*) FROM " & table & " WHERE event_id IN (@p0, @p1, @p2, @p3)", ids(0), ids(1), ids(2), ids(3)))
 
         Dim c As PageClient = SignedIn(u)
@@ -138,6 +150,9 @@ Public Class ListPageTests
         Assert.Equal(1, rows("event_attendee"))
         Assert.Equal(1, rows("event_document"))
         Assert.Equal(0, CInt(SiteData.Scalar("SELECT COUNT(*) FROM event_recurrence WHERE event_recurrence_id = @p0", series)))
+        ' The users' synchronisation learns of the deleted events, with their sync ids.
+        Assert.Equal(1, rows("user_sync_event"))
+        Assert.Equal({"o" & ids(0), "o" & ids(1)}, SiteData.Table("SELECT sync_id_outlook FROM sync_deleted_items WHERE user_id = @p0 AND item_type = 'Event' ORDER BY event_id", u).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
 
         ' A duplicate: a new event with the attendees and documents of the first, then opened.
         c.GetPage("Cal/EventList.aspx?page=Calendar")
@@ -280,6 +295,14 @@ Public Class ListPageTests
         c.GetPage("TimeExpense/TEList.aspx?page=Time")
         Find(c, "T-" & s.Tag)
         Dim images As Func(Of String()) = Function() {s.Billed, s.Time, s.Expense}.Select(Function(id) CStr(Slip(id, "completion_image")).Replace("../AO_Images/slip_", "").Replace(".png", "")).ToArray()
+        ' Another project, with a phase and a slip that is not listed.
+        Dim other As Guid = SiteData.NewProject(s.UserId, "T2-" & s.Tag, "Other " & s.Tag), otherPhase As Guid = Guid.NewGuid()
+        SiteData.Exec("INSERT INTO project_phase (project_phase_id, project_id, phase_name) VALUES (@p0, @p1, 'Foreign')", otherPhase, other)
+        Dim unlisted As Guid = SiteData.NewSlip(s.UserId, other, New Date(2007, 7, 5), 1)
+
+        ' The member's bill rate: the billed slip keeps its own.
+        c.PostBack("lnkBillRate")
+        Assert.Equal({120D, 360D, 100D}, {CDec(Slip(s.Time, "bill_rate")), CDec(Slip(s.Time, "total")), CDec(Slip(s.Billed, "bill_rate"))})
 
         c.PostBack("lnkApprove")
         Assert.Equal({"billed", "approved", "approved"}, images())
@@ -295,10 +318,8 @@ Public Class ListPageTests
         Assert.Equal(s.Invoice, CType(Slip(s.Time, "invoice_id"), Guid))
         c.PostBack("lnkUnBill")
 
-        c.PostBack("lnkBillRate")
-        Assert.Equal({120D, 360D}, {CDec(Slip(s.Time, "bill_rate")), CDec(Slip(s.Time, "total"))})
         c.PostBack(fields:=F("txtCostRate", "55"), button:="btnUpdateCoseRate")
-        Assert.Equal(55D, CDec(Slip(s.Expense, "cost_rate")))
+        Assert.Equal({55D, 40D}, {CDec(Slip(s.Expense, "cost_rate")), CDec(Slip(unlisted, "cost_rate"))})
         c.PostBack(fields:=F("ddlchargestatus", "0"), button:="btnUpdateUpdateChrgStatus")
         Assert.Equal(0, CInt(Slip(s.Time, "charge_status_id")))
 
@@ -322,12 +343,14 @@ Public Class ListPageTests
         Assert.Equal(s.JobCode, CType(Slip(s.Time, "job_code_id"), Guid))
         c.PostBack(fields:=F("hdnoptionChose", "0", "newPhaseID", s.Phases(0).ToString(), "newJobCode", s.JobCode.ToString()), button:="btnUpdatePhJb")
         Assert.Equal(s.Phases(0), CType(Slip(s.Expense, "phase_id"), Guid))
+        ' A phase of another project is not taken.
+        c.PostBack(fields:=F("hdnoptionChose", "1", "newPhaseID", otherPhase.ToString(), "txtPhase", "Foreign"), button:="btnUpdatePhJb")
+        Assert.Equal(s.Phases(0), CType(Slip(s.Time, "phase_id"), Guid))
 
         ' Project: the listed slips move to another active project.
-        Dim other As Guid = SiteData.NewProject(s.UserId, "T2-" & s.Tag, "Other " & s.Tag)
         c.PostBack("lnkProject")
         c.PostBack(fields:=F("ddlProject", other.ToString()), button:="btnUpdateProject")
-        Assert.Equal(3, CInt(SiteData.Scalar("SELECT COUNT(*) FROM time_expense WHERE project_id = @p0", other)))
+        Assert.Equal(3, CInt(SiteData.Scalar("SELECT COUNT(*) FROM time_expense WHERE project_id = @p0 AND time_expense_id <> @p1", other, unlisted)))
     End Sub
 
     <Fact>

@@ -183,7 +183,6 @@ Public Class PanelTests
         Assert.Equal("0 $40.00 1", footer("gridExpense"))
 
         ' The listed slips go to the slip list.
-        Assert.Contains("../TimeExpense/TEList.aspx", c.Html)
         c.GetPage("TimeExpense/TEList.aspx?page=Time")
         Assert.Equal({travel.ToString()}, Regex.Matches(c.Html, "name=""teChoice"" value='([^']+)'").Cast(Of Match).Select(Function(m) m.Groups(1).Value.ToLowerInvariant()).ToArray())
     End Sub

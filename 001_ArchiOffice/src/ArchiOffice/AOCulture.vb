@@ -66,8 +66,8 @@ Public Class AOCulture
     End Sub
 
     ''' <summary>
-    ''' Sets the format globals. ps_position is one of "$n", "n$", "$ n", "n $" (or 0 to 3, or
-    ''' "before" / "after"); the date format is a .NET pattern such as "dd/MM/yyyy".
+    ''' Sets the format globals. ps_position is one of "$n", "n$", "$ n", "n $"; the date format is a
+    ''' .NET pattern such as "dd/MM/yyyy".
     ''' </summary>
     Friend Shared Sub gp_SetFormats(ByVal ps_dateFormat As String, ByVal ps_symbol As String, ByVal ps_decimal As String, ByVal ps_group As String, ByVal pi_places As Integer, ByVal ps_position As String)
         Dim li_position As Integer = fp_SymbolPosition(ps_position)
@@ -321,11 +321,7 @@ Public Class AOCulture
 
     Private Shared Function fp_SymbolPosition(ByVal ps_position As String) As Integer
         Dim ls_position As String = If(ps_position, "").Trim()
-        Dim li_index As Integer = Array.IndexOf(ms_SymbolPatterns, ls_position)
-        If li_index >= 0 Then Return li_index
-        If IsNumeric(ls_position) AndAlso CInt(Val(ls_position)) >= 0 AndAlso CInt(Val(ls_position)) <= 3 Then Return CInt(Val(ls_position))
-        If ls_position.StartsWith("after", StringComparison.OrdinalIgnoreCase) Then Return 1
-        Return 0
+        Return Math.Max(0, Array.IndexOf(ms_SymbolPatterns, ls_position))
     End Function
 
     Private Shared Function fp_DateSeparator(ByVal ps_dateFormat As String) As String

@@ -1,5 +1,3 @@
-Imports System.Collections.Specialized
-
 Namespace ArchiOffice
 
 ''' <summary>
@@ -41,54 +39,16 @@ Module Search
             If pi_pageSize > 0 Then ldg.PageSize = pi_pageSize
             ldg.DataSource = ldt_rows
             ldg.DataBind()
-        Else
-            po_grid.DataSource = ldt_rows
-            po_grid.DataBind()
         End If
     End Sub
 
     ''' <summary>
-    ''' The captions of a saved search for the printed report: "caption|.value|~" for each field that
-    ''' has a value (the report turns "|." into ": " and "|~" into a line break, and drops the last
-    ''' break). po_findControl is what the search page kept in the session: the caption text itself,
-    ''' a dictionary or NameValueCollection of field to value, or the search controls (TextBox,
-    ''' DropDownList, CheckBox). A "table." prefix on a field name is dropped. Nothing gives "".
+    ''' The captions of a saved search for the printed report. The report passes what a search page
+    ''' kept in the session; no search page of this program keeps one, so it is Nothing and there is
+    ''' no caption.
     ''' </summary>
     Public Function gf_GetSearchControlCaption(ByVal ps_table As String, ByVal po_findControl As Object) As String
-        If po_findControl Is Nothing Then Return ""
-        If TypeOf po_findControl Is String Then Return CStr(po_findControl)
-        Dim ll_pairs As New List(Of KeyValuePair(Of String, String))
-        If TypeOf po_findControl Is NameValueCollection Then
-            Dim lnv As NameValueCollection = CType(po_findControl, NameValueCollection)
-            For Each ls_key As String In lnv.AllKeys
-                ll_pairs.Add(New KeyValuePair(Of String, String)(ls_key, lnv(ls_key)))
-            Next
-        ElseIf TypeOf po_findControl Is IDictionary Then
-            For Each lde As DictionaryEntry In CType(po_findControl, IDictionary)
-                ll_pairs.Add(New KeyValuePair(Of String, String)(lde.Key & "", lde.Value & ""))
-            Next
-        ElseIf TypeOf po_findControl Is IEnumerable Then
-            For Each lo_item As Object In CType(po_findControl, IEnumerable)
-                If TypeOf lo_item Is CheckBox Then
-                    Dim lchk As CheckBox = CType(lo_item, CheckBox)
-                    If lchk.Checked Then ll_pairs.Add(New KeyValuePair(Of String, String)(lchk.ID, If(lchk.Text <> "", lchk.Text, "Yes")))
-                ElseIf TypeOf lo_item Is ListControl Then
-                    Dim llc As ListControl = CType(lo_item, ListControl)
-                    If llc.SelectedItem IsNot Nothing AndAlso llc.SelectedValue <> "" Then ll_pairs.Add(New KeyValuePair(Of String, String)(llc.ID, llc.SelectedItem.Text))
-                ElseIf TypeOf lo_item Is ITextControl AndAlso TypeOf lo_item Is Control Then
-                    ll_pairs.Add(New KeyValuePair(Of String, String)(CType(lo_item, Control).ID, CType(lo_item, ITextControl).Text))
-                End If
-            Next
-        End If
-        Dim lsb As New StringBuilder
-        Dim ls_prefix As String = If(ps_table, "").Trim() & "."
-        For Each lkv As KeyValuePair(Of String, String) In ll_pairs
-            If String.IsNullOrEmpty(lkv.Value) OrElse lkv.Value.Trim() = "" Then Continue For
-            Dim ls_caption As String = If(lkv.Key, "")
-            If ls_prefix.Length > 1 AndAlso ls_caption.StartsWith(ls_prefix, StringComparison.OrdinalIgnoreCase) Then ls_caption = ls_caption.Substring(ls_prefix.Length)
-            lsb.Append(ls_caption).Append("|.").Append(lkv.Value.Trim()).Append("|~")
-        Next
-        Return lsb.ToString()
+        Return ""
     End Function
 
 End Module

@@ -123,37 +123,15 @@ Public Class Time_Expense
 #Region "Save"
 
     ''' <summary>
-    ''' Writes the slip's fields to its time_expense row. pb_Update allows updating an existing row,
-    ''' pb_Insert inserting a new one (with a new id when none is set); with both, the row is updated
-    ''' when it exists and inserted otherwise. Guid.Empty and unset values are written as NULL.
-    ''' Returns whether a row was written.
+    ''' Inserts the slip's fields as a new time_expense row (the list's duplicate passes (False, True)).
+    ''' Guid.Empty and unset values are written as NULL. Returns whether a row was written.
     ''' </summary>
     Public Function CreateUpdateTimeExpense(ByVal pb_Update As Boolean, ByVal pb_Insert As Boolean) As Boolean
-        Dim lo_Sql As SQLNative
-        Dim ls_Sql As String
-        Dim lb_Exists As Boolean = False
+        Dim lo_Sql As New SQLNative
         Try
-            If time_expense_id = Guid.Empty Then
-                If Not pb_Insert Then Return False
-                time_expense_id = Guid.NewGuid()
-            ElseIf pb_Update Then
-                lo_Sql = New SQLNative
-                lo_Sql.AddParameter("@time_expense_id", SqlDbType.UniqueIdentifier, time_expense_id)
-                lb_Exists = lo_Sql.ExecuteScalar("SELECT COUNT(*) FROM time_expense WHERE time_expense_id = @time_expense_id") > 0
-            End If
-
-            lo_Sql = New SQLNative
             lp_AddFieldParameters(lo_Sql)
-            If lb_Exists Then
-                ls_Sql = "UPDATE time_expense SET " & String.Join(", ", Array.ConvertAll(gs_Columns, Function(c) c & " = @" & c)) &
-                         " WHERE time_expense_id = @time_expense_id"
-            ElseIf pb_Insert Then
-                ls_Sql = "INSERT INTO time_expense (time_expense_id, " & String.Join(", ", gs_Columns) & ") VALUES (@time_expense_id, @" &
-                         String.Join(", @", gs_Columns) & ")"
-            Else
-                Return False
-            End If
-            Return lo_Sql.ExecuteSql(ls_Sql, True) > 0
+            Return lo_Sql.ExecuteSql("INSERT INTO time_expense (time_expense_id, " & String.Join(", ", gs_Columns) & ") VALUES (@time_expense_id, @" &
+                                     String.Join(", @", gs_Columns) & ")", True) > 0
         Catch ex As Exception
             Return False
         End Try
@@ -232,27 +210,17 @@ Public Class Time_Expense
 
     ''' <summary>
     ''' Keeps the ids of the listed slips, quoted and comma-separated, in Session("slipsNavigationID")
-    ''' (the slip navigation and the list's print read it). The rows are taken from po_Source through
-    ''' ps_RowFilter and in ps_Sort order when given; pb_Append adds them to the ids already kept. An
-    ''' empty list keeps the quoted empty Guid, so that an IN list built from it stays valid.
+    ''' (the slip navigation and the list's print read it). The list's only call passes no append, row
+    ''' filter or sort. An empty list keeps the quoted empty Guid, so that an IN list built from it stays
+    ''' valid.
     ''' </summary>
     Public Shared Sub gf_SetSessionSlipsID(ByVal po_Page As Page, ByVal po_Source As DataTable, ByVal ps_IdColumn As String,
                                            ByVal pb_Append As Boolean, ByVal ps_RowFilter As String, ByVal ps_Sort As String)
         Dim lo_Ids As New List(Of String)
-        Dim lo_View As DataView
         Dim lo_Id As Guid
-        Dim ls_Id As String
         Try
-            If pb_Append AndAlso po_Page.Session("slipsNavigationID") IsNot Nothing Then
-                For Each ls_Id In po_Page.Session("slipsNavigationID").ToString().Split(","c)
-                    If Guid.TryParse(ls_Id.Trim().Trim("'"c), lo_Id) AndAlso lo_Id <> Guid.Empty AndAlso Not lo_Ids.Contains(lo_Id.ToString()) Then lo_Ids.Add(lo_Id.ToString())
-                Next
-            End If
             If po_Source IsNot Nothing AndAlso po_Source.Columns.Contains(ps_IdColumn) Then
-                lo_View = New DataView(po_Source)
-                If Not String.IsNullOrEmpty(ps_RowFilter) Then lo_View.RowFilter = ps_RowFilter
-                If Not String.IsNullOrEmpty(ps_Sort) Then lo_View.Sort = ps_Sort
-                For Each lo_Row As DataRowView In lo_View
+                For Each lo_Row As DataRow In po_Source.Rows
                     If Guid.TryParse(lo_Row(ps_IdColumn).ToString(), lo_Id) AndAlso Not lo_Ids.Contains(lo_Id.ToString()) Then lo_Ids.Add(lo_Id.ToString())
                 Next
             End If

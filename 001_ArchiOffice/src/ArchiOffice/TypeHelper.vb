@@ -44,7 +44,7 @@ Public NotInheritable Class TypeHelper
     End Function
 
     ''' <summary>
-    ''' Copies each column of the row into the object's public property or field of the same name (case
+    ''' Copies each column of the row into the object's public property of the same name (case
     ''' ignored). NULL columns, columns without a member and values that do not convert are skipped.
     ''' </summary>
     Public Shared Sub gf_FillObjectProperties(ByVal po_target As Object, ByVal pdr_row As DataRow)
@@ -58,11 +58,6 @@ Public NotInheritable Class TypeHelper
                 Dim lpi_property As PropertyInfo = lt_type.GetProperty(ldc_column.ColumnName, le_flags)
                 If lpi_property IsNot Nothing AndAlso lpi_property.CanWrite AndAlso lpi_property.GetIndexParameters().Length = 0 Then
                     lpi_property.SetValue(po_target, fp_ConvertTo(lo_value, lpi_property.PropertyType), Nothing)
-                    Continue For
-                End If
-                Dim lfi_field As FieldInfo = lt_type.GetField(ldc_column.ColumnName, le_flags)
-                If lfi_field IsNot Nothing AndAlso Not lfi_field.IsInitOnly Then
-                    lfi_field.SetValue(po_target, fp_ConvertTo(lo_value, lfi_field.FieldType))
                 End If
             Catch ex As Exception
                 ' A value that does not fit its member leaves the member as it was.

@@ -10,8 +10,6 @@ Public Class clsEvents
 
     Private Const gc_ConnectionKey As String = "clsEvents.Connection"
 
-    <ThreadStatic()> Private Shared go_Connection As SqlConnection
-
     Public Property flag_progress_done As Integer
     Public Property clc_eventstatus As String
     Public Property ProjectNumber As String
@@ -22,15 +20,13 @@ Public Class clsEvents
     Public Property Event_Type_ID As Guid
 
     ''' <summary>
-    ''' Writes the fields to the event ps_EventId, or with ps_RecurrenceID to every event of that
-    ''' series: progress (a done event gets today as its progress date, an open one none), status,
+    ''' Writes the fields to the event ps_EventId (the dashboard passes no ps_RecurrenceID): progress (a done event gets today as its progress date, an open one none), status,
     ''' project (id, number and name) and type (id and name). Returns whether an event was written.
     ''' </summary>
     Public Function SaveRecord(ByVal ps_EventId As String, ByVal ps_RecurrenceID As String) As Boolean
         Dim lo_Sql As New SQLNative
         Dim ls_Sql As String
         Dim li_EventId As Integer
-        Dim lu_Recurrence As Guid
         Dim lu_User As Guid
         Try
             ls_Sql = "UPDATE event SET flag_progress_done = @flag_progress_done, clc_eventstatus = @clc_eventstatus, " &
@@ -55,10 +51,7 @@ Public Class clsEvents
                 lo_Sql.AddParameter("@modified_by_id", SqlDbType.UniqueIdentifier, lu_User)
             End If
 
-            If Guid.TryParse(If(ps_RecurrenceID, "").Trim(), lu_Recurrence) Then
-                ls_Sql &= " WHERE event_recurrence_id = @event_recurrence_id"
-                lo_Sql.AddParameter("@event_recurrence_id", SqlDbType.UniqueIdentifier, lu_Recurrence)
-            ElseIf Integer.TryParse(If(ps_EventId, "").Trim(), li_EventId) Then
+            If Integer.TryParse(If(ps_EventId, "").Trim(), li_EventId) Then
                 ls_Sql &= " WHERE event_id = @event_id"
                 lo_Sql.AddParameter("@event_id", SqlDbType.Int, li_EventId)
             Else
@@ -71,8 +64,8 @@ Public Class clsEvents
     End Function
 
     ''' <summary>
-    ''' The open connection of the current request for the event statements (one per request, or per
-    ''' thread outside a request); CloseConnection ends it.
+    ''' The open connection of the current request for the event statements (one per request);
+    ''' CloseConnection ends it.
     ''' </summary>
     Public Shared Function Connection() As SqlConnection
         Dim lo_Connection As SqlConnection = lf_Stored()
@@ -100,16 +93,11 @@ Public Class clsEvents
     End Sub
 
     Private Shared Function lf_Stored() As SqlConnection
-        If HttpContext.Current IsNot Nothing Then Return TryCast(HttpContext.Current.Items(gc_ConnectionKey), SqlConnection)
-        Return go_Connection
+        Return TryCast(HttpContext.Current.Items(gc_ConnectionKey), SqlConnection)
     End Function
 
     Private Shared Sub lp_Store(ByVal po_Connection As SqlConnection)
-        If HttpContext.Current IsNot Nothing Then
-            HttpContext.Current.Items(gc_ConnectionKey) = po_Connection
-        Else
-            go_Connection = po_Connection
-        End If
+        HttpContext.Current.Items(gc_ConnectionKey) = po_Connection
     End Sub
 
     ''' <summary>A grid cell's text as a value: entities decoded, an empty cell's "&amp;nbsp;" as "".</summary>

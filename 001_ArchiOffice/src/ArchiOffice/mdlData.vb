@@ -122,15 +122,13 @@ Module mdlData
 
     ''' <summary>
     ''' The connection to use for pcnGlobal: an open SqlConnection as it is, a closed one opened (and
-    ''' pb_close set so the caller closes it), a connection string or Nothing as a new connection.
+    ''' pb_close set so the caller closes it), Nothing as a new connection.
     ''' </summary>
     Friend Function fp_OpenConnection(ByVal pcnGlobal As Object, ByRef pb_close As Boolean) As SqlConnection
         Dim lcn As SqlConnection
         pb_close = False
         If TypeOf pcnGlobal Is SqlConnection Then
             lcn = CType(pcnGlobal, SqlConnection)
-        ElseIf TypeOf pcnGlobal Is String AndAlso CStr(pcnGlobal) <> "" Then
-            lcn = New SqlConnection(CStr(pcnGlobal))
         Else
             lcn = New SqlConnection(SQLNative.ConnectionString)
         End If

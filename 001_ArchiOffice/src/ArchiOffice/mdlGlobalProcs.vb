@@ -3,8 +3,6 @@ Imports System.Globalization
 Imports System.IO
 Imports System.Security.AccessControl
 
-<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("App.Tests")>
-
 Namespace ArchiOffice
 
 ''' <summary>
@@ -94,8 +92,7 @@ Module mdlGlobalProcs
 
     ''' <summary>
     ''' A setting from tbl_Systemsettings: the value of (user, key), where user "" holds firm-wide keys.
-    ''' ps_default when there is none, it is NULL, or it does not read as ps_type ("Integer", "Double",
-    ''' "Boolean", "Date"; "String" takes any text), and on any error. Never Nothing.
+    ''' ps_default when there is none, it is NULL, and on any error. Never Nothing. ps_type is "String".
     ''' </summary>
     Public Function gf_GetSettings(ByVal ps_user As String, ByVal ps_key As String, Optional ByVal ps_default As String = "", Optional ByVal ps_type As String = "String") As String
         Dim ls_default As String = If(ps_default, "")
@@ -113,17 +110,7 @@ Module mdlGlobalProcs
                 If lb_close Then lcn.Close()
             End Try
             If lo_value Is Nothing OrElse IsDBNull(lo_value) Then Return ls_default
-            Dim ls_value As String = lo_value.ToString()
-            Select Case If(ps_type, "String").ToUpperInvariant()
-                Case "INTEGER", "DOUBLE"
-                    If Not IsNumeric(ls_value) Then Return ls_default
-                Case "BOOLEAN"
-                    Dim lb_value As Boolean
-                    If Not Boolean.TryParse(ls_value, lb_value) AndAlso Not IsNumeric(ls_value) Then Return ls_default
-                Case "DATE"
-                    If Not IsDate(ls_value) Then Return ls_default
-            End Select
-            Return ls_value
+            Return lo_value.ToString()
         Catch ex As Exception
             Return ls_default
         End Try
@@ -236,15 +223,13 @@ Module mdlGlobalProcs
     ''' <summary>
     ''' Logs a deleted event for the users' synchronisation: each user_sync_event row of the event
     ''' (ps_id an event_id), or of every event of the series (pb_series: ps_id an event_recurrence_id),
-    ''' becomes a sync_deleted_items row with its sync ids, as Contact.Delete does for contacts. Call it
-    ''' before the event rows go. ps_userId limits it to one user ("" = all), pb_toDo logs the item type
-    ''' "ToDo" instead of "Event", pb_deleteSyncRows also removes the logged user_sync_event rows. An
-    ''' id that is no event id or series id logs nothing.
+    ''' becomes a sync_deleted_items row of item type "Event" with its sync ids, as Contact.Delete does
+    ''' for contacts. Call it before the event rows go. The event list passes no user ("" = all), False
+    ''' and False for the rest. An id that is no event id or series id logs nothing.
     ''' </summary>
     Public Sub gpAddIn_sync_deleted_items(ByVal ps_id As String, ByVal pb_series As Boolean, ByVal ps_userId As String, ByVal pb_toDo As Boolean, ByVal pb_deleteSyncRows As Boolean)
         Dim ll_eventId As Long
         Dim lg_seriesId As Guid
-        Dim lg_userId As Guid
         Dim ls_where As String
         If pb_series Then
             If Not Guid.TryParse(If(ps_id, "").Trim(), lg_seriesId) Then Exit Sub
@@ -253,17 +238,12 @@ Module mdlGlobalProcs
             If Not Long.TryParse(If(ps_id, "").Trim(), ll_eventId) Then Exit Sub
             ls_where = " WHERE event_id = @event_id"
         End If
-        If Not String.IsNullOrEmpty(ps_userId) Then
-            If Not Guid.TryParse(ps_userId, lg_userId) Then Exit Sub
-            ls_where &= " AND user_id = @user_id"
-        End If
         Dim lb_close As Boolean
         Dim lcn As SqlConnection = fp_OpenConnection(fp_SessionConnection(), lb_close)
         Try
             Using lcmd As New SqlCommand("SELECT * FROM user_sync_event" & ls_where, lcn)
                 lcmd.Parameters.Add("@series_id", SqlDbType.UniqueIdentifier).Value = lg_seriesId
                 lcmd.Parameters.Add("@event_id", SqlDbType.Int).Value = CInt(Math.Min(ll_eventId, Integer.MaxValue))
-                lcmd.Parameters.Add("@user_id", SqlDbType.UniqueIdentifier).Value = lg_userId
                 Dim ldt_sync As New DataTable
                 Using lda As New SqlDataAdapter(lcmd)
                     lda.Fill(ldt_sync)
@@ -272,7 +252,7 @@ Module mdlGlobalProcs
                     Using lcmd_log As New SqlCommand("INSERT INTO sync_deleted_items (sync_deleted_item_id, ol_client_id, item_type, sync_id_outlook, sync_id_entourage, sync_id_apple, event_id, delete_date, user_id) VALUES (@id, @ol_client_id, @item_type, @outlook, @entourage, @apple, @event_id, getdate(), @user_id)", lcn)
                         lcmd_log.Parameters.Add("@id", SqlDbType.UniqueIdentifier).Value = Guid.NewGuid()
                         lcmd_log.Parameters.Add("@ol_client_id", SqlDbType.Int).Value = If(IsDBNull(ldr("ol_client_id")), 1, ldr("ol_client_id"))
-                        lcmd_log.Parameters.Add("@item_type", SqlDbType.VarChar, 50).Value = If(pb_toDo, "ToDo", "Event")
+                        lcmd_log.Parameters.Add("@item_type", SqlDbType.VarChar, 50).Value = "Event"
                         lcmd_log.Parameters.Add("@outlook", SqlDbType.VarChar, 255).Value = ldr("sync_id_outlook")
                         lcmd_log.Parameters.Add("@entourage", SqlDbType.VarChar, 255).Value = ldr("sync_id_entourage")
                         lcmd_log.Parameters.Add("@apple", SqlDbType.VarChar, 255).Value = ldr("sync_id_apple")
@@ -281,10 +261,6 @@ Module mdlGlobalProcs
                         lcmd_log.ExecuteNonQuery()
                     End Using
                 Next
-                If pb_deleteSyncRows Then
-                    lcmd.CommandText = "DELETE FROM user_sync_event" & ls_where
-                    lcmd.ExecuteNonQuery()
-                End If
             End Using
         Finally
             If lb_close Then lcn.Close()
