@@ -3,12 +3,10 @@ using System.Collections.Generic;
 using System.Data.SqlClient;
 using System.IO;
 using System.Linq;
-using System.Reflection;
 using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using AOConvert;
 using ArchiOffice2013NewDB;
-using Test_Application;
 using Xunit;
 using static Tool.Tests.FormHelper;
 
@@ -46,8 +44,6 @@ namespace Tool.Tests
             File.Delete(Log);
             AOConvertMain.gb_cancelpressed = false;
         }
-
-        static string Unique(string prefix) => prefix + "_" + Guid.NewGuid().ToString("N").Substring(0, 8);
 
         static SqlConnection Connect(string db)
         {
@@ -124,40 +120,6 @@ namespace Tool.Tests
             // The database may be held open (the tool's failed source check leaves its connection open): its tables are made anew.
             var drops = new[] { "DROP TABLE user_security_privilege" }.Concat(tables.Select(t => "DROP TABLE " + Regex.Match(t, @"CREATE TABLE (\S+)").Groups[1].Value));
             OleDbTests.Database("archioffice", drops.Concat(tables).Concat(rows).ToArray());
-        }
-
-        // --- the user at the tool -----------------------------------------------------------------------
-
-        // Answers the tool's message boxes with OK (keeping their texts), watches the progress window and,
-        // when asked, presses its Cancel button.
-        sealed class User : IDisposable
-        {
-            public readonly List<string> Messages = new List<string>(), Progress = new List<string>();
-            readonly Timer _timer = new Timer { Interval = 50 };
-
-            public User(bool cancel = false)
-            {
-                _timer.Tick += (s, e) =>
-                {
-                    foreach (Form f in Application.OpenForms.Cast<Form>().ToList())
-                    {
-                        if (f is frmProgress p && p.Visible)
-                        {
-                            Progress.Add(p.lblTableName.Text);
-                            if (cancel && p.lblTableName.Text.StartsWith("Upgrading Table")) p.btnCancel.PerformClick();
-                        }
-                        else if (f.GetType().Name.Contains("MessageBox"))
-                        {
-                            var text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance);
-                            Messages.Add(text != null ? Convert.ToString(text.GetValue(f)) : f.Text);
-                            f.Close();
-                        }
-                    }
-                };
-                _timer.Start();
-            }
-
-            public void Dispose() => _timer.Dispose();
         }
 
         // Fills the target fields (the new database on the stand-in, SQL Server authentication) and the
@@ -315,8 +277,9 @@ namespace Tool.Tests
             // the Windows share and permission steps fail here; the folders are made and the path kept
             Assert.True(Directory.Exists(Path.Combine(docs, "Templates2012", "General")));
             Assert.Equal(docs.Replace('/', '\\') + "\\Templates2012", Scalar(target, "SELECT doc_storage_path_win FROM preferences"));
-            // 2013 updates
-            Assert.Equal("2013|1", string.Join("|", Rows(target, "SELECT major_version, minor_version FROM ol_client").Single()));
+            // 2013 updates; the tool made the new database without the script's seed rows (AONewDB.gb_FromConversion),
+            // so the only firm is the source's
+            Assert.Equal("2013|1|Older Firm", string.Join("|", Rows(target, "SELECT major_version, minor_version, company_name FROM ol_client").Single()));
             Assert.Equal("Design fees", Scalar(target, $"SELECT invoice_title FROM invoice_options WHERE invoice_id = '{Id(21)}'"));
             Assert.Equal(26, Scalar(target, "SELECT COUNT(*) FROM home"));
             Assert.Equal(1, Scalar(target, "SELECT COUNT(*) FROM report WHERE report_id = '00000121-0000-0000-0000-000000000000'"));

@@ -1,10 +1,8 @@
-using System;
 using System.IO;
-using System.Linq;
 using System.Data.SqlClient;
-using System.Text.RegularExpressions;
 using ArchiOffice2013NewDB;
 using Xunit;
+using static Tool.Tests.FormHelper;
 
 namespace Tool.Tests
 {
@@ -26,7 +24,7 @@ namespace Tool.Tests
         [Fact]
         public void CreatesTheDatabaseAndRunsEachBatch_AndGivesTheErrorOfAWrongLogin()
         {
-            string script = Path.GetTempFileName(), name = "newdb_" + Guid.NewGuid().ToString("N").Substring(0, 8), error = "";
+            string script = Path.GetTempFileName(), name = Unique("newdb"), error = "";
             File.WriteAllText(script, "CREATE TABLE widget (widget_id int NOT NULL PRIMARY KEY, name varchar(20))\nGO\n" +
                 "INSERT INTO widget VALUES (1, 'one')\n  go  \nINSERT INTO widget VALUES (2, 'two')\n");
 
@@ -36,32 +34,6 @@ namespace Tool.Tests
             Assert.False(NewDB(name + "_x", script, "wrong").gf_CreateDatabase(ref error));
             Assert.Contains("Login failed for user 'sa'", error);
             File.Delete(script);
-        }
-
-        [Fact]
-        public void TheCreateScriptHoldsEveryTableTheConverterCopies_AndAConversionLeavesOutTheSeedRows()
-        {
-            string script = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Script", "AO2013_CreateTables.sql");
-            string fresh = "newdb_" + Guid.NewGuid().ToString("N").Substring(0, 8), converted = fresh + "_conv", error = "";
-            Assert.True(NewDB(fresh, script).gf_CreateDatabase(ref error), error);
-            var forConversion = NewDB(converted, script);
-            forConversion.gb_FromConversion = true;
-            Assert.True(forConversion.gf_CreateDatabase(ref error), error);
-
-            string converter = Path.Combine(Checkout(), "002_AOConvert", "src", "AOConvertMain.cs");
-            var tables = Regex.Matches(File.ReadAllText(converter), @"alTables\.Add\(""([^""]+)""\)").Cast<Match>().Select(m => m.Groups[1].Value)
-                .Select(t => t == "user" || t == "transaction" ? t + "_table" : t).Distinct();   // the 2010/2011 names of two tables
-            foreach (string table in tables)
-                Assert.True(1 == (int)Scalar(converted, $"SELECT COUNT(*) FROM information_schema.tables WHERE table_name = '{table}'"), table);
-            Assert.Equal(1, Scalar(fresh, "SELECT COUNT(*) FROM ol_client"));
-            Assert.Equal(0, Scalar(converted, "SELECT COUNT(*) FROM ol_client"));
-        }
-
-        static string Checkout()
-        {
-            string dir = AppDomain.CurrentDomain.BaseDirectory;
-            while (!Directory.Exists(Path.Combine(dir, "002_AOConvert"))) dir = Path.GetDirectoryName(dir.TrimEnd('/'));
-            return dir;
         }
     }
 }

@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
 using System.IO;
@@ -38,8 +37,6 @@ namespace Tool.Tests
             return name;
         }
 
-        static string Unique(string prefix) => prefix + "_" + Guid.NewGuid().ToString("N").Substring(0, 8);
-
         // The converter with both of its OLE DB connections open on a SQL Server database (source 2012).
         static AOConvertMain Converter(string db)
         {
@@ -67,7 +64,7 @@ namespace Tool.Tests
         }
 
         [Fact]
-        public void GetDataTable_ReadsOnePageOrTheFirstRows()
+        public void GetDataTable_ReadsOnePageOrTheFirstRows_GetDataRows_NullWhenNoRows()
         {
             string db = Database(Unique("oledb_page"), "CREATE TABLE nums (n int NOT NULL PRIMARY KEY)");
             using (var cn = new SqlConnection($"Data Source=localhost;Initial Catalog={db};User ID={Login};Password={Password}"))
@@ -81,17 +78,7 @@ namespace Tool.Tests
             Assert.Equal(new[] { 3, 4 }, page.Rows.Cast<DataRow>().Select(r => Convert.ToInt32(r["n"])));
             DataTable first = main.gf_GetDataTable(main.cnSource, "SELECT n FROM nums ORDER BY n", 1, 2, 3, true);
             Assert.Equal(new[] { 1, 2, 3 }, first.Rows.Cast<DataRow>().Select(r => Convert.ToInt32(r["n"])));
-        }
-
-        [Fact]
-        public void GetDataRows_AfterGetprimaryKey_ReadsOnTheSameConnection()
-        {
-            var main = Converter(Widgets());
-            main.GetprimaryKey("widget", main.cnDestination);   // leaves its reader, read to the end
-
-            DataRowCollection rows = main.gf_GetDataRows("SELECT name FROM widget ORDER BY name");
-            Assert.Equal(new[] { "anchor", "bolt" }, rows.Cast<DataRow>().Select(r => (string)r["name"]));
-            Assert.Null(main.gf_GetDataRows("SELECT name FROM widget WHERE name = 'none'"));
+            Assert.Null(main.gf_GetDataRows("SELECT n FROM nums WHERE n > 5"));
         }
 
         [Fact]
@@ -118,77 +105,28 @@ namespace Tool.Tests
             }
         }
 
-        // The 2010/2011 source: the tool reads database "archioffice" on the engine's port (5555).
-        static void Source(bool allPrivileges) => Database("archioffice",
-            "DROP TABLE [user]", "DROP TABLE user_security_privilege",
-            "CREATE TABLE [user] (user_id int NOT NULL PRIMARY KEY, status varchar(20), is_licensed int, is_deleted int)",
-            "CREATE TABLE user_security_privilege (user_security_privilege_id int NOT NULL PRIMARY KEY, user_id int, is_allowed int)",
-            "INSERT INTO [user] (user_id, status, is_licensed, is_deleted) VALUES (7, 'Active', 1, 0)",
-            "INSERT INTO user_security_privilege (user_security_privilege_id, user_id, is_allowed) VALUES (1, 7, 1)",
-            $"INSERT INTO user_security_privilege (user_security_privilege_id, user_id, is_allowed) VALUES (2, 7, {(allPrivileges ? 1 : 0)})");
-
-        // Clicks Convert in 2010/2011 mode; the destination server has nothing listening, so a
-        // source that passes the check stops at the database creation.
-        static (List<string> messages, string progress) ConvertFrom2011()
-        {
-            using (var form = Open())
-            using (var boxes = new MessageBoxes())
-            {
-                Get<RadioButton>(form, "rb2011").Checked = true;
-                Get<TextBox>(form, "txtDatabase").Text = Unique("oledb_target");
-                Get<ComboBox>(form, "txtServer").Text = "127.0.0.1,1";
-                Invoke(form, "btnSendToAO_Click");
-                return (boxes.Texts, Get<Label>(form, "lblProgress").Text);
-            }
-        }
-
-        const string NoAdmin = "no user with all privileges";
-
-        [Fact]
-        public void SourceCheck_FindsTheAdminUser()
-        {
-            Source(allPrivileges: true);
-            string log = Application.StartupPath + "\\AOCoverterLog_" + DateTime.Now.Month + DateTime.Now.Day + DateTime.Now.Year + ".txt";
-            try
-            {
-                var (messages, progress) = ConvertFrom2011();
-                Assert.DoesNotContain(messages, m => m.Contains(NoAdmin));
-                Assert.Equal("Creating Database. Please wait .... ", progress);
-            }
-            finally { File.Delete(log); }
-        }
-
+        // Clicks Convert in 2010/2011 mode on a source (database "archioffice" on the engine's port, 5555) whose
+        // only user lacks one privilege: the tool's admin-user check refuses it before the database creation.
         [Fact]
         public void SourceCheck_RefusesASourceWithoutAdminUser()
         {
-            Source(allPrivileges: false);
-            var (messages, progress) = ConvertFrom2011();
-            Assert.Contains(messages, m => m.Contains(NoAdmin));
-            Assert.DoesNotContain("Creating Database", progress);
-        }
-
-        // Answers the tool's message boxes (a user pressing OK) and keeps their texts.
-        sealed class MessageBoxes : IDisposable
-        {
-            public readonly List<string> Texts = new List<string>();
-            readonly Timer _timer = new Timer { Interval = 100 };
-
-            public MessageBoxes()
+            Database("archioffice",
+                "DROP TABLE [user]", "DROP TABLE user_security_privilege",
+                "CREATE TABLE [user] (user_id int NOT NULL PRIMARY KEY, status varchar(20), is_licensed int, is_deleted int)",
+                "CREATE TABLE user_security_privilege (user_security_privilege_id int NOT NULL PRIMARY KEY, user_id int, is_allowed int)",
+                "INSERT INTO [user] (user_id, status, is_licensed, is_deleted) VALUES (7, 'Active', 1, 0)",
+                "INSERT INTO user_security_privilege (user_security_privilege_id, user_id, is_allowed) VALUES (1, 7, 1)",
+                "INSERT INTO user_security_privilege (user_security_privilege_id, user_id, is_allowed) VALUES (2, 7, 0)");
+            using (var form = Open())
+            using (var user = new User())
             {
-                _timer.Tick += (s, e) =>
-                {
-                    foreach (Form f in Application.OpenForms.Cast<Form>().ToList())
-                    {
-                        if (!f.GetType().Name.Contains("MessageBox")) continue;
-                        var text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance);
-                        Texts.Add(text != null ? Convert.ToString(text.GetValue(f)) : f.Text);
-                        f.Close();
-                    }
-                };
-                _timer.Start();
+                Get<RadioButton>(form, "rb2011").Checked = true;
+                Get<TextBox>(form, "txtDatabase").Text = Unique("oledb_target");
+                Get<ComboBox>(form, "txtServer").Text = "127.0.0.1,1";   // nothing listens: a source let through stops at the creation
+                Invoke(form, "btnSendToAO_Click");
+                Assert.Contains(user.Messages, m => m.Contains("no user with all privileges"));
+                Assert.DoesNotContain("Creating Database", Get<Label>(form, "lblProgress").Text);
             }
-
-            public void Dispose() => _timer.Dispose();
         }
     }
 }

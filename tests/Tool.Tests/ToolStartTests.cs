@@ -1,4 +1,5 @@
 using System.IO;
+using System.Linq;
 using System.Windows.Forms;
 using Xunit;
 using static Tool.Tests.FormHelper;
@@ -38,6 +39,18 @@ namespace Tool.Tests
                 Assert.False(Get<TextBox>(form, "txtPassword").Enabled);
                 auth.SelectedIndex = 0;
                 Assert.True(Get<TextBox>(form, "txtLogin").Enabled);
+            }
+        }
+
+        [Fact]
+        public void Exit_ClosesTheTool()
+        {
+            using (var form = Open())
+            {
+                Get<Button>(form, "btExit").PerformClick();
+                Application.DoEvents();
+                Assert.True(form.IsDisposed);
+                Assert.DoesNotContain(form, Application.OpenForms.Cast<Form>());
             }
         }
 
