@@ -1,5 +1,5 @@
 // Stand-in for Microsoft SQL Server (not the real product): one client connection speaking TDS 7.4
-// (PRELOGIN without encryption, LOGIN7, SQL batch, RPC, transaction manager requests, attention).
+// (PRELOGIN without encryption, LOGIN7, SQL batch, RPC, attention).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -33,9 +33,7 @@ namespace SqlServerStandIn
         int packetSize = 4096;
         byte packetId;
         string loginDatabase, currentDatabase;
-        bool browse, fmtOnly, inTransaction;
-        long transactionId;
-        string transactionName = "";
+        bool browse, fmtOnly;
 
         public TdsConnection(TcpClient client, IEngine engine)
         {
@@ -122,12 +120,11 @@ namespace SqlServerStandIn
             if (type == 0x12) { PreLogin(); return true; }
             if (type == 0x10) return Login(msg);
             if (session == null) return false;
-            if ((status & 0x18) != 0) ResetConnection((status & 0x10) != 0);
+            if ((status & 0x18) != 0) ResetConnection();
             switch (type)
             {
                 case 0x01: Batch(msg); break;
                 case 0x03: Rpc(msg); break;
-                case 0x0E: TransactionRequest(msg); break;
                 case 0x06: WriteDone(w, Done, DoneAttn, 0, 0); break; // attention: the request already ran to its end
                 default: return false;
             }
@@ -202,16 +199,10 @@ namespace SqlServerStandIn
             r.Pos += total >= 4 && total - 4 <= r.Remaining ? total - 4 : -4;
         }
 
-        /// <summary>A pooled connection is reused: like sp_reset_connection, end an open transaction and go back to the
-        /// login database.</summary>
-        void ResetConnection(bool keepTransaction)
+        /// <summary>A pooled connection is reused: like sp_reset_connection, go back to the login database.</summary>
+        void ResetConnection()
         {
             browse = fmtOnly = false;
-            if (!keepTransaction)
-            {
-                Execute(() => session.ExecuteBatch(inTransaction ? "ROLLBACK TRANSACTION" : "IF @@TRANCOUNT > 0 ROLLBACK TRANSACTION"));
-                inTransaction = false;
-            }
             if (!string.Equals(session.Database, loginDatabase, StringComparison.OrdinalIgnoreCase))
                 try { session.UseDatabase(loginDatabase); } catch (Exception) { }
         }
@@ -349,46 +340,6 @@ namespace SqlServerStandIn
             WriteEnvString(w, 1, db, currentDatabase);
             WriteMessage(w, false, 5701, 2, 0, $"Changed database context to '{db}'.");
             currentDatabase = db;
-        }
-
-        /// <summary>Transaction manager request (MS-TDS 2.2.6.9): begin/commit/rollback/save, answered with ENVCHANGE.</summary>
-        void TransactionRequest(byte[] msg)
-        {
-            var r = new TdsReader(msg);
-            SkipAllHeaders(r);
-            int request = r.UShort();
-            if (request == 5) r.Byte(); // isolation level
-            string name = r.Remaining > 0 ? r.Unicode(r.Byte()) : ""; // SqlClient sends the name's length in bytes
-            bool savepoint = request == 9 || (request == 8 && name.Length > 0 && !name.Equals(transactionName, StringComparison.OrdinalIgnoreCase));
-            string quoted = savepoint ? " [" + name.Replace("]", "]]") + "]" : "";
-            var descriptor = BitConverter.GetBytes(transactionId);
-            string sql = request switch
-            {
-                5 => "BEGIN TRANSACTION", 7 => "COMMIT TRANSACTION",
-                8 => "ROLLBACK TRANSACTION" + quoted, 9 => "SAVE TRANSACTION" + quoted, _ => null,
-            };
-            var items = sql == null
-                ? new[] { new BatchItem { ErrorNumber = 8501, ErrorMessage = "Distributed transactions are not supported." } }
-                : Execute(() => session.ExecuteBatch(sql));
-            var error = items.FirstOrDefault(IsError);
-            if (error != null)
-            {
-                WriteMessage(w, true, error.ErrorNumber == 0 ? 50000 : error.ErrorNumber, 1, 16, error.ErrorMessage ?? "");
-                WriteDone(w, Done, DoneError, 0, 0);
-                return;
-            }
-            if (request == 5)
-            {
-                inTransaction = true;
-                transactionName = name;
-                WriteEnvBytes(w, 8, BitConverter.GetBytes(++transactionId), new byte[0]);
-            }
-            else if (request == 7 || (request == 8 && !savepoint))
-            {
-                inTransaction = false;
-                WriteEnvBytes(w, (byte)(request == 7 ? 9 : 10), new byte[0], descriptor);
-            }
-            WriteDone(w, Done, DoneFinal, 0, 0);
         }
     }
 }

@@ -52,7 +52,7 @@ namespace Tool.Tests
             var tables = Regex.Matches(File.ReadAllText(converter), @"alTables\.Add\(""([^""]+)""\)").Cast<Match>().Select(m => m.Groups[1].Value)
                 .Select(t => t == "user" || t == "transaction" ? t + "_table" : t).Distinct();   // the 2010/2011 names of two tables
             foreach (string table in tables)
-                Assert.True(1 == (int)Scalar(converted, $"SELECT COUNT(*) FROM information_schema.tables WHERE table_name = '{table}'"), table);
+                Assert.True(1 == (int)Scalar(converted, $"SELECT COUNT(DISTINCT table_name) FROM information_schema.columns WHERE table_name = '{table}'"), table);
             Assert.Equal(1, Scalar(fresh, "SELECT COUNT(*) FROM ol_client"));
             Assert.Equal(0, Scalar(converted, "SELECT COUNT(*) FROM ol_client"));
         }

@@ -111,7 +111,6 @@ namespace SqlServerStandIn.Engine
         public TableInfo Table(string name) { lock (Sync) return tables.TryGetValue(name, out var t) ? t : null; }
         public List<TableInfo> AllTables() { lock (Sync) return tables.Values.ToList(); }
         public string Proc(string name) { lock (Sync) return procs.TryGetValue(name, out var p) ? p.text : null; }
-        public long? ProcId(string name) { lock (Sync) return procs.TryGetValue(name, out var p) ? p.id : (long?)null; }
         public bool ObjectExists(string name) { lock (Sync) return tables.ContainsKey(name) || procs.ContainsKey(name); }
 
         static void Exec(SqliteConnection c, string sql, params (string, object)[] ps)

@@ -138,22 +138,6 @@ namespace SqlServerStandIn.Engine
             return trunc != 0 ? Math.Truncate(d / q) * q : Math.Round(d / q, MidpointRounding.AwayFromZero) * q;
         }
 
-        static long CharIndex(string find, string s, long start)
-        {
-            if (find == null || s == null) return 0;
-            int st = (int)Math.Max(1, start) - 1;
-            if (st > s.Length) return 0;
-            return s.IndexOf(find, st, StringComparison.OrdinalIgnoreCase) + 1;
-        }
-
-        static long PatIndex(string pat, string s)
-        {
-            if (pat == null || s == null) return 0;
-            var rx = "^" + LikeToRegex(pat).TrimStart('^');
-            var m = Regex.Match(s, rx.EndsWith("$") ? rx.Substring(1, rx.Length - 2) : rx.Substring(1), RegexOptions.IgnoreCase | RegexOptions.Singleline);
-            return m.Success ? m.Index + 1 : 0;
-        }
-
         public static string LikeToRegex(string pat)
         {
             var sb = new System.Text.StringBuilder("^");
@@ -175,15 +159,6 @@ namespace SqlServerStandIn.Engine
             return sb.Append('$').ToString();
         }
 
-        static object IsNumeric(object v)
-        {
-            v = N(v);
-            if (v == null) return 0L;
-            if (v is long || v is double) return 1L;
-            var s = v.ToString().Trim();
-            return s.Length > 0 && double.TryParse(s.TrimStart('$'), NumberStyles.Float | NumberStyles.AllowThousands, Inv, out _) ? 1L : 0L;
-        }
-
         public static void Register(SqliteConnection c, Session session)
         {
             // Errors raised inside a function reach the caller as a SqliteException; the session keeps the SqlError.
@@ -194,59 +169,21 @@ namespace SqlServerStandIn.Engine
                 catch (InvalidOperationException) { if (session != null) session.PendingError = Values.DateError(); throw; }
             };
             c.CreateFunction("t_getdate", () => Values.Iso(DateTime.Now), false);
-            c.CreateFunction("t_getutcdate", () => Values.Iso(DateTime.UtcNow), false);
             c.CreateFunction("t_newid", () => Guid.NewGuid().ToString("D").ToUpperInvariant(), false);
             c.CreateFunction<string, object, object, object>("t_dateadd", (p, n, d) => guard(() => N(n) == null || N(d) == null ? null : Values.Iso(DateAdd(p, L(n), Dt(d)))), true);
             c.CreateFunction<string, object, object, object>("t_datediff", (p, a, b) => guard(() => N(a) == null || N(b) == null ? null : (object)DateDiff(p, Dt(a), Dt(b))), true);
             c.CreateFunction<string, object, object>("t_datepart", (p, d) => guard(() => N(d) == null ? null : (object)DatePart(p, Dt(d))), true);
-            c.CreateFunction<string, object, object>("t_datename", (p, d) => guard(() =>
-            {
-                if (N(d) == null) return null;
-                var dt = Dt(d);
-                return p == "month" ? dt.ToString("MMMM", Inv) : p == "weekday" ? dt.ToString("dddd", Inv) : (object)DatePart(p, dt).ToString(Inv);
-            }), true);
-            c.CreateFunction<object, object>("t_eomonth", d => guard(() => { if (N(d) == null) return null; var x = Dt(d); return Values.Iso(new DateTime(x.Year, x.Month, DateTime.DaysInMonth(x.Year, x.Month))); }), true);
             c.CreateFunction<object, object>("t_todate", v => guard(() => N(v) is string s ? Values.ToStorage(s, TType.DateTime) : Values.ToStorage(N(v), TType.DateTime)), true);
             c.CreateFunction<object, object>("t_toguid", v => N(v) is string s ? (Values.NormGuid(s) ?? s) : N(v), true);
             c.CreateFunction<object, string, long, long, long, object>("t_conv", (v, name, len, prec, scale) => guard(() => Values.ToStorage(N(v), new TType(name, (int)len, (int)prec, (int)scale))), true);
             c.CreateFunction<object, string, long, long, long, object>("t_tostr", (v, src, scale, style, len) => guard(() => ToStr(v, src, scale, style, len)), true);
             c.CreateFunction<object, object>("t_len", v => N(v) == null ? null : (object)(long)S(v).TrimEnd(' ').Length, true);
-            c.CreateFunction<object, object>("t_datalength", v => N(v) switch { null => null, byte[] b => (long)b.Length, object o => (object)(long)S(o).Length }, true);
             c.CreateFunction<object, object, object>("t_left", (v, n) => N(v) == null || N(n) == null ? null : (object)Left(S(v), L(n)), true);
             c.CreateFunction<object, object, object>("t_right", (v, n) => N(v) == null || N(n) == null ? null : (object)Right(S(v), L(n)), true);
             c.CreateFunction<object, object, object, object>("t_substring", (v, st, n) => guard(() => N(v) == null || N(st) == null || N(n) == null ? null : (object)Substring(S(v), L(st), L(n))), true);
             c.CreateFunction<object, object, object, object>("t_replace", (s, a, b) => Replace(S(s), S(a), S(b)), true);
-            c.CreateFunction<object, object, object, object>("t_charindex", (f, s, st) => N(f) == null || N(s) == null ? null : (object)CharIndex(S(f), S(s), N(st) == null ? 1 : L(st)), true);
-            c.CreateFunction<object, object, object>("t_patindex", (p, s) => N(p) == null || N(s) == null ? null : (object)PatIndex(S(p), S(s)), true);
             c.CreateFunction<object, object, object, object>("t_round", (v, n, f) => guard(() => Round(v, L(n), N(f) == null ? 0 : L(f))), true);
-            c.CreateFunction<object, object>("t_floor", v => N(v) switch { null => null, long l => l, object o => (object)Math.Floor(D(o)) }, true);
-            c.CreateFunction<object, object>("t_ceiling", v => N(v) switch { null => null, long l => l, object o => (object)Math.Ceiling(D(o)) }, true);
-            c.CreateFunction<object, object, object>("t_power", (a, b) => N(a) == null || N(b) == null ? null : N(a) is long && N(b) is long ? (object)(long)Math.Pow(D(a), D(b)) : Math.Pow(D(a), D(b)), true);
-            c.CreateFunction<object, object>("t_sqrt", v => N(v) == null ? null : (object)Math.Sqrt(D(v)), true);
-            c.CreateFunction<object, object>("t_sign", v => N(v) switch { null => null, long l => (long)Math.Sign(l), object o => (object)(double)Math.Sign(D(o)) }, true);
-            c.CreateFunction<object, object>("t_space", n => N(n) == null ? null : new string(' ', (int)Math.Max(0, L(n))), true);
-            c.CreateFunction<object, object, object>("t_replicate", (s, n) => N(s) == null || N(n) == null ? null : (object)string.Concat(System.Linq.Enumerable.Repeat(S(s), (int)Math.Max(0, L(n)))), true);
-            c.CreateFunction<object, object>("t_reverse", s => N(s) == null ? null : new string(System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Reverse(S(s)))), true);
-            c.CreateFunction<object, object, object, object, object>("t_stuff", (s, st, n, r) =>
-            {
-                if (N(s) == null || N(st) == null || N(n) == null) return null;
-                var x = S(s); int a = (int)L(st) - 1, b = (int)L(n);
-                if (a < 0 || a > x.Length || b < 0) return null;
-                return x.Substring(0, a) + (S(r) ?? "") + x.Substring(Math.Min(x.Length, a + b));
-            }, true);
-            c.CreateFunction<object[], object>("t_concat", a => string.Concat(System.Linq.Enumerable.Select(a, x => S(x) ?? "")), true);
-            c.CreateFunction<object, object, object, object>("t_str", (v, len, dec) =>
-            {
-                if (N(v) == null) return null;
-                int l = N(len) == null ? 10 : (int)L(len), dp = N(dec) == null ? 0 : (int)L(dec);
-                var r = Math.Round(D(v), dp, MidpointRounding.AwayFromZero).ToString("F" + dp, Inv);
-                return r.Length > l ? new string('*', l) : r.PadLeft(l);
-            }, true);
-            c.CreateFunction<object, object>("t_isnumeric", IsNumeric, true);
-            c.CreateFunction<object, object>("t_isdate", v => N(v) == null ? 0L : (N(v) is string s ? (Values.ParseDate(s) != null && s.Trim().Length > 0 ? 1L : 0L) : 0L), true);
             c.CreateFunction<object, object, object>("t_like", (v, p) => N(v) == null || N(p) == null ? null : (object)(Regex.IsMatch(S(v), LikeToRegex(S(p)), RegexOptions.IgnoreCase | RegexOptions.Singleline) ? 1L : 0L), true);
-            c.CreateFunction<object, object, object>("t_objectid", (n, t) => session?.ObjectId(S(n), S(t)), false);
-            c.CreateFunction<object, object>("t_identcurrent", n => session?.IdentCurrent(S(n)), false);
         }
 
         static string Left(string s, long n) { if (n < 0) throw new SqlError(536, "Invalid length parameter passed to the left function."); return n >= s.Length ? s : s.Substring(0, (int)n); }

@@ -1,5 +1,5 @@
 // Part of a stand-in for Microsoft SQL Server (not the real product): one client session. It runs
-// T-SQL batches and RPC calls: procedural statements (DECLARE, SET, IF, WHILE, EXEC, cursors) are
+// T-SQL batches and RPC calls: procedural statements (DECLARE, SET, IF, WHILE, EXEC) are
 // interpreted here; queries and DML are translated to SQLite by Translator and run on the session's
 // SQLite connection; DDL changes both the SQLite file and its catalog.
 using System;
@@ -20,31 +20,26 @@ namespace SqlServerStandIn.Engine
     public sealed partial class Session : IEngineSession
     {
         public readonly SqliteEngine Engine;
-        public readonly string UserName;
         DbCatalog cat;
         SqliteConnection conn;
         public string Database => cat.Name;
 
-        public long? LastIdentity, ScopeIdentity;
-        public long RowCount;
-        public int LastErrorNumber, FetchStatus = -1;
-        public SqlError PendingError, CaughtError;
-        bool noCount, fmtOnly, userTx, inWrite;
+        public long? ScopeIdentity;
+        public SqlError PendingError;
+        bool noCount, fmtOnly, inWrite;
         readonly HashSet<string> identityInsert = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<string, TableInfo> temps = new Dictionary<string, TableInfo>(StringComparer.OrdinalIgnoreCase);
-        readonly Dictionary<string, Cursor> cursors = new Dictionary<string, Cursor>(StringComparer.OrdinalIgnoreCase);
         Dictionary<string, Variable> vars = new Dictionary<string, Variable>(StringComparer.OrdinalIgnoreCase);
         List<BatchItem> output = new List<BatchItem>();
         int depth;
 
-        sealed class Cursor { public List<object[]> Rows; public int Pos; }
         sealed class BreakSignal : Exception { }
         sealed class ContinueSignal : Exception { }
         sealed class ReturnSignal : Exception { public int Status; }
 
-        internal Session(SqliteEngine engine, string user, string database)
+        internal Session(SqliteEngine engine, string database)
         {
-            Engine = engine; UserName = user ?? "dbo";
+            Engine = engine;
             Open(database);
         }
 
@@ -66,10 +61,6 @@ namespace SqlServerStandIn.Engine
             if (conn != null) { Engine.Release(cat); conn.Dispose(); conn = null; }
         }
 
-        /// <summary>SQLSTANDIN_TRACE=1 writes each batch, RPC, generated SQLite statement and error to stderr.</summary>
-        static readonly bool Trace = Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE") == "1";
-        static void Log(string what, string text) { if (Trace) Console.Error.WriteLine($"[engine] {what}: {text}"); }
-
         public static string ParamName(string var)
         {
             var sb = new System.Text.StringBuilder("@v_");
@@ -85,30 +76,10 @@ namespace SqlServerStandIn.Engine
             return cat.Table(name);
         }
 
-        public object ObjectId(string name, string type)
-        {
-            if (name == null) return null;
-            var n = name.Split('.').Last().Trim('[', ']');
-            if (n.StartsWith("#")) return temps.ContainsKey(n) ? (object)(long)(Math.Abs(n.GetHashCode()) | 0x40000000) : null;
-            var t = cat.Table(n);
-            if (t != null && (type == null || type.Trim().Equals("U", StringComparison.OrdinalIgnoreCase))) return t.ObjectId;
-            var p = cat.ProcId(n);
-            if (p != null && (type == null || type.Trim().Equals("P", StringComparison.OrdinalIgnoreCase))) return p.Value;
-            return null;
-        }
-
-        public object IdentCurrent(string name)
-        {
-            var t = name == null ? null : FindTable(name.Split('.').Last().Trim('[', ']'));
-            if (t?.IdentityColumn == null) return null;
-            return t.IdentCurrent ?? t.IdentityColumn.Seed;
-        }
-
         // ================================================================ entry points
 
         public IList<BatchItem> ExecuteBatch(string sql)
         {
-            Log("batch", sql);
             output = new List<BatchItem>();
             foreach (var text in SplitGo(sql ?? ""))
             {
@@ -121,7 +92,6 @@ namespace SqlServerStandIn.Engine
 
         public IList<BatchItem> ExecuteRpc(string procName, IList<SqlParam> parameters)
         {
-            Log("rpc " + procName, string.Join(", ", (parameters ?? new List<SqlParam>()).Select(p => p.Name + "=" + Values.AsString(p.Value is DBNull ? null : p.Value))));
             output = new List<BatchItem>();
             vars = new Dictionary<string, Variable>(StringComparer.OrdinalIgnoreCase);
             try
@@ -179,10 +149,7 @@ namespace SqlServerStandIn.Engine
 
         void AddError(SqlError e)
         {
-            Log("error " + e.Number, e.Message);
-            LastErrorNumber = e.Number;
             output.Add(new BatchItem { ErrorNumber = e.Number, ErrorMessage = e.Message });
-            if (userTx && !inWrite) { /* the transaction stays open, as in SQL Server */ }
         }
 
         void RunList(IEnumerable<TSqlStatement> list)
@@ -192,7 +159,6 @@ namespace SqlServerStandIn.Engine
 
         void Count(long n)
         {
-            RowCount = n;
             if (!noCount) output.Add(new BatchItem { RowsAffected = (int)n });
         }
 
@@ -200,7 +166,6 @@ namespace SqlServerStandIn.Engine
 
         void Exec(TSqlStatement st)
         {
-            LastErrorNumber = 0;
             switch (st)
             {
                 case SelectStatement s: ExecSelect(s); break;
@@ -240,21 +205,6 @@ namespace SqlServerStandIn.Engine
                 case ReturnStatement r:
                     throw new ReturnSignal { Status = r.Expression == null ? 0 : Convert.ToInt32(Values.ToStorage(Eval(r.Expression).value, TType.Int) ?? 0L) };
                 case PrintStatement _: break;
-                case TryCatchStatement tc:
-                    try { RunList(tc.TryStatements.Statements); }
-                    catch (SqlError e) { CaughtError = e; RunList(tc.CatchStatements.Statements); }
-                    break;
-                case RaiseErrorStatement re:
-                    {
-                        var msg = Values.AsString(Eval(re.FirstParameter).value) ?? "";
-                        int sev = Convert.ToInt32(Values.ToStorage(Eval(re.SecondParameter).value, TType.Int) ?? 0L);
-                        if (re.OptionalParameters != null) msg = FormatRaise(msg, re.OptionalParameters.Select(p => Eval(p).value).ToList());
-                        if (sev > 10) throw new SqlError(50000, msg);
-                        break;
-                    }
-                case ThrowStatement th:
-                    if (th.ErrorNumber == null) throw CaughtError ?? new SqlError(50000, "THROW");
-                    throw new SqlError(Convert.ToInt32(Values.ToStorage(Eval(th.ErrorNumber).value, TType.Int)), Values.AsString(Eval(th.Message).value));
                 case ExecuteStatement e: ExecExecute(e); break;
                 case PredicateSetStatement ps:
                     if ((ps.Options & SetOptions.NoCount) != 0) noCount = ps.IsOn;
@@ -271,53 +221,8 @@ namespace SqlServerStandIn.Engine
                 case SetRowCountStatement _: case SetStatisticsStatement _: case SetOffsetsStatement _: case SetErrorLevelStatement _:
                 case SetCommandStatement _:
                     break;
-                case BeginTransactionStatement _:
-                    if (fmtOnly) break;
-                    if (tranCount++ == 0) { Raw("BEGIN IMMEDIATE"); userTx = true; }
-                    break;
-                case CommitTransactionStatement _:
-                    if (tranCount == 0) throw new SqlError(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.");
-                    if (--tranCount == 0) { Raw("COMMIT"); userTx = false; }
-                    break;
-                case SaveTransactionStatement sv:
-                    if (!userTx) throw new SqlError(628, "Cannot issue SAVE TRANSACTION when there is no active transaction.");
-                    Raw("SAVEPOINT " + Translator.Q("sp_" + SaveName(sv.Name)));
-                    savepoints.Add(SaveName(sv.Name));
-                    break;
-                case RollbackTransactionStatement rb:
-                    {
-                        var n = rb.Name != null ? SaveName(rb.Name) : null;
-                        if (n != null && savepoints.Contains(n)) { Raw("ROLLBACK TO " + Translator.Q("sp_" + n)); Engine.Reload(cat, conn); break; }
-                        if (tranCount == 0) throw new SqlError(3903, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.");
-                        Raw("ROLLBACK"); userTx = false; tranCount = 0; savepoints.Clear(); Engine.Reload(cat, conn);
-                        break;
-                    }
                 case UseStatement u: Use(u.DatabaseName.Value); break;
                 case DeclareTableVariableStatement _: throw new SqlError(102, "Incorrect syntax: table variables are not supported by this SQL Server stand-in.");
-                case DeclareCursorStatement dc:
-                    cursors[dc.Name.Value] = new Cursor();
-                    cursorDefs[dc.Name.Value] = dc.CursorDefinition.Select;
-                    break;
-                case OpenCursorStatement oc:
-                    {
-                        var sel = cursorDefs.TryGetValue(oc.Cursor.Name.Value, out var s) ? s : throw new SqlError(16916, $"A cursor with the name '{oc.Cursor.Name.Value}' does not exist.");
-                        var tr = new Translator(this);
-                        var q = tr.Query(s.QueryExpression, null);
-                        cursors[oc.Cursor.Name.Value] = new Cursor { Rows = Read(q, tr), Pos = 0 };
-                        break;
-                    }
-                case FetchCursorStatement fc:
-                    {
-                        var c = cursors.TryGetValue(fc.Cursor.Name.Value, out var x) && x.Rows != null ? x : throw new SqlError(16917, "Cursor is not open.");
-                        if (c.Pos >= c.Rows.Count) { FetchStatus = -1; break; }
-                        var row = c.Rows[c.Pos++];
-                        FetchStatus = 0;
-                        for (int i = 0; i < fc.IntoVariables.Count && i < row.Length; i++)
-                            SetVar(GetVar(fc.IntoVariables[i].Name) ?? throw new SqlError(137, $"Must declare the scalar variable \"{fc.IntoVariables[i].Name}\"."), row[i]);
-                        break;
-                    }
-                case CloseCursorStatement cc: if (cursors.TryGetValue(cc.Cursor.Name.Value, out var cx)) cx.Rows = null; break;
-                case DeallocateCursorStatement dc: cursors.Remove(dc.Cursor.Name.Value); cursorDefs.Remove(dc.Cursor.Name.Value); break;
                 case TruncateTableStatement tt:
                     {
                         var t = FindTable(tt.TableName.BaseIdentifier.Value) ?? throw new SqlError(4701, $"Cannot find the object \"{tt.TableName.BaseIdentifier.Value}\" because it does not exist or you do not have permissions.");
@@ -326,19 +231,6 @@ namespace SqlServerStandIn.Engine
                     }
                 default: ExecDdl(st); break;
             }
-        }
-
-        int tranCount;
-        public int TranCount => tranCount;
-        readonly HashSet<string> savepoints = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
-        string SaveName(IdentifierOrValueExpression n) => n.Identifier?.Value ?? Values.AsString(Eval(n.ValueExpression).value) ?? "";
-
-        readonly Dictionary<string, SelectStatement> cursorDefs = new Dictionary<string, SelectStatement>(StringComparer.OrdinalIgnoreCase);
-
-        static string FormatRaise(string msg, List<object> args)
-        {
-            int i = 0;
-            return System.Text.RegularExpressions.Regex.Replace(msg, "%[-+ 0#]*\\d*(\\.\\d+)?[dislouxX]", m => i < args.Count ? Values.AsString(args[i++]) ?? "(null)" : m.Value);
         }
 
         void Use(string name)
@@ -351,7 +243,6 @@ namespace SqlServerStandIn.Engine
 
         SqliteCommand Cmd(string sql, Translator tr)
         {
-            Log("sqlite", sql);
             var cmd = conn.CreateCommand();
             cmd.CommandText = sql;
             cmd.CommandTimeout = 600;
@@ -484,14 +375,6 @@ namespace SqlServerStandIn.Engine
         void Write(Action a)
         {
             if (inWrite) { a(); return; }
-            if (userTx)
-            {
-                Raw("SAVEPOINT stmt");
-                inWrite = true;
-                try { a(); inWrite = false; Raw("RELEASE stmt"); }
-                catch { inWrite = false; try { Raw("ROLLBACK TO stmt"); Raw("RELEASE stmt"); } catch (SqlError) { } throw; }
-                return;
-            }
             Raw("BEGIN IMMEDIATE");
             inWrite = true;
             try { a(); inWrite = false; Raw("COMMIT"); }
@@ -519,7 +402,6 @@ namespace SqlServerStandIn.Engine
                         var v = GetVar(q.SetVars[i]) ?? throw new SqlError(137, $"Must declare the scalar variable \"{q.SetVars[i]}\".");
                         SetVar(v, Combine(v, row[i], q.SetKinds[i]));
                     }
-                RowCount = rows.Count;
                 return;
             }
             if (s.Into != null) { SelectInto(s.Into, q, tr); return; }
@@ -540,7 +422,6 @@ namespace SqlServerStandIn.Engine
                     return 0;
                 });
             }
-            RowCount = rs.Rows.Count;
             output.Add(new BatchItem { Rows = rs });
         }
 
@@ -699,7 +580,7 @@ namespace SqlServerStandIn.Engine
                 }
                 if (identCol != null && !t.IsTemp) cat.SaveIdent(conn, t);
             });
-            if (lastId != null) { LastIdentity = lastId; ScopeIdentity = lastId; }
+            if (lastId != null) ScopeIdentity = lastId;
             Count(n);
         }
 
@@ -1038,58 +919,24 @@ namespace SqlServerStandIn.Engine
             output.Add(new BatchItem { Rows = rs });
         }
 
+        /// <summary>sp_rename of a table (@objtype OBJECT or none), as the converter renames event_temp to event.</summary>
         void SpRename(List<Arg> args)
         {
             string Get(string n, int pos) => Values.AsString((args.FirstOrDefault(a => a.Name != null && a.Name.Equals(n, StringComparison.OrdinalIgnoreCase))
                 ?? (pos < args.Count && args[pos].Name == null ? args[pos] : null))?.Value);
             var obj = Get("@objname", 0); var nn = Get("@newname", 1); var type = (Get("@objtype", 2) ?? "").Trim().ToUpperInvariant();
             if (obj == null || nn == null) throw new SqlError(201, "Procedure or function 'sp_rename' expects parameter '@newname', which was not supplied.");
-            var parts = obj.Split('.').Select(p => p.Trim().Trim('[', ']')).ToList();
             nn = nn.Trim().Trim('[', ']');
-            if (type == "COLUMN")
-            {
-                if (parts.Count < 2) throw new SqlError(15248, "Either the parameter @objname is ambiguous or the claimed @objtype (COLUMN) is wrong.");
-                var t = FindTable(parts[parts.Count - 2]) ?? throw new SqlError(15248, "Either the parameter @objname is ambiguous or the claimed @objtype (COLUMN) is wrong.");
-                var col = t.Find(parts.Last()) ?? throw new SqlError(15248, "Either the parameter @objname is ambiguous or the claimed @objtype (COLUMN) is wrong.");
-                if (t.Find(nn) != null) throw new SqlError(15335, $"Error: The new name '{nn}' is already in use as a COLUMN name and would cause a duplicate that is not permitted.");
-                var nt = t.Clone();
-                nt.Find(col.Name).Name = nn;
-                Write(() => { Raw($"ALTER TABLE {Translator.Q(t.Name)} RENAME COLUMN {Translator.Q(col.Name)} TO {Translator.Q(nn)}"); SaveTable(nt); });
-                return;
-            }
-            if (type == "INDEX")
-            {
-                if (parts.Count < 2) throw new SqlError(15248, "Either the parameter @objname is ambiguous or the claimed @objtype (INDEX) is wrong.");
-                var t = FindTable(parts[parts.Count - 2]) ?? throw new SqlError(15248, "Either the parameter @objname is ambiguous or the claimed @objtype (INDEX) is wrong.");
-                var idx = FindIndex(t.Name, parts.Last()) ?? throw new SqlError(15248, "Either the parameter @objname is ambiguous or the claimed @objtype (INDEX) is wrong.");
-                Write(() =>
-                {
-                    var sqlText = Scalar("SELECT sql FROM sqlite_master WHERE type='index' AND name=" + Values.Literal(idx)) as string;
-                    Raw("DROP INDEX " + Translator.Q(idx));
-                    Raw(sqlText.Replace(Translator.Q(idx), Translator.Q(t.Name + "$" + nn)));
-                });
-                return;
-            }
-            var table = FindTable(parts.Last());
-            if (table == null)
-            {
-                if (cat.Proc(parts.Last()) is string ptext)
-                {
-                    Write(() => { cat.DropProc(conn, parts.Last()); cat.SaveProc(conn, nn, ptext); });
-                    return;
-                }
-                throw new SqlError(15248, $"Either the parameter @objname is ambiguous or the claimed @objtype ({(type.Length == 0 ? "OBJECT" : type)}) is wrong.");
-            }
+            var table = type is "" or "OBJECT" ? cat.Table(obj.Split('.').Last().Trim().Trim('[', ']')) : null;
+            if (table == null) throw new SqlError(15248, $"Either the parameter @objname is ambiguous or the claimed @objtype ({(type.Length == 0 ? "OBJECT" : type)}) is wrong.");
             if (FindTable(nn) != null || cat.Proc(nn) != null) throw new SqlError(15335, $"Error: The new name '{nn}' is already in use as a object name and would cause a duplicate that is not permitted.");
             var renamed = table.Clone();
             renamed.Name = nn;
             Write(() =>
             {
                 Raw($"ALTER TABLE {Translator.Q(table.Name)} RENAME TO {Translator.Q(nn)}");
-                if (table.IsTemp) { temps.Remove(table.Name); temps[nn] = renamed; }
-                else cat.SaveTable(conn, renamed, table.Name);
+                cat.SaveTable(conn, renamed, table.Name);
             });
-            if (identityInsert.Remove(table.Name)) identityInsert.Add(nn);
         }
 
         object Scalar(string sql)

@@ -1,10 +1,9 @@
 // Part of a stand-in for Microsoft SQL Server (not the real product): the engine. It checks logins,
 // keeps one SQLite file per database (<DataFolder>/<name lower>.db, "master" always there) with its
-// catalog, opens sessions on them, and parses T-SQL with ScriptDom (parsed batches are cached).
+// catalog, opens sessions on them, and parses T-SQL with ScriptDom.
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.Linq;
 using Microsoft.Data.Sqlite;
 using Microsoft.SqlServer.TransactSql.ScriptDom;
 
@@ -16,7 +15,6 @@ namespace SqlServerStandIn.Engine
         readonly Dictionary<string, string> logins = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<string, DbCatalog> catalogs = new Dictionary<string, DbCatalog>(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<DbCatalog, int> inUse = new Dictionary<DbCatalog, int>();
-        readonly Dictionary<string, TSqlScript> parsed = new Dictionary<string, TSqlScript>();
         readonly object sync = new object();
 
         public SqliteEngine(ServerSettings settings)
@@ -35,19 +33,12 @@ namespace SqlServerStandIn.Engine
                 throw new EngineException(18456, $"Login failed for user '{user}'.");
             var db = string.IsNullOrEmpty(database) ? "master" : database;
             if (Catalog(db) == null) throw new EngineException(4060, $"Cannot open database \"{db}\" requested by the login. The login failed.");
-            return new Session(this, user, db);
+            return new Session(this, db);
         }
 
         string PathOf(string db) => Path.Combine(folder, db.ToLowerInvariant() + ".db");
 
         static bool ValidName(string db) => db.Length > 0 && db.Length <= 128 && db.IndexOfAny(Path.GetInvalidFileNameChars()) < 0 && db.Trim('.').Length > 0;
-
-        public List<string> DatabaseNames()
-        {
-            var names = Directory.GetFiles(folder, "*.db").Select(Path.GetFileNameWithoutExtension).Where(n => n != "master").OrderBy(n => n, StringComparer.Ordinal).ToList();
-            names.Insert(0, "master");
-            return names;
-        }
 
         /// <summary>The catalog of a database, loaded on first use; null when there is no such database.</summary>
         public DbCatalog Catalog(string db)
@@ -64,8 +55,6 @@ namespace SqlServerStandIn.Engine
                 return c;
             }
         }
-
-        public void Reload(DbCatalog c, SqliteConnection conn) { lock (sync) c.Load(conn); }
 
         internal SqliteConnection Connect(string path, Session s)
         {
@@ -118,7 +107,6 @@ namespace SqlServerStandIn.Engine
         /// <summary>Parse a batch (no GO lines); syntax errors come back as error 102.</summary>
         internal TSqlScript Parse(string text)
         {
-            lock (sync) if (parsed.TryGetValue(text, out var hit)) return hit;
             var parser = new TSql160Parser(true);
             var frag = parser.Parse(new StringReader(text), out var errs);
             if (errs.Count > 0)
@@ -131,13 +119,7 @@ namespace SqlServerStandIn.Engine
                 var last = System.Text.RegularExpressions.Regex.Match(text.TrimEnd(' ', '\t', '\r', '\n', ';'), @"(\w+|\S)$").Value;
                 throw new SqlError(102, $"Incorrect syntax near '{last}'.");
             }
-            var script = (TSqlScript)frag;
-            lock (sync)
-            {
-                if (parsed.Count > 500) parsed.Clear();
-                parsed[text] = script;
-            }
-            return script;
+            return (TSqlScript)frag;
         }
     }
 }

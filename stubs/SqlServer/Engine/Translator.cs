@@ -380,7 +380,6 @@ namespace SqlServerStandIn.Engine
                         UsedVars.Add(v.Name);
                         return new Expr(Session.ParamName(v.Name), v.Type) { Var = v.Name };
                     }
-                case GlobalVariableExpression g: return Global(g.Name);
                 case ParenthesisExpression p:
                     {
                         var x = X(p.Expression, sc, orderBy);
@@ -404,9 +403,7 @@ namespace SqlServerStandIn.Engine
                 case LeftFunctionCall lf: { var a = X(lf.Parameters[0], sc); return new Expr($"t_left({a.Sql}, {X(lf.Parameters[1], sc).Sql})", StrOf(a)); }
                 case RightFunctionCall rf: { var a = X(rf.Parameters[0], sc); return new Expr($"t_right({a.Sql}, {X(rf.Parameters[1], sc).Sql})", StrOf(a)); }
                 case CastCall cc: return Conv(X(cc.Parameter, sc), TType.FromRef(cc.DataType, true), 0, true);
-                case TryCastCall tc: return Conv(X(tc.Parameter, sc), TType.FromRef(tc.DataType, true), 0, true);
                 case ConvertCall cv: return Conv(X(cv.Parameter, sc), TType.FromRef(cv.DataType, true), cv.Style != null ? (long)Convert.ToDouble(X(cv.Style, sc).Const ?? 0L) : 0, true);
-                case TryConvertCall tcv: return Conv(X(tcv.Parameter, sc), TType.FromRef(tcv.DataType, true), tcv.Style != null ? (long)Convert.ToDouble(X(tcv.Style, sc).Const ?? 0L) : 0, true);
                 case SearchedCaseExpression sce:
                     {
                         var sb = new System.Text.StringBuilder("CASE");
@@ -443,43 +440,13 @@ namespace SqlServerStandIn.Engine
                         var t = xs.Aggregate(TType.Null, (acc, a) => TType.Common(acc, a.Type));
                         return new Expr("coalesce(" + string.Join(", ", xs.Select(a => Conv(a, t, 0, false).Sql)) + (xs.Count == 1 ? ", NULL" : "") + ")", t);
                     }
-                case NullIfExpression ni:
-                    {
-                        var a = X(ni.FirstExpression, sc); var b2 = X(ni.SecondExpression, sc);
-                        return new Expr($"(CASE WHEN {Compare(a, b2, "=")} THEN NULL ELSE {a.Sql} END)", a.Type);
-                    }
-                case IIfCall iif:
-                    {
-                        var a = X(iif.ThenExpression, sc); var b2 = X(iif.ElseExpression, sc);
-                        var t = TType.Common(a.Type, b2.Type);
-                        return new Expr($"(CASE WHEN {B(iif.Predicate, sc)} THEN {Conv(a, t, 0, false).Sql} ELSE {Conv(b2, t, 0, false).Sql} END)", t);
-                    }
                 case ScalarSubquery sq:
                     {
                         var q = Query(sq.QueryExpression, sc);
                         if (q.Cols.Count != 1) throw Err(116, "Only one expression can be specified in the select list when the subquery is not introduced with EXISTS.");
                         return new Expr("(" + q.Sql + ")", q.Cols[0].Type);
                     }
-                case ParameterlessCall pc:
-                    return pc.ParameterlessCallType == ParameterlessCallType.CurrentTimestamp
-                        ? new Expr("t_getdate()", TType.DateTime) : Expr.Constant(S.UserName, TType.SysName);
                 default: throw Err(102, "Incorrect syntax: unsupported expression " + e.GetType().Name + ".");
-            }
-        }
-
-        Expr Global(string name)
-        {
-            switch (name.ToUpperInvariant())
-            {
-                case "@@IDENTITY": return S.LastIdentity == null ? new Expr("NULL", TType.Numeric38) : Expr.Constant(S.LastIdentity.Value, TType.Numeric38);
-                case "@@ROWCOUNT": return Expr.Constant(S.RowCount, TType.Int);
-                case "@@ERROR": return Expr.Constant((long)S.LastErrorNumber, TType.Int);
-                case "@@TRANCOUNT": return Expr.Constant((long)S.TranCount, TType.Int);
-                case "@@FETCH_STATUS": return Expr.Constant((long)S.FetchStatus, TType.Int);
-                case "@@SPID": return Expr.Constant(51L, TType.SmallInt);
-                case "@@SERVERNAME": case "@@SERVICENAME": return Expr.Constant("SQLSTANDIN", TType.SysName);
-                case "@@VERSION": return Expr.Constant("Microsoft SQL Server stand-in (SQLite) 10.50.1600.1", TType.Str(300, true));
-                default: throw Err(137, $"Must declare the scalar variable \"{name}\".");
             }
         }
 
@@ -618,25 +585,24 @@ namespace SqlServerStandIn.Engine
             string Part(int i) => Functions.Part(ps[i] is ColumnReferenceExpression c ? c.MultiPartIdentifier.Identifiers.Last().Value : ps[i] is Literal l ? l.Value : DbCatalog.Text(ps[i]).Trim());
             void Need(int min, int max) { if (ps.Count < min || ps.Count > max) throw Err(174, $"The {name.ToLowerInvariant()} function requires {min} argument(s)."); }
             string distinct = f.UniqueRowFilter == UniqueRowFilter.Distinct ? "DISTINCT " : "";
-            string over = f.OverClause != null ? Over(f.OverClause, sc) : "";
+            if (f.OverClause != null) throw Err(102, "Incorrect syntax: OVER is not supported by this SQL Server stand-in.");
             switch (name)
             {
-                case "COUNT": case "COUNT_BIG":
+                case "COUNT":
                     Need(1, 1);
-                    return new Expr($"count({distinct}{A(0).Sql}){over}", name == "COUNT" ? TType.Int : TType.BigInt);
-                case "SUM": case "AVG":
+                    return new Expr($"count({distinct}{A(0).Sql})", TType.Int);
+                case "SUM":
                     {
                         Need(1, 1);
                         var a = A(0); var t = a.Type;
                         TType rt = t.Name switch
                         {
                             "int" or "smallint" or "tinyint" or "bit" => TType.Int, "bigint" => TType.BigInt, "money" or "smallmoney" => TType.Money,
-                            "decimal" or "numeric" => TType.Dec(38, name == "AVG" ? Math.Max((int)t.Scale, 6) : t.Scale), _ => TType.Float
+                            "decimal" or "numeric" => TType.Dec(38, t.Scale), _ => TType.Float
                         };
-                        return new Expr($"{name.ToLowerInvariant()}({distinct}{a.Sql}){over}", rt);
+                        return new Expr($"sum({distinct}{a.Sql})", rt);
                     }
-                case "MIN": case "MAX": { Need(1, 1); var a = A(0); return new Expr($"{name.ToLowerInvariant()}({distinct}{a.Sql}){over}", a.Type); }
-                case "ROW_NUMBER": case "RANK": case "DENSE_RANK": return new Expr($"{name.ToLowerInvariant()}(){over}", TType.BigInt);
+                case "MIN": case "MAX": { Need(1, 1); var a = A(0); return new Expr($"{name.ToLowerInvariant()}({distinct}{a.Sql})", a.Type); }
                 case "ISNULL":
                     {
                         Need(2, 2);
@@ -644,13 +610,10 @@ namespace SqlServerStandIn.Engine
                         var t = a.Type.IsNull ? b.Type : a.Type;
                         return new Expr($"ifnull({a.Sql}, {Conv(b, t, 0, false).Sql})", t);
                     }
-                case "NULLIF": { Need(2, 2); var a = A(0); var b = A(1); return new Expr($"(CASE WHEN {Compare(a, b, "=")} THEN NULL ELSE {a.Sql} END)", a.Type); }
                 case "LEN": Need(1, 1); return new Expr($"t_len({A(0).Sql})", TType.Int);
-                case "DATALENGTH": Need(1, 1); return new Expr($"t_datalength({A(0).Sql})", TType.Int);
                 case "LEFT": case "RIGHT": { Need(2, 2); var a = A(0); return new Expr($"t_{name.ToLowerInvariant()}({a.Sql}, {A(1).Sql})", StrOf(a)); }
                 case "SUBSTRING": { Need(3, 3); var a = A(0); return new Expr($"t_substring({a.Sql}, {A(1).Sql}, {A(2).Sql})", StrOf(a)); }
-                case "UPPER": case "LOWER": case "LTRIM": case "RTRIM": case "TRIM":
-                    { Need(1, 1); var a = A(0); return new Expr($"{name.ToLowerInvariant()}({a.Sql})", StrOf(a)); }
+                case "UPPER": { Need(1, 1); var a = A(0); return new Expr($"upper({a.Sql})", StrOf(a)); }
                 case "REPLACE":
                     {
                         Need(3, 3);
@@ -658,14 +621,6 @@ namespace SqlServerStandIn.Engine
                         bool nat = a.Type.IsNational || b.Type.IsNational || c.Type.IsNational;
                         return new Expr($"t_replace({a.Sql}, {b.Sql}, {c.Sql})", TType.Str(a.Type.Len < 0 ? -1 : nat ? 4000 : 8000, nat));
                     }
-                case "CHARINDEX": Need(2, 3); return new Expr($"t_charindex({A(0).Sql}, {A(1).Sql}, {(ps.Count > 2 ? A(2).Sql : "NULL")})", TType.Int);
-                case "PATINDEX": Need(2, 2); return new Expr($"t_patindex({A(0).Sql}, {A(1).Sql})", TType.Int);
-                case "STR": Need(1, 3); return new Expr($"t_str({A(0).Sql}, {(ps.Count > 1 ? A(1).Sql : "NULL")}, {(ps.Count > 2 ? A(2).Sql : "NULL")})", TType.Str(ps.Count > 1 && A(1).Const is long sl ? (int)sl : 10));
-                case "SPACE": Need(1, 1); return new Expr($"t_space({A(0).Sql})", TType.Str(8000));
-                case "REPLICATE": { Need(2, 2); var a = A(0); return new Expr($"t_replicate({a.Sql}, {A(1).Sql})", TType.Str(a.Type.Len < 0 ? -1 : 8000, a.Type.IsNational)); }
-                case "REVERSE": { Need(1, 1); var a = A(0); return new Expr($"t_reverse({a.Sql})", StrOf(a)); }
-                case "STUFF": { Need(4, 4); var a = A(0); return new Expr($"t_stuff({a.Sql}, {A(1).Sql}, {A(2).Sql}, {A(3).Sql})", TType.Str(8000, a.Type.IsNational)); }
-                case "CONCAT": return new Expr("t_concat(" + string.Join(", ", ps.Select(p => X(p, sc).Sql)) + ")", TType.Str(8000));
                 case "ROUND":
                     {
                         Need(2, 3);
@@ -673,12 +628,7 @@ namespace SqlServerStandIn.Engine
                         var t = a.Type.IsString ? TType.Float : a.Type;
                         return new Expr($"t_round({a.Sql}, {A(1).Sql}, {(ps.Count > 2 ? A(2).Sql : "NULL")})", t);
                     }
-                case "ABS": { Need(1, 1); var a = A(0); return new Expr($"abs({a.Sql})", a.Type); }
-                case "FLOOR": case "CEILING": case "SIGN": { Need(1, 1); var a = A(0); return new Expr($"t_{name.ToLowerInvariant()}({a.Sql})", a.Type); }
-                case "POWER": { Need(2, 2); var a = A(0); return new Expr($"t_power({a.Sql}, {A(1).Sql})", a.Type.IsInteger ? a.Type : TType.Float); }
-                case "SQRT": Need(1, 1); return new Expr($"t_sqrt({A(0).Sql})", TType.Float);
-                case "GETDATE": case "SYSDATETIME": case "CURRENT_TIMESTAMP": return new Expr("t_getdate()", TType.DateTime);
-                case "GETUTCDATE": case "SYSUTCDATETIME": return new Expr("t_getutcdate()", TType.DateTime);
+                case "GETDATE": return new Expr("t_getdate()", TType.DateTime);
                 case "DATEADD":
                     {
                         Need(3, 3);
@@ -686,45 +636,12 @@ namespace SqlServerStandIn.Engine
                         return new Expr($"t_dateadd('{Part(0)}', {A(1).Sql}, {d.Sql})", d.Type.IsDate ? d.Type : TType.DateTime);
                     }
                 case "DATEDIFF": Need(3, 3); return new Expr($"t_datediff('{Part(0)}', {A(1).Sql}, {A(2).Sql})", TType.Int);
-                case "DATEPART": Need(2, 2); return new Expr($"t_datepart('{Part(0)}', {A(1).Sql})", TType.Int);
-                case "DATENAME": Need(2, 2); return new Expr($"t_datename('{Part(0)}', {A(1).Sql})", TType.Str(30, true));
-                case "YEAR": case "MONTH": case "DAY":
+                case "YEAR": case "MONTH":
                     Need(1, 1); return new Expr($"t_datepart('{name.ToLowerInvariant()}', {A(0).Sql})", TType.Int);
-                case "EOMONTH": Need(1, 1); return new Expr($"t_eomonth({A(0).Sql})", TType.DateTime);
-                case "ISDATE": Need(1, 1); return new Expr($"t_isdate({A(0).Sql})", TType.Int);
-                case "ISNUMERIC": Need(1, 1); return new Expr($"t_isnumeric({A(0).Sql})", TType.Int);
                 case "NEWID": return new Expr("t_newid()", TType.Guid);
                 case "SCOPE_IDENTITY": return S.ScopeIdentity == null ? new Expr("NULL", TType.Numeric38) : Expr.Constant(S.ScopeIdentity.Value, TType.Numeric38);
-                case "IDENT_CURRENT": Need(1, 1); return new Expr($"t_identcurrent({A(0).Sql})", TType.Numeric38);
-                case "OBJECT_ID": Need(1, 2); return new Expr($"t_objectid({A(0).Sql}, {(ps.Count > 1 ? A(1).Sql : "NULL")})", TType.Int);
-                case "DB_NAME": return Expr.Constant(S.Database, TType.SysName);
-                case "DB_ID": return Expr.Constant(1L, TType.SmallInt);
-                case "USER_NAME": case "SUSER_SNAME": case "SUSER_NAME": case "CURRENT_USER": case "SYSTEM_USER": return Expr.Constant(S.UserName, TType.SysName);
-                case "HOST_NAME": return Expr.Constant("localhost", TType.SysName);
-                case "APP_NAME": return Expr.Constant("", TType.SysName);
-                case "ERROR_MESSAGE": return S.CaughtError == null ? new Expr("NULL", TType.Str(4000, true)) : Expr.Constant(S.CaughtError.Message, TType.Str(4000, true));
-                case "ERROR_NUMBER": return S.CaughtError == null ? new Expr("NULL", TType.Int) : Expr.Constant((long)S.CaughtError.Number, TType.Int);
-                case "ERROR_SEVERITY": return Expr.Constant(16L, TType.Int);
-                case "ERROR_STATE": return Expr.Constant(1L, TType.Int);
-                case "ERROR_LINE": return Expr.Constant(1L, TType.Int);
-                case "ERROR_PROCEDURE": return new Expr("NULL", TType.SysName);
-                case "COALESCE":
-                    {
-                        var xs = ps.Select(p => X(p, sc)).ToList();
-                        var t = xs.Aggregate(TType.Null, (acc, a) => TType.Common(acc, a.Type));
-                        return new Expr("coalesce(" + string.Join(", ", xs.Select(a => a.Sql)) + ")", t);
-                    }
                 default: throw Err(195, $"'{f.FunctionName.Value}' is not a recognized built-in function name.");
             }
-        }
-
-        string Over(OverClause o, Scope sc)
-        {
-            var parts = new List<string>();
-            if (o.Partitions != null && o.Partitions.Count > 0) parts.Add("PARTITION BY " + string.Join(", ", o.Partitions.Select(p => X(p, sc).Sql)));
-            if (o.OrderByClause != null)
-                parts.Add("ORDER BY " + string.Join(", ", o.OrderByClause.OrderByElements.Select(x => X(x.Expression, sc).Sql + (x.SortOrder == SortOrder.Descending ? " DESC" : ""))));
-            return " OVER (" + string.Join(" ", parts) + ")";
         }
 
         // ---------------------------------------------------------------- predicates
