@@ -15,7 +15,7 @@ Imports System.Web.UI.WebControls
 Namespace System.Web.UI.DataVisualization.Charting
 
     ''' <summary>
-    ''' The chart web control. In markup the collections ChartAreas, Series and Legends are inner
+    ''' The chart web control. In markup the collections ChartAreas and Series are inner
     ''' properties, for example &lt;ChartAreas&gt;&lt;asp:ChartArea Name="chartArea" /&gt;&lt;/ChartAreas&gt;.
     ''' </summary>
     <ParseChildren(True), PersistChildren(False)>
@@ -24,7 +24,6 @@ Namespace System.Web.UI.DataVisualization.Charting
 
         Private ReadOnly _series As New SeriesCollection()
         Private ReadOnly _chartAreas As New ChartAreaCollection()
-        Private ReadOnly _legends As New LegendCollection()
 
         ''' <summary>Raised once per rendering, after the series are rendered, with the chart itself
         ''' as the painted element and a graphics surface of the chart's size.</summary>
@@ -45,13 +44,6 @@ Namespace System.Web.UI.DataVisualization.Charting
         Public ReadOnly Property ChartAreas As ChartAreaCollection
             Get
                 Return _chartAreas
-            End Get
-        End Property
-
-        <PersistenceMode(PersistenceMode.InnerProperty), DesignerSerializationVisibility(DesignerSerializationVisibility.Content)>
-        Public ReadOnly Property Legends As LegendCollection
-            Get
-                Return _legends
             End Get
         End Property
 

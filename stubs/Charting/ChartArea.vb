@@ -1,4 +1,4 @@
-' Plain stand-in for the chart areas, axes, legends and enumerations of the web Chart control
+' Plain stand-in for the chart areas, axes and enumerations of the web Chart control
 ' (System.Web.UI.DataVisualization.Charting); it is not the real library. Only the members the web
 ' application uses; the styling values are kept and not drawn.
 
@@ -117,19 +117,6 @@ Namespace System.Web.UI.DataVisualization.Charting
         Public Property IsRightAngleAxes As Boolean = True
         Public Property WallWidth As Integer = 7
         Public Property IsClustered As Boolean
-    End Class
-
-    ''' <summary>A legend, declared in markup by name. The plain rendering shows each series'
-    ''' legend text as the caption of its table.</summary>
-    Public Class Legend
-        Public Sub New()
-        End Sub
-
-        Public Property Name As String = ""
-    End Class
-
-    Public Class LegendCollection
-        Inherits Collection(Of Legend)
     End Class
 
     Public Enum SeriesChartType
