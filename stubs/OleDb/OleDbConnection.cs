@@ -79,33 +79,29 @@ namespace System.Data.OleDb
         private static string FromSqlOleDb(Dictionary<string, string> kv)
         {
             SqlConnectionStringBuilder b = new SqlConnectionStringBuilder();
-            b.DataSource = Get(kv, "Data Source", "Server");
-            string db = Get(kv, "Initial Catalog", "Database");
+            b.DataSource = Get(kv, "Data Source");
+            string db = Get(kv, "Initial Catalog");
             if (db != "") b.InitialCatalog = db;
-            string sspi = Get(kv, "Integrated Security", "Trusted_Connection");
-            if (sspi != "" && (sspi.Equals("SSPI", StringComparison.OrdinalIgnoreCase) || sspi.Equals("true", StringComparison.OrdinalIgnoreCase) || sspi.Equals("yes", StringComparison.OrdinalIgnoreCase)))
+            if (Get(kv, "Integrated Security").Equals("SSPI", StringComparison.OrdinalIgnoreCase))
             {
                 b.IntegratedSecurity = true;
             }
             else
             {
-                b.UserID = Get(kv, "User ID", "UID");
-                b.Password = Get(kv, "Password", "PWD");
+                b.UserID = Get(kv, "User ID");
+                b.Password = Get(kv, "Password");
             }
             return b.ConnectionString;
         }
 
         private static string FromEngine(Dictionary<string, string> kv)
         {
-            string host = "localhost", port = "2638";   // the engine's own default port
-            Dictionary<string, string> links = Parse(LinkArguments(Get(kv, "LINKS", "CommLinks")));
-            if (Get(links, "host", "IP") != "") host = Get(links, "host", "IP");
-            if (Get(links, "Port", "ServerPort") != "") port = Get(links, "Port", "ServerPort");
+            Dictionary<string, string> links = Parse(LinkArguments(Get(kv, "LINKS")));
             SqlConnectionStringBuilder b = new SqlConnectionStringBuilder();
-            b.DataSource = host + "," + port;
-            b.InitialCatalog = Get(kv, "DBN", "DatabaseName");
-            b.UserID = Get(kv, "UID", "UserID");
-            b.Password = Get(kv, "PWD", "Password");
+            b.DataSource = Get(links, "host") + "," + Get(links, "Port");
+            b.InitialCatalog = Get(kv, "DBN");
+            b.UserID = Get(kv, "UID");
+            b.Password = Get(kv, "PWD");
             return b.ConnectionString;
         }
 
@@ -139,12 +135,10 @@ namespace System.Data.OleDb
             return kv;
         }
 
-        private static string Get(Dictionary<string, string> kv, params string[] keys)
+        private static string Get(Dictionary<string, string> kv, string key)
         {
             string v;
-            foreach (string k in keys)
-                if (kv.TryGetValue(k, out v)) return v;
-            return "";
+            return kv.TryGetValue(key, out v) ? v : "";
         }
 
         // The code builds Windows paths ("<dir>\Script\MasterDB.cdb"); here '\' is '/'.
