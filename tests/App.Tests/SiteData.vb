@@ -85,7 +85,7 @@ Public NotInheritable Class SiteData
     ''' <summary>An event of type 1 milestone, 2 to-do or 3 appointment with the user as attendee; gives its id.</summary>
     Public Shared Function NewEvent(ByVal type As Integer, ByVal name As String, ByVal start As Date, ByVal attendee As Guid, Optional ByVal projectId As Object = Nothing, Optional ByVal done As Integer = 0) As Integer
         Dim typeId As String = "0000000" & type & "-0000-0000-0000-000000000000"
-        Dim eventId As Integer = CInt(Scalar("INSERT INTO event (ol_client_id, name, event_date, start_datetime, end_datetime, event_type_id, project_id, flag_progress_done) VALUES (1, @p0, @p1, @p2, @p2, @p3, @p4, @p5); SELECT CAST(SCOPE_IDENTITY() AS int)",
+        Dim eventId As Integer = CInt(Scalar("INSERT INTO event (ol_client_id, name, event_date, start_datetime, end_datetime, event_type_id, project_id, flag_progress_done) VALUES (1, @p0, @p1, @p2, @p2, @p3, @p4, @p5); SELECT MAX(event_id) FROM event WHERE name = @p0",
                                              name, start.Date, start, New Guid(typeId), projectId, done))
         Exec("INSERT INTO event_attendee (event_attendee_id, event_id, user_id, ol_client_id) VALUES (newid(), @p0, @p1, 1)", eventId, attendee)
         Return eventId

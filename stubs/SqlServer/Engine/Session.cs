@@ -24,7 +24,6 @@ namespace SqlServerStandIn.Engine
         SqliteConnection conn;
         public string Database => cat.Name;
 
-        public long? ScopeIdentity;
         public SqlError PendingError;
         bool noCount, fmtOnly, inWrite;
         readonly HashSet<string> identityInsert = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
@@ -545,7 +544,6 @@ namespace SqlServerStandIn.Engine
         void InsertRows(TableInfo t, List<ColumnInfo> cols, RowSource src)
         {
             var identCol = t.IdentityColumn;
-            long? lastId = null;
             int n = 0;
             Write(() =>
             {
@@ -575,12 +573,10 @@ namespace SqlServerStandIn.Engine
                     }
                     try { Sqlite(() => cmd.ExecuteNonQuery(), t.Name); }
                     catch (SqlError e) when (e.Number == 2627) { throw DuplicateKey(t, vals); }
-                    if (identCol != null) lastId = (long)vals[t.Columns.IndexOf(identCol)];
                     n++;
                 }
                 if (identCol != null && !t.IsTemp) cat.SaveIdent(conn, t);
             });
-            if (lastId != null) ScopeIdentity = lastId;
             Count(n);
         }
 

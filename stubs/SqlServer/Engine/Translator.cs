@@ -585,7 +585,6 @@ namespace SqlServerStandIn.Engine
             string Part(int i) => Functions.Part(ps[i] is ColumnReferenceExpression c ? c.MultiPartIdentifier.Identifiers.Last().Value : ps[i] is Literal l ? l.Value : DbCatalog.Text(ps[i]).Trim());
             void Need(int min, int max) { if (ps.Count < min || ps.Count > max) throw Err(174, $"The {name.ToLowerInvariant()} function requires {min} argument(s)."); }
             string distinct = f.UniqueRowFilter == UniqueRowFilter.Distinct ? "DISTINCT " : "";
-            if (f.OverClause != null) throw Err(102, "Incorrect syntax: OVER is not supported by this SQL Server stand-in.");
             switch (name)
             {
                 case "COUNT":
@@ -639,7 +638,6 @@ namespace SqlServerStandIn.Engine
                 case "YEAR": case "MONTH":
                     Need(1, 1); return new Expr($"t_datepart('{name.ToLowerInvariant()}', {A(0).Sql})", TType.Int);
                 case "NEWID": return new Expr("t_newid()", TType.Guid);
-                case "SCOPE_IDENTITY": return S.ScopeIdentity == null ? new Expr("NULL", TType.Numeric38) : Expr.Constant(S.ScopeIdentity.Value, TType.Numeric38);
                 default: throw Err(195, $"'{f.FunctionName.Value}' is not a recognized built-in function name.");
             }
         }
