@@ -20,8 +20,9 @@ Public Class clsEvents
     Public Property Event_Type_ID As Guid
 
     ''' <summary>
-    ''' Writes the fields to the event ps_EventId (the dashboard passes no ps_RecurrenceID): progress (a done event gets today as its progress date, an open one none), status,
-    ''' project (id, number and name) and type (id and name). Returns whether an event was written.
+    ''' Writes the fields to the event ps_EventId (the dashboard passes no ps_RecurrenceID): progress
+    ''' (a done event gets today as its progress date, an open one none), status, project (id, number
+    ''' and name) and type (id and name). Returns whether an event was written.
     ''' </summary>
     Public Function SaveRecord(ByVal ps_EventId As String, ByVal ps_RecurrenceID As String) As Boolean
         Dim lo_Sql As New SQLNative
