@@ -103,6 +103,13 @@ Public Class DashboardTests
         ' News and the patch notice come from the update server (stubs/UpdateServer).
         Assert.Contains("Welcome to the new home screen", c.Element("DL_NewsAndUpdates"))
         Assert.Contains("A patch (13.0.86) is available", c.Element("info"))
+        ' A notice kept for listed users: the list may be separated by ';' or ','.
+        SiteData.Exec("INSERT INTO tbl_Systemsettings (setting_id, user_id, setting_key, setting_value) VALUES (newid(), '', 'UsersForUpdatePatchNotification', @p0)", Guid.NewGuid().ToString() & ";" & d.UserId.ToString() & "," & Guid.NewGuid().ToString())
+        Try
+            Assert.Contains("A patch (13.0.86) is available", SignedIn(d.UserId).Element("info"))
+        Finally
+            SiteData.Exec("DELETE FROM tbl_Systemsettings WHERE setting_key = 'UsersForUpdatePatchNotification'")
+        End Try
         Assert.Equal({d.Number, d.Name}, GridRows(c, "grid_Projects").Single().Skip(1).Take(2).ToArray())
         Assert.Equal("Firm " & d.Name.Substring(8), GridRows(c, "grid_Contacts").Single()(2))
         Dim todo As String() = GridRows(c, "grid_ToDo_Dashboard").Single()
@@ -244,11 +251,11 @@ Public Class DashboardTests
 
         ' Saved filters: invoicing by this principal in another department (nothing of this user's), then
         ' profitability by this principal alone over last month, which must not take the department over
-        ' from invoicing.
+        ' from invoicing; a principal and a department no longer listed are skipped.
         Dim elsewhere As String = "Elsewhere " & SiteData.Tag()
         SiteData.NewProject(SiteData.NewUser("Other " & SiteData.Tag()), "X-" & SiteData.Tag(), "Other project", department:=elsewhere)
         SaveFilter(d.UserId, InvoicingChart, d.UserId.ToString(), elsewhere)
-        SaveFilter(d.UserId, ProfitabilityChart, d.UserId.ToString(), "", "Last Month")
+        SaveFilter(d.UserId, ProfitabilityChart, Guid.NewGuid().ToString() & "," & d.UserId.ToString(), "Removed " & SiteData.Tag(), "Last Month")
         Dim mine As String = "P.principle_id = '" & d.UserId.ToString() & "'"
         Dim lastMonth As New Date(d.Date.Year, d.Date.Month, 1)
         Dim filters As New Dictionary(Of String, String) From {{InvoicingChart, mine & " AND P.department = '" & elsewhere & "'"},

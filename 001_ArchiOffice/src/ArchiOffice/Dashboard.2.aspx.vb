@@ -75,11 +75,11 @@ Partial Public Class Dashboard
                     ls_ShowList = gf_GetSettings(strPush, "UsersForUpdatePatchNotification", "", "String")
 
                     If ls_ShowList.Trim <> "" Then
-                        ' This wraps the whole list in quotes and turns each Chr(254) into a
+                        ' This wraps the whole list in quotes and turns each separator into a
                         ' quote-comma-quote. For example, u1, Chr(254), u2 becomes 'u1','u2', so
                         ' every entry carries its own quotes.
                         ls_ShowList = "'" & ls_ShowList & "'"
-                        ls_ShowList = ls_ShowList.Replace(CChar(Chr(254)), "','")
+                        ls_ShowList = ls_ShowList.Replace(",", "','").Replace(";", "','").Replace(CChar(Chr(254)), "','")
                     End If
 
                     ' Any error in this block is swallowed. The notice is then skipped, but the
@@ -111,7 +111,7 @@ Partial Public Class Dashboard
                                 ' A negative index means the user is not in the list, so the
                                 ' notice is hidden.
                                 If index >= 0 Then
-                                    If Session("PatchUpdateMessage") IsNot Nothing OrElse Session("PathMessageSelectd") IsNot Nothing Then
+                                    If Session("PatchUpdateMessage") = "" OrElse Session("PathMessageSelectd") Is Nothing Then
                                         Session("PatchUpdateMessage") = mdlPatchUpdate.gp_GetUpdates(True)
                                         Session("PathMessageSelectd") = "1"
                                     End If
@@ -135,7 +135,7 @@ Partial Public Class Dashboard
 
                             ' An empty user list means no restriction. This branch repeats the
                             ' listed-user logic for everyone.
-                            If Session("PatchUpdateMessage") IsNot Nothing OrElse Session("PathMessageSelectd") IsNot Nothing Then
+                            If Session("PatchUpdateMessage") = "" OrElse Session("PathMessageSelectd") Is Nothing Then
                                 Session("PatchUpdateMessage") = mdlPatchUpdate.gp_GetUpdates(True)
                                 Session("PathMessageSelectd") = "1"
                             End If

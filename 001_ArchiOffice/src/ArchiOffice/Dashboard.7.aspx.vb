@@ -80,11 +80,13 @@ Partial Public Class Dashboard
             sFilterValue = dt.Rows(0).Item("userfilter") & ""
             If sFilterValue <> "" Then
                 ' The count comes from the comma split, so "a,b,c" shows "3 Principal(s)
-                ' Selected". Saved items are added to any existing selection.
+                ' Selected". A saved value no longer in the list is skipped.
                 txtPrincipal.Text = sFilterValue.Split(",").Length.ToString & " Principal(s) Selected"
                 For l As Integer = 0 To sFilterValue.Split(",").Length - 1
-                    chkPrincipal.Items(chkPrincipal.Items.IndexOf(chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)))).Selected = True
-                    ViewState("DashBoard_HasFiltersSaved") = True
+                    If chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)) IsNot Nothing Then
+                        chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)).Selected = True
+                        ViewState("DashBoard_HasFiltersSaved") = True
+                    End If
                 Next
             Else
                 'no value so clear every selection
@@ -101,8 +103,10 @@ Partial Public Class Dashboard
             If sFilterValue2 <> "" Then
                 txtDepartment.Text = sFilterValue2.Split(",").Length.ToString & " Department(s) Selected"
                 For l As Integer = 0 To sFilterValue2.Split(",").Length - 1
-                    chkDepartment.Items(chkDepartment.Items.IndexOf(chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)))).Selected = True
-                    ViewState("DashBoard_HasFiltersSaved") = True
+                    If chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)) IsNot Nothing Then
+                        chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)).Selected = True
+                        ViewState("DashBoard_HasFiltersSaved") = True
+                    End If
                 Next
             End If
 
