@@ -271,7 +271,7 @@ Partial Public Class Dashboard
                     invoiceSeries.Points.Clear()
                     Invoicing_Chart.Series.Clear()
                 Else
-                    ViewState("FullQuery") = ViewState("FullQuery").ToString().Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & CStr(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & CStr(Today) & "' AND ")
+                    ViewState("FullQuery") = ViewState("FullQuery").ToString().Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & CStr(AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today))) & "' AND '" & CStr(AOCulture.gf_ConvertToSystemDate(Today)) & "' AND ")
                 End If
                 If ViewState("FullQuery") IsNot Nothing Then
                     reader = sqlNative.ExecuteSqlReader(CStr(ViewState("FullQuery")))

@@ -7,6 +7,7 @@ Partial Public Class Dashboard
 #Region "FUNCTIONS"
 
     Private Function fp_BuildHoursChart()
+        Dim rsQuery As SqlClient.SqlDataReader = Nothing
         Try
             If TimeLockRegLic.gs_ProdFlavorFullName.ToUpper <> "ENTERPRISE" Then Return 0
 
@@ -23,7 +24,6 @@ Partial Public Class Dashboard
             If (Session("dt_HRs") Is Nothing) OrElse DirectCast(Session("dt_HRs"), System.Data.DataTable).Rows.Count = 0 Then Exit Try
             f_dt = Session("dt_HRs")
 
-            Dim rsQuery As SqlClient.SqlDataReader
             Dim count As Integer
 
             Dim Series_Charge As New Series()
@@ -133,7 +133,7 @@ Partial Public Class Dashboard
                 ' chart.
                 chart_Hrs.Series.Clear()
             Else
-                Join_WHERE = "WHERE TE.Slip_Date BETWEEN '" & DateAdd(DateInterval.Year, -1, Today) & "' AND '" & Today & "' AND "
+                Join_WHERE = "WHERE TE.Slip_Date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND "
                 hrs_sql = hrs_sql.Replace("WHERE", Join_WHERE)
                 hrs_sql_charge = hrs_sql_charge.Replace("WHERE", Join_WHERE)
                 hrs_sql_nocharge = hrs_sql_nocharge.Replace("WHERE", Join_WHERE)
@@ -224,6 +224,8 @@ Partial Public Class Dashboard
 
 
         Catch ex As Exception
+        Finally
+            If rsQuery IsNot Nothing Then rsQuery.Close()
         End Try
 
     End Function

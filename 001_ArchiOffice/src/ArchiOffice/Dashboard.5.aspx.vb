@@ -165,13 +165,12 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
 
                 Else
 
-                    ' The default range runs from one year ago to today. The dates are formatted
-                    ' by the implicit Date-to-String conversion, not gf_ConvertToSystemDate.
-                    ViewState.Item("FullQueryGross") = CType(ViewState.Item("FullQueryGross").ToString, String).Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & DateAdd(DateInterval.Year, -1, Today) & "' AND '" & Today & "' AND ")
+                    ' The default range runs from one year ago to today.
+                    ViewState.Item("FullQueryGross") = CType(ViewState.Item("FullQueryGross").ToString, String).Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
 
-                    ViewState.Item("FullQueryCost") = CType(ViewState.Item("FullQueryCost").ToString, String).Replace("WHERE", "WHERE TE.slip_date BETWEEN '" & DateAdd(DateInterval.Year, -1, Today) & "' AND '" & Today & "' AND ")
+                    ViewState.Item("FullQueryCost") = CType(ViewState.Item("FullQueryCost").ToString, String).Replace("WHERE", "WHERE TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
 
-                    ViewState.Item("Unionquery") = CType(ViewState.Item("Unionquery").ToString, String).Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND I.invoice_date BETWEEN '" & DateAdd(DateInterval.Year, -1, Today) & "' AND '" & Today & "' AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" & DateAdd(DateInterval.Year, -1, Today) & "' AND '" & Today & "' AND ")
+                    ViewState.Item("Unionquery") = CType(ViewState.Item("Unionquery").ToString, String).Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
 
                 End If
 

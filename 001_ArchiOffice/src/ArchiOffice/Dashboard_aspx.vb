@@ -35,6 +35,8 @@ Namespace ArchiOffice
         ''' the chart unbuilt.
         ''' </summary>
         Private Function fp_BuildTimeExpenseChart()
+            Dim myreader As SqlDataReader = Nothing
+            Dim myDataReader As SqlDataReader = Nothing
 
             Try
 
@@ -214,7 +216,7 @@ Namespace ArchiOffice
                             chart_time_expense.Series.Clear()
                         Else
                             'default range: the last year up to today
-                            whereAdded = "WHERE TE.Slip_Date BETWEEN '" & DateAdd(DateInterval.Year, -1, Today) & "' AND '" & Today & "' AND "
+                            whereAdded = "WHERE TE.Slip_Date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND "
 
                             strSqlDateMonthRange = strSqlDateMonthRange.Replace("WHERE", whereAdded)
                             strSqlCharge = strSqlCharge.Replace("WHERE", whereAdded)
@@ -275,7 +277,7 @@ Namespace ArchiOffice
 
                         ' Charge v No charge
                         If Me.rdlCharge.SelectedItem.Text = "Charge" OrElse Me.rdlCharge.SelectedItem.Text = "All" Then
-                            Dim myreader = sqlNative.ExecuteSqlReader(strSqlCharge)
+                            myreader = sqlNative.ExecuteSqlReader(strSqlCharge)
                             While myreader.Read
                                 ' If the reader returns a month that is not in dtDateRange,
                                 ' Select(...)(0) throws and the Catch below ends the build. The
@@ -294,7 +296,7 @@ Namespace ArchiOffice
                         End If
 
                         If Me.rdlCharge.SelectedItem.Text = "No-charge" OrElse Me.rdlCharge.SelectedItem.Text = "All" Then
-                            Dim myreader = sqlNative.ExecuteSqlReader(strSqlNoCharge)
+                            myreader = sqlNative.ExecuteSqlReader(strSqlNoCharge)
                             While myreader.Read
                                 Dim indexValueToCompare = dtDateRange.Rows.IndexOf(dtDateRange.Select("MyMonthName='" & myreader("MyMonthName") & "'")(0))
 
@@ -306,7 +308,7 @@ Namespace ArchiOffice
                         End If
 
                         'internal
-                        Dim myDataReader = sqlNative.ExecuteSqlReader(strSqlInternal)
+                        myDataReader = sqlNative.ExecuteSqlReader(strSqlInternal)
                         While myDataReader.Read
                             Dim indexValueToCompare = dtDateRange.Rows.IndexOf(dtDateRange.Select("MyMonthName='" & myDataReader("MyMonthName") & "'")(0))
 
@@ -321,7 +323,7 @@ Namespace ArchiOffice
 
                         ' Reimb expenses v Non-reimb expenses
                         If Me.rdlReimbursable.SelectedItem.Text = "Reimb expenses" OrElse Me.rdlReimbursable.SelectedItem.Text = "All" Then
-                            Dim myreader = sqlNative.ExecuteSqlReader(strSqlReimbExpense)
+                            myreader = sqlNative.ExecuteSqlReader(strSqlReimbExpense)
                             While myreader.Read
                                 Dim indexValueToCompare = dtDateRange.Rows.IndexOf(dtDateRange.Select("MyMonthName='" & myreader("MyMonthName") & "'")(0))
 
@@ -333,7 +335,7 @@ Namespace ArchiOffice
                         End If
 
                         If Me.rdlReimbursable.SelectedItem.Text = "Non-reimb expenses" OrElse Me.rdlReimbursable.SelectedItem.Text = "All" Then
-                            Dim myreader = sqlNative.ExecuteSqlReader(strSqlNonReimbExpense)
+                            myreader = sqlNative.ExecuteSqlReader(strSqlNonReimbExpense)
                             While myreader.Read
                                 Dim indexValueToCompare = dtDateRange.Rows.IndexOf(dtDateRange.Select("MyMonthName='" & myreader("MyMonthName") & "'")(0))
 
@@ -362,6 +364,9 @@ Namespace ArchiOffice
                 End If
             Catch ex As Exception
                 'do nothing
+            Finally
+                If myreader IsNot Nothing Then myreader.Close()
+                If myDataReader IsNot Nothing Then myDataReader.Close()
             End Try
 
 

@@ -125,14 +125,14 @@ Partial Public Class Dashboard
                     Realization_Chart.Series.Clear()
                 Else
                     ViewState("FullQuery_Charge") = ViewState("FullQuery_Charge").ToString _
-                        .Replace("WHERE  TE.ol_client_id = 1", "WHERE  TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" + DateAdd(DateInterval.Year, -1, Today) + "' AND '" + Today + "' ") _
-                        .Replace("WHERE  T.ol_client_id = 1", "WHERE  T.ol_client_id = 1 AND T.slip_date BETWEEN '" + DateAdd(DateInterval.Year, -1, Today) + "' AND '" + Today + "' ")
+                        .Replace("WHERE  TE.ol_client_id = 1", "WHERE  TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" + gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) + "' AND '" + gf_ConvertToSystemDate(Today) + "' ") _
+                        .Replace("WHERE  T.ol_client_id = 1", "WHERE  T.ol_client_id = 1 AND T.slip_date BETWEEN '" + gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) + "' AND '" + gf_ConvertToSystemDate(Today) + "' ")
                     ViewState("FullQuery_NoCharge") = ViewState("FullQuery_NoCharge").ToString _
-                        .Replace("WHERE  TE.ol_client_id = 1", "WHERE  TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" + DateAdd(DateInterval.Year, -1, Today) + "' AND '" + Today + "' ") _
-                        .Replace("WHERE  T.ol_client_id = 1", "WHERE  T.ol_client_id = 1 AND T.slip_date BETWEEN '" + DateAdd(DateInterval.Year, -1, Today) + "' AND '" + Today + "' ")
+                        .Replace("WHERE  TE.ol_client_id = 1", "WHERE  TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" + gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) + "' AND '" + gf_ConvertToSystemDate(Today) + "' ") _
+                        .Replace("WHERE  T.ol_client_id = 1", "WHERE  T.ol_client_id = 1 AND T.slip_date BETWEEN '" + gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) + "' AND '" + gf_ConvertToSystemDate(Today) + "' ")
                     ViewState("Unionquery") = ViewState("Unionquery").ToString _
-                        .Replace("WHERE  TE.ol_client_id = 1", "WHERE  TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" + DateAdd(DateInterval.Year, -1, Today) + "' AND '" + Today + "' ") _
-                        .Replace("WHERE  T.ol_client_id = 1", "WHERE  T.ol_client_id = 1 AND  T.slip_date BETWEEN '" + DateAdd(DateInterval.Year, -1, Today) + "' AND '" + Today + "' ")
+                        .Replace("WHERE  TE.ol_client_id = 1", "WHERE  TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" + gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) + "' AND '" + gf_ConvertToSystemDate(Today) + "' ") _
+                        .Replace("WHERE  T.ol_client_id = 1", "WHERE  T.ol_client_id = 1 AND  T.slip_date BETWEEN '" + gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) + "' AND '" + gf_ConvertToSystemDate(Today) + "' ")
                 End If
 
                 'Get All Month in Range
