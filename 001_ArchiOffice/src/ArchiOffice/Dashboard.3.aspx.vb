@@ -231,7 +231,7 @@ Partial Public Class Dashboard
                         If ChartsDateRange.ToDate.HasValue Then
                             If ChartsDateRange.FromDate.Value.ToString() <> "" Then
                                 If ChartsDateRange.ToDate.Value.ToString() <> "" Then
-                                    ViewState("FullQuery") = ViewState("FullQuery").ToString().Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & CStr(AOCulture.gf_ConvertToSystemDate(CStr(ChartsDateRange.FromDate))) & "' AND '" & CStr(AOCulture.gf_ConvertToSystemDate(CStr(ChartsDateRange.ToDate))) & "' AND ")
+                                    ViewState("FullQuery") = ViewState("FullQuery").ToString().Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & CStr(AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate)) & "' AND '" & CStr(AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate)) & "' AND ")
                                 End If
                             End If
                         End If

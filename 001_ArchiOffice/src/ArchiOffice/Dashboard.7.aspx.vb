@@ -51,8 +51,8 @@ Partial Public Class Dashboard
                 Dim sDateFrom As Date
                 Dim sDateTo As Date
                 gp_selStaticDate(dt.Rows(0).Item("filter_range") & "", sDateFrom, sDateTo)
-                ChartsDateRange.FromDate = AOCulture.gf_ConvertToSystemDate(sDateFrom)
-                ChartsDateRange.ToDate = AOCulture.gf_ConvertToSystemDate(sDateTo)
+                ChartsDateRange.FromDate = sDateFrom
+                ChartsDateRange.ToDate = sDateTo
                 ViewState("DashBoard_HasFiltersSaved") = True
             Else
                 'No Filter range was used, check the Date From/To
@@ -329,12 +329,12 @@ Partial Public Class Dashboard
             o_ChartFilters.chart_id = Guid.Parse(hdn_charId.Value.ToString)
             ' With "-None-" as the range, no dates are saved even if the selector holds some.
             If ChartsDateRange.FromDate.ToString <> "" AndAlso Not ChartsDateRange.ddRange = "-None-" Then
-                o_ChartFilters.datefrom = AOCulture.gf_ConvertToSystemDate(CStr(ChartsDateRange.FromDate))
+                o_ChartFilters.datefrom = AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate)
             Else
                 o_ChartFilters.datefrom = Nothing
             End If
             If ChartsDateRange.ToDate.ToString <> "" AndAlso Not ChartsDateRange.ddRange = "-None-" Then
-                o_ChartFilters.dateto = AOCulture.gf_ConvertToSystemDate(CStr(ChartsDateRange.ToDate))
+                o_ChartFilters.dateto = AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate)
             Else
                 o_ChartFilters.dateto = Nothing
             End If

@@ -127,7 +127,7 @@ Namespace ArchiOffice
                             If ChartsDateRange.FromDate IsNot Nothing AndAlso ChartsDateRange.ToDate IsNot Nothing AndAlso ChartsDateRange.FromDate.Value.ToString <> "" AndAlso ChartsDateRange.ToDate.Value.ToString <> "" Then
                                 ' Dates are converted to the system format before they are
                                 ' embedded as SQL literals.
-                                whereAdded = "WHERE TE.Slip_Date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(CStr(ChartsDateRange.FromDate)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(CStr(ChartsDateRange.ToDate)) & "' AND "
+                                whereAdded = "WHERE TE.Slip_Date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND "
 
                                 ' Every filter works by replacing each "WHERE" in each stored
                                 ' query with "WHERE <condition> AND ", so conditions stack and the
