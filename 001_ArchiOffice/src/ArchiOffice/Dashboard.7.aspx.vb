@@ -51,8 +51,8 @@ Partial Public Class Dashboard
                 Dim sDateFrom As Date
                 Dim sDateTo As Date
                 gp_selStaticDate(dt.Rows(0).Item("filter_range") & "", sDateFrom, sDateTo)
-                ChartsDateRange.FromDate = AOCulture.gf_ConvertToSystemDate(sDateFrom)
-                ChartsDateRange.ToDate = AOCulture.gf_ConvertToSystemDate(sDateTo)
+                ChartsDateRange.FromDate = sDateFrom
+                ChartsDateRange.ToDate = sDateTo
                 ViewState("DashBoard_HasFiltersSaved") = True
             Else
                 'No Filter range was used, check the Date From/To
@@ -80,11 +80,13 @@ Partial Public Class Dashboard
             sFilterValue = dt.Rows(0).Item("userfilter") & ""
             If sFilterValue <> "" Then
                 ' The count comes from the comma split, so "a,b,c" shows "3 Principal(s)
-                ' Selected". Saved items are added to any existing selection.
+                ' Selected". A saved value no longer in the list is skipped.
                 txtPrincipal.Text = sFilterValue.Split(",").Length.ToString & " Principal(s) Selected"
                 For l As Integer = 0 To sFilterValue.Split(",").Length - 1
-                    chkPrincipal.Items(chkPrincipal.Items.IndexOf(chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)))).Selected = True
-                    ViewState("DashBoard_HasFiltersSaved") = True
+                    If chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)) IsNot Nothing Then
+                        chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)).Selected = True
+                        ViewState("DashBoard_HasFiltersSaved") = True
+                    End If
                 Next
             Else
                 'no value so clear every selection
@@ -101,8 +103,10 @@ Partial Public Class Dashboard
             If sFilterValue2 <> "" Then
                 txtDepartment.Text = sFilterValue2.Split(",").Length.ToString & " Department(s) Selected"
                 For l As Integer = 0 To sFilterValue2.Split(",").Length - 1
-                    chkDepartment.Items(chkDepartment.Items.IndexOf(chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)))).Selected = True
-                    ViewState("DashBoard_HasFiltersSaved") = True
+                    If chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)) IsNot Nothing Then
+                        chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)).Selected = True
+                        ViewState("DashBoard_HasFiltersSaved") = True
+                    End If
                 Next
             End If
 
@@ -325,12 +329,12 @@ Partial Public Class Dashboard
             o_ChartFilters.chart_id = Guid.Parse(hdn_charId.Value.ToString)
             ' With "-None-" as the range, no dates are saved even if the selector holds some.
             If ChartsDateRange.FromDate.ToString <> "" AndAlso Not ChartsDateRange.ddRange = "-None-" Then
-                o_ChartFilters.datefrom = AOCulture.gf_ConvertToSystemDate(CStr(ChartsDateRange.FromDate))
+                o_ChartFilters.datefrom = AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate)
             Else
                 o_ChartFilters.datefrom = Nothing
             End If
             If ChartsDateRange.ToDate.ToString <> "" AndAlso Not ChartsDateRange.ddRange = "-None-" Then
-                o_ChartFilters.dateto = AOCulture.gf_ConvertToSystemDate(CStr(ChartsDateRange.ToDate))
+                o_ChartFilters.dateto = AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate)
             Else
                 o_ChartFilters.dateto = Nothing
             End If
