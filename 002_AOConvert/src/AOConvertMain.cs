@@ -1505,6 +1505,7 @@ namespace AOConvert
                 {
                     pk = dr[3].ToString();
                 }
+                dr.Close();
             }
             return pk;
         }
@@ -1669,7 +1670,7 @@ namespace AOConvert
                 {
                     return 0;
                 }
-                fp_SetSharedFolderPermissions(pShareName, pDescription, "EVERYONE");
+                fp_SetSharedFolderPermissions(pShareName, pDescription, "Authenticated Users");
                 // apply folder permissions
                 DirectoryInfo dInfo = new DirectoryInfo(pFolderPath);
                 gp_ApplyFolderPermission(dInfo);
@@ -1710,7 +1711,7 @@ namespace AOConvert
                 // create an ACE applying the user permissions to the trustee
                 ManagementObject ace =
                   new ManagementClass(new ManagementPath("Win32_Ace"), null);
-                ace["AccessMask"] = 2032127;  // Applies to FULL CONTROL
+                ace["AccessMask"] = 1245631;  // Applies to CHANGE (read, write, delete)
                 ace["AceFlags"] = AceFlags.ObjectInherit | AceFlags.ContainerInherit;
                 ace["AceType"] = AceType.AccessAllowed;
                 ace["Trustee"] = trustee;
@@ -1750,8 +1751,8 @@ namespace AOConvert
             {
                 DeleteShare("AO2012_Docs");
                 ff_ShareFolder(sharedFolderpath, "AO2012_Docs", "");
-                // When no share for the folder is found, the lookup returns "". An exception
-                // returns the local path unchanged.
+                // When no share for the folder is found, or on an exception, the lookup returns
+                // the local path unchanged.
                 string localFolderName = ConvertLocalFolderPathToIPBasedUNCPath(sharedFolderpath);
 
                 string orgPath = localFolderName;
@@ -1788,7 +1789,7 @@ namespace AOConvert
                         return sRemoteName;
                     }
                 }
-                return sRemoteName;
+                return localFolderName;
             }
             catch (Exception Excep)
             {

@@ -215,6 +215,7 @@ namespace Test_Application
 
         private void fp_ConvertFromSybase()
         {
+            StreamWriter Errfile = null;
             try
             {
 
@@ -280,6 +281,8 @@ namespace Test_Application
                 catch (System.Exception)
                 {
                     s_UserID = "";
+                    if (oConnection != null)
+                        oConnection.Close();
                 }
 
                 if (s_UserID == "")
@@ -305,7 +308,6 @@ namespace Test_Application
                     IS_WIN_AUT = true;
                 }
 
-                StreamWriter Errfile;
                 string OutFileName;
 
                 // The date parts are not zero-padded. For example, 5 March 2013 gives
@@ -428,6 +430,8 @@ namespace Test_Application
             }
             catch (Exception ex)
             {
+                if (Errfile != null)
+                    Errfile.Close();
                 MessageBox.Show(ex.StackTrace .ToString());
                 System.Windows.Forms.Cursor.Current = Cursors.Default;
                 return;
@@ -438,7 +442,7 @@ namespace Test_Application
 
         private void fp_ConvertFromNet()
         {
-
+            StreamWriter Errfile = null;
             try
             {
                 string s_ConnectionString = null;
@@ -488,6 +492,8 @@ namespace Test_Application
                 catch (System.Exception)
                 {
                     s_UserID = "";
+                    if (oConnection != null)
+                        oConnection.Close();
                 }
 
                 if (s_UserID == "")
@@ -512,7 +518,6 @@ namespace Test_Application
                     IS_WIN_AUT = true;
                 }
 
-                StreamWriter Errfile;
                 string OutFileName;
 
                 OutFileName = Application.StartupPath + "\\AOCoverterLog_" + System.DateTime.Now.Month.ToString() + System.DateTime.Now.Day.ToString() + System.DateTime.Now.Year.ToString() + ".txt";
@@ -639,6 +644,8 @@ namespace Test_Application
             }
             catch (Exception ex)
             {
+                if (Errfile != null)
+                    Errfile.Close();
                 MessageBox.Show(ex.StackTrace.ToString());
                 System.Windows.Forms.Cursor.Current = Cursors.Default;
                 return;

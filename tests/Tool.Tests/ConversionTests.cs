@@ -117,7 +117,7 @@ namespace Tool.Tests
                 .Select(b => Regex.Replace(Regex.Replace(b, @"\buniqueidentifier\b", "int"), @"\bdatetime\b", "datetime2").Replace("DEFAULT (newid())", "")
                     .Replace("CREATE TABLE user_table ", "CREATE TABLE [user] ")
                     .Replace("CREATE TABLE transaction_table ", "CREATE TABLE [transaction] ").Replace("trans_no int,", ""));
-            // The database may be held open (the tool's failed source check leaves its connection open): its tables are made anew.
+            // The database may be held open (pooled connections of earlier runs): its tables are made anew.
             var drops = new[] { "DROP TABLE user_security_privilege" }.Concat(tables.Select(t => "DROP TABLE " + Regex.Match(t, @"CREATE TABLE (\S+)").Groups[1].Value));
             OleDbTests.Database("archioffice", drops.Concat(tables).Concat(rows).ToArray());
         }
@@ -228,7 +228,7 @@ namespace Tool.Tests
             string docs = Path.Combine(Path.GetTempPath(), Unique("conv2011_docs"));
             Directory.CreateDirectory(docs);
             Source2011(
-                "INSERT INTO ol_client (id, ol_client_id, major_version, minor_version, company_name) VALUES (1, 1, 2011, 200, 'Older Firm')",
+                "INSERT INTO ol_client (id, ol_client_id, major_version, minor_version, company_name, logo) VALUES (1, 1, 2011, 200, 'Older Firm', 0x0102)",
                 "INSERT INTO [user] (user_id, clc_user_name, status, is_active, is_deleted, is_licensed, ol_client_id) VALUES (7, 'Admin', 'Active', 1, 0, 1, 1)",
                 "INSERT INTO [user] (user_id, clc_user_name, status, is_active, is_deleted, is_licensed, ol_client_id) VALUES (8, 'Staff', 'Active', 1, 0, 1, 1)",
                 "INSERT INTO user_security_privilege (user_security_privilege_id, security_privilege_id, is_allowed, user_id, ol_client_id) VALUES (1, 1, 1, 7, 1)",
@@ -280,6 +280,7 @@ namespace Tool.Tests
             // 2013 updates; the tool made the new database without the script's seed rows (AONewDB.gb_FromConversion),
             // so the only firm is the source's
             Assert.Equal("2013|1|Older Firm", string.Join("|", Rows(target, "SELECT major_version, minor_version, company_name FROM ol_client").Single()));
+            Assert.Equal(new byte[] { 1, 2 }, Scalar(target, "SELECT logo FROM ol_client") as byte[]);
             Assert.Equal("Design fees", Scalar(target, $"SELECT invoice_title FROM invoice_options WHERE invoice_id = '{Id(21)}'"));
             Assert.Equal(26, Scalar(target, "SELECT COUNT(*) FROM home"));
             Assert.Equal(1, Scalar(target, "SELECT COUNT(*) FROM report WHERE report_id = '00000121-0000-0000-0000-000000000000'"));
