@@ -139,16 +139,16 @@ Namespace CrystalDecisions.CrystalReports.Engine
         End Sub
 
         ''' <summary>
-        ''' Writes the report to the file as plain UTF-8 text, whatever the format: for ExcelRecord
-        ''' the selected rows as CSV (a header line of column names, then one line per row); for the
-        ''' other formats (PDF, RTF) a line with the report's title, one line "name: value" per
-        ''' formula field, an empty line, then the same CSV.
+        ''' Writes the report to the file as plain UTF-8 text, whatever the format: for
+        ''' CharacterSeparatedValues the selected rows as CSV (a header line of column names, then one
+        ''' line per row); for the other formats (PDF, RTF, Excel record) a line with the report's
+        ''' title, one line "name: value" per formula field, an empty line, then the same CSV.
         ''' </summary>
         Public Sub ExportToDisk(ByVal formatType As ExportFormatType, ByVal fileName As String)
             Dim columns As DataColumn() = Nothing
             Dim rows As List(Of DataRow) = SelectedRows(columns)
             Dim sb As New StringBuilder()
-            If formatType <> ExportFormatType.ExcelRecord Then
+            If formatType <> ExportFormatType.CharacterSeparatedValues Then
                 sb.Append(Title).Append(vbCrLf)
                 For Each f As FormulaFieldDefinition In _dataDefinition.FormulaFields
                     sb.Append(f.Name).Append(": ").Append(f.DisplayText).Append(vbCrLf)

@@ -47,6 +47,7 @@ Namespace CrystalDecisions.Shared
         RichText = 2
         PortableDocFormat = 5
         ExcelRecord = 8
+        CharacterSeparatedValues = 10
     End Enum
 
     Public Enum ExportDestinationType
@@ -56,6 +57,11 @@ Namespace CrystalDecisions.Shared
     Public Enum CsvExportSectionsOption
         DoNotExport = 2
     End Enum
+
+    ''' <summary>Kept and not used: the CSV export writes the selected rows only.</summary>
+    Public Class CharacterSeparatedValuesFormatOptions
+        Public Property ReportSectionsOption As CsvExportSectionsOption
+    End Class
 
     Public Class DiskFileDestinationOptions
         Public Property DiskFileName As String = ""

@@ -257,9 +257,9 @@ Public Class DeployDatabaseChanges
             Return True
 
         Catch ex As Exception
-            ' The function then ends without a Return and yields False, the same value as an
+            ' The error goes on to the caller, so a failed patch is not taken for an
             ' already-current database. The stored version stays at the last checkpoint written.
-            success = False
+            Throw
         End Try
 
     End Function
@@ -312,7 +312,7 @@ Public Class DeployDatabaseChanges
                 & "CASE WHEN SUM(ISNULL(IL.clc_budget_fees_fixed,0)) > 0 THEN SUM(ISNULL(IL.clc_budget_percent, 0) * ISNULL(IL.clc_budget_fees_fixed, 0)) / SUM(ISNULL(IL.clc_budget_fees_fixed,0)) ELSE 0 END AS clc_budget_percent, " _
                 & "CASE WHEN SUM(ISNULL(IL.clc_budget_fees_fixed,0)) > 0 THEN SUM(ISNULL(IL.clc_actual_percent, 0) * ISNULL(IL.clc_budget_fees_fixed, 0)) / SUM(ISNULL(IL.clc_budget_fees_fixed,0)) ELSE 0 END AS clc_actual_percent, " _
                 & "CASE WHEN SUM(ISNULL(IL.clc_budget_fees_fixed,0)) > 0 THEN SUM(ISNULL(IL.clc_invoiced_fees_fixed,0)) / SUM(ISNULL(IL.clc_budget_fees_fixed,0)) ELSE 0 END AS clc_invoiced_percent" _
-                & " from project_phase PP INNER JOIN invoice_lineitems IL ON pp.project_phase_id = IL.project_phase_id WHERE invoice_id = '" + pInvId + "' AND parent_id = '" + pInvId + "'"
+                & " from project_phase PP INNER JOIN invoice_lineitems IL ON pp.project_phase_id = IL.project_phase_id WHERE invoice_id = '" + pInvId + "' AND parent_id = '" + pPhaseId + "'"
 
             With lcmd
                 .CommandText = ls_sql
@@ -333,10 +333,10 @@ Public Class DeployDatabaseChanges
                & "" & "" & lsqlDataReader("clc_invoiced_percent") & "," & lsqlDataReader("clc_invoiced_fees_fixed") & ", " & lsqlDataReader("invoice_bill_percent") & ", " & lsqlDataReader("invoice_bill_fees") & ", " _
                & "" & "" & lsqlDataReader("clc_invoiced_fees_remaining") & ", " & 1 & ", " & 1 & ")"
 
+                ' The reader must be closed before the insert and ExecuteScalar can use the same connection.
+                lsqlDataReader.Close()
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), ls_insertSql)
 
-                ' The reader must be closed before ExecuteScalar can use the same connection.
-                lsqlDataReader.Close()
                 ls_sql = "Select parent_id from project_phase PP WHERE project_phase_id = '" & pPhaseId & "'"
                 lcmd.CommandText = ls_sql
                 ' A NULL parent_id becomes "" here and ends the recursion. The recursion also ends
@@ -629,8 +629,8 @@ Public Class DeployDatabaseChanges
             Try
                 ' Every row is in the Added state, so Update issues only INSERTs.
                 lda.Update(ldst_InsertDataSet, sTableName)
-            Catch ex As Exception
-
+            Finally
+                lc_Conn.Close()
             End Try
             ldst_InsertDataSet.Dispose()
             lcmd.Dispose()

@@ -1142,14 +1142,14 @@ Partial Public Class report
         End If
         Dim CrExportOptions As ExportOptions
         ' Create the disk file destination options object we wln to use
-        ' and specify the name of the Excel file to export to
+        ' and specify the name of the CSV file to export to
         Dim CrDiskFileDestinationOptions As CrystalDecisions.Shared.DiskFileDestinationOptions
 
         CrExportOptions = New ExportOptions
 
         CrDiskFileDestinationOptions = ExportOptions.CreateDiskFileDestinationOptions
-        CrExportOptions.FormatOptions = CrystalDecisions.Shared.CsvExportSectionsOption.DoNotExport
-        CrExportOptions.ExportFormatType = CrystalDecisions.Shared.ExportFormatType.ExcelRecord
+        CrExportOptions.FormatOptions = New CrystalDecisions.Shared.CharacterSeparatedValuesFormatOptions With {.ReportSectionsOption = CrystalDecisions.Shared.CsvExportSectionsOption.DoNotExport}
+        CrExportOptions.ExportFormatType = CrystalDecisions.Shared.ExportFormatType.CharacterSeparatedValues
         CrExportOptions.ExportDestinationType = CrystalDecisions.Shared.ExportDestinationType.DiskFile
         CrDiskFileDestinationOptions.DiskFileName = ls_ServerPath
 
@@ -1233,6 +1233,7 @@ Partial Public Class report
         ls_ReportName = "../Reports/" & dr_ReportPath("name") & ".rpt"
       End If
     End If
+    If dr_ReportPath Is Nothing Then Return "Selected Report/Invoice Template does not exist."
 
     '---For SQL query---
     ls_SqlQuery = dr_ReportPath("sql_query")
@@ -1266,6 +1267,7 @@ Partial Public Class report
       Current.Session(key) = report.RptDoc_view_report
       Return String.Empty
     End If
+    ActionReturnMsg = "Selected Report/Invoice Template does not exist."
 ReportPath_Err:
     Return ActionReturnMsg
   End Function

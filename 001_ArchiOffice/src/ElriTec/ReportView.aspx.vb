@@ -270,6 +270,7 @@ Partial Public Class ReportView
                 ' An empty path from GetCorrectPath makes Load throw, which returns False.
                 objRpt.Load(Session.Item("s_FileName"))
             Catch strExcepLoadObjectReport As Exception
+                objRpt.Dispose()
                 Return False
             End Try
             Dim strMessage As String = ""
@@ -311,9 +312,8 @@ Partial Public Class ReportView
                         strAppendFormula = "(" + strAppendFormula + ")"
                     End If
                 End If
-                ' When both filters exist, the appended filter is assigned alone. The wrapped
-                ' existing formula is not part of the result.
-                objRpt.RecordSelectionFormula = strAppendFormula
+                ' When both filters exist, both must hold.
+                objRpt.RecordSelectionFormula = strExisitingFormula & " AND " & strAppendFormula
             End If
 
             If strExisitingFormula <> "" And strAppendFormula = "" Then
