@@ -252,6 +252,22 @@ Public Class DataClassTests
             Assert.True(r.Delete_report(id))
             Assert.False(r.Delete_report(id))
             Assert.Equal(Guid.Empty, report.GetReportID(name))
+            ' Printing a report that has no row says so.
+            Assert.Equal("Selected Report/Invoice Template does not exist.", report.PrintReport(name, 0, Nothing, Nothing, Nothing, Nothing, False))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Report_ExportWritesTheSelectedRowsAsCsv()
+        Using s As New AppSession
+            Dim rows As New DataTable()
+            rows.Columns.Add("INVID")
+            rows.Rows.Add("a,b")
+            Dim r As New report With {.ReportPath = "Reports/Invoice List.rpt", .sViewOption = "EXPORT", .dsViewReport = New DataView(rows)}
+            r.Load_report("", 0, Nothing, Nothing, False, Nothing)
+            Dim file As String = s.Context.Server.MapPath("Reports/Invoice List_" & s.UserId.ToString() & ".csv").Replace("\Reports\", "\ReportExport\")
+            Assert.Equal("INVID" & vbCrLf & """a,b""" & vbCrLf, IO.File.ReadAllText(file))
+            IO.File.Delete(file)
         End Using
     End Sub
 
@@ -278,6 +294,24 @@ Public Class DataClassTests
             Assert.True(CInt(s.Scalar("SELECT COUNT(*) FROM report WHERE flag_system = 1")) > 0)
             ' A current database is left alone.
             Assert.False(DeployDatabaseChanges.ApplySchemaPatches())
+
+            ' A failed patch reaches the caller, and the version stays at its last checkpoint: here a
+            ' leftover TEMP table stops the patch of 57.
+            s.Exec("UPDATE ol_client SET minor_version = 53")
+            s.Exec("CREATE TABLE TEMP (invoice_id uniqueidentifier)")
+            Assert.ThrowsAny(Of Exception)(Function() DeployDatabaseChanges.ApplySchemaPatches())
+            Assert.Equal(53, version())
+            s.Exec("DROP TABLE TEMP")
+            ' A system report kept as custom under a master report's id stops the reload of the
+            ' system reports, which the next start then repeats.
+            Dim kept As New Guid("00000122-0000-0000-0000-000000000000")
+            s.Exec("UPDATE ol_client SET minor_version = 80")
+            s.Exec("UPDATE report SET IsCustom = 1 WHERE report_id = @p0", kept)
+            Assert.ThrowsAny(Of Exception)(Function() DeployDatabaseChanges.ApplySchemaPatches())
+            Assert.Equal(80, version())
+            s.Exec("DELETE FROM report WHERE report_id = @p0", kept)
+            Assert.True(DeployDatabaseChanges.ApplySchemaPatches())
+            Assert.Equal(4, CInt(s.Scalar("SELECT COUNT(*) FROM report WHERE flag_system = 1")))
         End Using
     End Sub
 
