@@ -316,6 +316,18 @@ Public Class DataClassTests
     End Sub
 
     <Fact>
+    Public Sub SchemaPatches_AMissingParentLineItemTakesTheSumOfItsChildren()
+        Using s As New AppSession
+            Dim parent As Guid = Guid.NewGuid(), child As Guid = Guid.NewGuid(), project As Guid = Guid.NewGuid(), inv As Guid = Guid.NewGuid()
+            s.Exec("INSERT INTO project_phase (project_phase_id, project_id) VALUES (@p0, @p1)", parent, project)
+            s.Exec("INSERT INTO project_phase (project_phase_id, project_id, parent_id) VALUES (@p0, @p1, @p2)", child, project, parent)
+            s.Exec("INSERT INTO invoice_lineitems (invoice_lineitem_id, invoice_id, project_id, project_phase_id, amount) VALUES (newid(), @p0, @p1, @p2, 250)", inv, project, child)
+            GetType(DeployDatabaseChanges).GetMethod("fp_InsertMissingParent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {parent.ToString(), inv.ToString(), project.ToString()})
+            Assert.Equal(250.0, CDbl(s.Scalar("SELECT amount FROM invoice_lineitems WHERE invoice_id = @p0 AND project_phase_id = @p1", inv, parent)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Connection_LooksUpTheSiteConnection()
         ' SQLNative holds the configuration file's "ArchiOffice" entry, read once.
         Dim file As New Configuration.ExeConfigurationFileMap With {.ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}
