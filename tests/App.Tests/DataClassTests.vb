@@ -49,6 +49,12 @@ Public Class DataClassTests
             ' The checks stop at the first kind found: documents come before invoices.
             s.Exec("INSERT INTO document_contact (document_contact_id, document_id, contact_id, ol_client_id) VALUES (newid(), newid(), @p0, 1)", id)
             Assert.Contains("contributed Documents", Contact.CheckRecordsForContact(id))
+            ' A contact whose user is assigned a task of the client.
+            Dim userContact As Guid = NewContact(s), userId As Guid = Guid.NewGuid(), taskId As Guid = Guid.NewGuid()
+            s.Exec("INSERT INTO user_table (user_id, contact_id, ol_client_id) VALUES (@p0, @p1, 1)", userId, userContact)
+            s.Exec("INSERT INTO project_task (project_task_id, ol_client_id) VALUES (@p0, 1)", taskId)
+            s.Exec("INSERT INTO project_task_user (project_task_user_id, task_id, user_id, ol_client_id) VALUES (newid(), @p0, @p1, 1)", taskId, userId)
+            Assert.Contains("contributed Tasks", Contact.Delete(userContact))
         End Using
     End Sub
 
@@ -121,6 +127,7 @@ Public Class DataClassTests
             Assert.Equal("Bergen", New ContactAddressdetails(a.address_id).city)
             loaded.DeleteAddressDetails(contactId, 1)
             Assert.Equal(0, CInt(s.Scalar("SELECT COUNT(*) FROM address WHERE contact_id = @p0", contactId)))
+            Assert.Throws(Of ApplicationException)(Function() New ContactAddressdetails(a.address_id))
         End Using
     End Sub
 
@@ -158,9 +165,12 @@ Public Class DataClassTests
             Dim loaded As New ContactMiscellaneousDetails(m.contacts_misc_id)
             Assert.Equal("May 1", loaded.field_value)
             Assert.Equal(2, loaded.sort_order)
-            loaded.field_value = "June 2"
-            loaded.UpdateMiscellaneousDetails()
-            Assert.Equal("June 2", New ContactMiscellaneousDetails(m.contacts_misc_id).field_value)
+            ' More updates than the connection pool holds.
+            For i As Integer = 1 To 100
+                loaded.field_value = "June " & i
+                loaded.UpdateMiscellaneousDetails()
+            Next
+            Assert.Equal("June 100", New ContactMiscellaneousDetails(m.contacts_misc_id).field_value)
             loaded.DeleteMiscellaneousDetails(m.contacts_misc_id)
             Assert.Throws(Of ApplicationException)(Function() New ContactMiscellaneousDetails(m.contacts_misc_id))
         End Using

@@ -239,6 +239,11 @@ Public Class PanelTests
         Assert.Equal({"Member1 " & t & "|Active", "Member0 " & t & "|Inactive"}, rows("gridContact").Select(Function(r) r.Split("|"c)(0) & "|" & r.Split("|"c).Last()).ToArray())
         c.PostBack(fields:=Fields("hdnActiveInactive", members(0).ToString() & "^" & members(1).ToString()), button:="btnActive")
         Assert.Equal(2, CInt(SiteData.Scalar("SELECT SUM(is_active) FROM project_contact WHERE project_id = @p0", p)))
+
+        ' A folder removed since the tree was shown: the choice fails openly, the folder chosen before stays.
+        SiteData.Exec("DELETE FROM document WHERE document_id = @p0", photos)
+        Assert.ThrowsAny(Of Exception)(Sub() chooseFolder("Photos"))
+        Assert.Equal(root, SiteData.Scalar("SELECT photo_folder_id FROM project_misc WHERE project_id = @p0", p))
     End Sub
 
 End Class

@@ -1180,7 +1180,7 @@ Public Class Contact
         strRecordCount = "SELECT COUNT(PT.project_task_id) FROM project_task PT " & _
             "WHERE PT.ol_client_id = '" & HttpContext.Current.Session("gs_ol_client") & "'"
         strRecordCount &= " AND PT.project_task_id IN (SELECT PTU.task_id " & _
-            "FROM project_task_user PTU WHERE PTU.user_id = '" & contact_id.ToString & "')"
+            "FROM project_task_user PTU INNER JOIN [user_table] U ON PTU.user_id = U.user_id WHERE U.contact_id = '" & contact_id.ToString & "')"
         If Integer.Parse(mdlData.gf_ExecuteQueryScalar(strRecordCount, HttpContext.Current.Session("cnGlobal"))) > 0 Then
             strError = "This Contact can not be deleted.\n"
             strError &= "This Contact has contributed Tasks to the system.\n"

@@ -26,8 +26,8 @@ Public Class ContactAddressdetails
     ''' </summary>
     ''' <param name="id">The id.</param>
     Public Sub New(ByVal id As Guid)
-        ' This constructor does not call SetDefaultValues. Fields whose columns are NULL, or all
-        ' fields if no row is found, keep their initializers rather than the schema defaults.
+        ' This constructor does not call SetDefaultValues. Fields whose columns are NULL keep
+        ' their initializers rather than the schema defaults.
         Try
             Dim ReaderCom As SqlDataReader
             Dim _sqlwrapper As New SQLNative
@@ -46,7 +46,7 @@ Public Class ContactAddressdetails
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -407,7 +407,7 @@ Public Class ContactAddressdetails
     Protected Sub SetDefaultValues()
         Dim data As DataTable
         Dim _wrapper As New SQLNative
-        data = _wrapper.ExecuteSqlDatatable("SELECT column_default FROM information_schema.columns WHERE table_name = 'address';")
+        data = _wrapper.ExecuteSqlDatatable("SELECT column_default FROM information_schema.columns WHERE table_name = 'address' ORDER BY ordinal_position;")
         If Not data Is Nothing Then
 
             'Mailing_flag

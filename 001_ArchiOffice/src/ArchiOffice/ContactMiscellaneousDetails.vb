@@ -257,6 +257,7 @@ Public Class ContactMiscellaneousDetails
             ' If no row has this contacts_misc_id, nothing changes and no error is raised here.
             commandText = String.Format("Update contact_misc Set {0} Where contacts_misc_id = @contacts_misc_id", sqlText.ToString)
             reader = .ExecuteSqlReader(commandText)
+            reader.Close()
 
         End With
 

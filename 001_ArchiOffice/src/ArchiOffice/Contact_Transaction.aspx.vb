@@ -44,9 +44,10 @@ Partial Public Class Contact_Transaction
               "FROM " & vbTab & "invoice I  " & _
               "WHERE  I.contact_id ='" & Session("ContactId").ToString & "' AND I.flag_finalized =1"
 
-            ' Appending "" turns a null scalar into an empty string, and Val gives 0 for it, so a
-            ' contact with no finalized invoices has a total of 0.
-            ld_InvTotal = Val(gf_ExecuteQueryScalar(ls_Query, Session("cnGlobal")) & "")
+            ' The total comes back as text in the current culture. A null scalar comes back as an
+            ' empty string, which TryParse reads as 0, so a contact with no finalized invoices has a
+            ' total of 0.
+            Double.TryParse(gf_ExecuteQueryScalar(ls_Query, Session("cnGlobal")), ld_InvTotal)
             fd_Acct_Balance = CDec(ld_InvTotal - ld_payments)
 
         End If

@@ -62,7 +62,7 @@ Partial Public Class ProjectGeneral
             fp_FillProjectPhotoGrid(nodepath)
 
         Catch ex As Exception
-
+            Throw
         End Try
 
 

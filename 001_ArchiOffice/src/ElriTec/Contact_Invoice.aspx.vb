@@ -114,12 +114,13 @@ Public Class Contact_Invoice
 
             'This is used to get the contact balance & Retainer
             Dim contactId As New Guid(Session("ContactId").ToString())
-            Dim fd_ContactPaid As Decimal = CDec(Val(Contact.gf_ContactTotalPaid(contactId, 1) & ""))
+            Dim fd_ContactPaid As Decimal = Contact.gf_ContactTotalPaid(contactId, 1)
 
             Dim ls_sqlBal As String
             ls_sqlBal = "SELECT  SUM(ROUND(isnull( I.invoice_amount,0),2))   FROM 	invoice I  WHERE  I.contact_id ='" & Session("ContactId").ToString() & "' AND I.flag_finalized =1"
 
-            Dim balamt As Double = Val(gf_ExecuteQueryScalar(ls_sqlBal, Session("cnGlobal")) & "")
+            Dim balamt As Double
+            Double.TryParse(gf_ExecuteQueryScalar(ls_sqlBal, Session("cnGlobal")), balamt)
 
             fd_acct_Balance = CDec(balamt - fd_ContactPaid)
 
@@ -132,7 +133,7 @@ Public Class Contact_Invoice
             ls_sql += "T.ol_client_id = '" & Session("gs_ol_client").ToString & "' " & _
                          "AND T1.Contact_id='" & Session("ContactId").ToString() & "';"
 
-            fd_Ret_Balance = CDec(Val(gf_ExecuteQueryScalar(ls_sql, Session("cnGlobal")) & ""))
+            Decimal.TryParse(gf_ExecuteQueryScalar(ls_sql, Session("cnGlobal")), fd_Ret_Balance)
 
             grid_invoice.DataSource = ldt_invoices
             grid_invoice.DataBind()
