@@ -75,6 +75,16 @@ Public Class DataClassTests
             Assert.Equal("green|0", read(green))
             Assert.Equal("yellow|-50", read(yellow))
             Assert.False(CBool(Contact.gf_BillingColor("not a contact id")))
+            ' A culture whose decimal separator is a comma keeps the cents.
+            Dim cents As Guid = NewContact(s), culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            bill(cents, 100.75)
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                Assert.True(CBool(Contact.gf_BillingColor(cents.ToString())))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
+            Assert.Equal("red|100.75", read(cents))
         End Using
     End Sub
 

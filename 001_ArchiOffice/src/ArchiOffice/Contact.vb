@@ -534,9 +534,9 @@ Public Class Contact
                           " WHERE contact_id = '" & Guid.Parse(pContactID).ToString() & _
                               "' AND remit_date < '" & CStr(AOCulture.gf_ConvertToSystemDate(CStr(System.DateTime.Today))) & _
                            "'"
-            ' Invoices count only when remit_date is strictly before today. An empty scalar result
-            ' becomes 0 through Val.
-            lDblBilled = Val(mdlData.gf_ExecuteQueryScalar(lStrBuilder, HttpContext.Current.Session("cnGlobal")) & "")
+            ' Invoices count only when remit_date is strictly before today. The sum comes back as
+            ' text in the current culture; an empty scalar result becomes 0 through TryParse.
+            Decimal.TryParse(mdlData.gf_ExecuteQueryScalar(lStrBuilder, HttpContext.Current.Session("cnGlobal")), lDblBilled)
             'Paid to Date
             lStrBuilder = "SELECT SUM(ISNULL(amount, 0)) " & _
                           "  FROM transaction_table" & _
@@ -544,7 +544,7 @@ Public Class Contact
             lStrBuilder &= " AND transaction_date <= '" & CStr(AOCulture.gf_ConvertToSystemDate(CStr(System.DateTime.Today))) & "'"
             ' Payments count up to and including today. Payments flagged as going to the retainer
             ' are left out, so retainer deposits do not lower the balance.
-            lDblPaid = Val(mdlData.gf_ExecuteQueryScalar(lStrBuilder, HttpContext.Current.Session("cnGlobal")) & "")
+            Decimal.TryParse(mdlData.gf_ExecuteQueryScalar(lStrBuilder, HttpContext.Current.Session("cnGlobal")), lDblPaid)
             ' lDblBalance is a String, so the difference becomes text here and is turned back into
             ' a number by CDbl below.
             lDblBalance = lDblBilled - lDblPaid
