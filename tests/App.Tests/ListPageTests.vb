@@ -82,6 +82,13 @@ Public Class ListPageTests
             Assert.Equal({filter(2) & " " & t}, names())
             c.PostBack(filter(0), fields:=F(filter(0), If(filter(0) = "ddlStatus", "", Guid.Empty.ToString())))
         Next
+        ' An event with two users is found by each of them.
+        SiteData.Exec("INSERT INTO event_attendee (event_attendee_id, event_id, user_id, ol_client_id) VALUES (newid(), @p0, @p1, 1)", e2, u)
+        c.PostBack("ddlAssignedUser", fields:=F("ddlAssignedUser", u.ToString()))
+        Assert.Equal({"Alpha " & t, "Beta " & t}, names())
+        c.PostBack("ddlAssignedUser", fields:=F("ddlAssignedUser", other.ToString()))
+        Assert.Equal({"Beta " & t}, names())
+        c.PostBack("ddlAssignedUser", fields:=F("ddlAssignedUser", Guid.Empty.ToString()))
         c.PostBack("txtdateto", fields:=F("txtFromDate", Day(start.AddDays(1)), "txtdateto", Day(start.AddDays(5))))
         Assert.Equal({"Beta " & t}, names())
 
@@ -153,6 +160,17 @@ Public Class ListPageTests
         ' The users' synchronisation learns of the deleted events, with their sync ids.
         Assert.Equal(1, rows("user_sync_event"))
         Assert.Equal({"o" & ids(0), "o" & ids(1)}, SiteData.Table("SELECT sync_id_outlook FROM sync_deleted_items WHERE user_id = @p0 AND item_type = 'Event' ORDER BY event_id", u).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
+
+        ' Neither a user without the rights nor an event of another firm is deleted or duplicated.
+        Dim outsider As PageClient = SignedIn(SiteData.NewUser("Outsider " & t, allowAll:=False))
+        outsider.GetPage("Cal/EventList.aspx?page=Calendar")
+        outsider.PostBack(fields:=F("hiddenEventID", ids(3).ToString()), button:="cmdPnlDeleteCurrentEvent")
+        outsider.PostBack("fpDuplicateRecord", ids(3).ToString())
+        SiteData.Exec("UPDATE event SET ol_client_id = 2 WHERE event_id = @p0", ids(3))
+        c.PostBack(fields:=F("hiddenEventID", ids(3).ToString()), button:="cmdPnlDeleteCurrentEvent")
+        c.PostBack("fpDuplicateRecord", ids(3).ToString())
+        SiteData.Exec("UPDATE event SET ol_client_id = 1 WHERE event_id = @p0", ids(3))
+        Assert.Equal(1, CInt(SiteData.Scalar("SELECT COUNT(*) FROM event WHERE name = @p0", "Ev3 " & t)))
 
         ' A duplicate: a new event with the attendees and documents of the first, then opened.
         c.GetPage("Cal/EventList.aspx?page=Calendar")
@@ -387,6 +405,9 @@ Public Class ListPageTests
             Assert.Contains("style=""color:Red;"">Idle " & t & "<", grid)
             Assert.Contains("""Sort by Employee"">Busy " & t & "<", grid)
             Assert.Equal(range, PageClient.FormFields(c.Html)("hdnRange"))
+            ' A range with a start date only runs from that day to the last slip.
+            c.PostBack("lnkRefresh", fields:=F("hdnRange", "Custom," & Day(monday.AddDays(7)) & ","))
+            Assert.Equal("9.00", row("Busy " & t)(1))
         Finally
             SiteData.Exec("UPDATE ol_client SET eff_control_hrs = @p0, eff_threshold = @p1", saved.Rows(0)(0), saved.Rows(0)(1))
         End Try

@@ -133,6 +133,9 @@ Public Class ModuleTests
             Dim html As String = output.ToString()
             Assert.Contains("alert('Can\u0027t open it');", html)
         End Using
+        ' Each quote is escaped for a single-quoted script string: one letter between two, and one at the end.
+        Assert.Equal("say \'a\' now", Alert.RemoveSingleQuotes("say 'a' now"))
+        Assert.Equal("the users\'", JS.RemoveSingleQuotes("the users'"))
     End Sub
 
 End Class

@@ -40,9 +40,9 @@ Public Class Alert
     'Escapes the single quotes in the string
     Public Shared Function RemoveSingleQuotes(ByVal pStringWithQuotes As String) As String
         ' A quote is escaped only when a word character, whitespace, a listed symbol or another
-        ' quote comes before it and a non-quote comes after it, so "it's" becomes "it\'s" but a
-        ' quote at the end is left alone.
-        Dim v_Query As New Regex("(\w'|\s'|!'|@'|#'|\$'|%'|\^'|&'|\*'|\('|\)'|\-'|\+'|='|:'|;'|""'|,'|<'|\.'|>'|/'|\?'|\['|\]'|\{'|\}'|'')[^\']")
+        ' quote comes before it and no quote comes after it, so "it's" becomes "it\'s" and a
+        ' quote at the end is escaped too; what follows the quote is not taken into the match.
+        Dim v_Query As New Regex("(\w'|\s'|!'|@'|#'|\$'|%'|\^'|&'|\*'|\('|\)'|\-'|\+'|='|:'|;'|""'|,'|<'|\.'|>'|/'|\?'|\['|\]'|\{'|\}'|'')(?!')")
         Dim v_Matches As MatchCollection = v_Query.Matches(pStringWithQuotes)
         Dim v_Counter As Integer
         For v_Counter = 0 To v_Matches.Count - 1

@@ -109,7 +109,7 @@ Public Class CalendarFilter
             sSql = sSql & " ON a.event_id = b.event_id)"
 
             sSql = sSql & " ) UC ON E.event_id=UC.event_id"
-            sSql = sSql & " LEFT JOIN ( SELECT event_attendee_id, event_id, (SELECT MAX(CONVERT(VARCHAR(50), user_id)) from event_attendee EA2 where EA1.event_id=EA2.event_id) as user_id,  "
+            sSql = sSql & " LEFT JOIN ( SELECT event_attendee_id, event_id, user_id,  "
             sSql = sSql & " contact_id,  description,  clc_user_name, ol_client_id, clc_event_conflict FROM event_attendee EA1) EA ON E.event_id = EA.event_id "
             sSql = sSql & " LEFT JOIN project P ON E.project_id = P.project_id "
 

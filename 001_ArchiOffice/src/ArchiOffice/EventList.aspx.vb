@@ -127,6 +127,8 @@ Partial Public Class EventList
             If Not (lDataTable Is Nothing) Then
                 If lDataTable.Rows.Count > 0 Then
                     Session("EventListIDs") = String.Join("|.", lDataTable.AsEnumerable().Select(Function(er) Convert.ToString(er.Field(Of Integer)("event_id"))).ToArray)
+                Else
+                    Session("EventListIDs") = ""
                 End If
             End If
 
@@ -179,6 +181,7 @@ Partial Public Class EventList
         ' delete only that entry
         Dim lEventID As Long
         Long.TryParse(hiddenEventID.Value, lEventID)
+        If Not fp_EventAllowed("event_id", lEventID, 1, 2) Then Exit Sub
 
         gpAddIn_sync_deleted_items(hiddenEventID.Value, False, "", False, False)
 
@@ -195,6 +198,8 @@ Partial Public Class EventList
     Protected Sub cmdPnlDeletewholeSeries_Click(sender As Object, e As System.EventArgs) Handles cmdPnlDeletewholeSeries.Click
         ' delete all entries in a recurrence series
         Dim lRecurrenceID As String = hiddenEventRecurrenceID.Value.Replace("'", "''")
+        Dim lRecurrenceGuid As Guid
+        If Not Guid.TryParse(hiddenEventRecurrenceID.Value, lRecurrenceGuid) OrElse Not fp_EventAllowed("event_recurrence_id", lRecurrenceGuid, 1, 2) Then Exit Sub
 
         gpAddIn_sync_deleted_items(hiddenEventRecurrenceID.Value, True, "", False, False)
 
@@ -248,6 +253,7 @@ Partial Public Class EventList
 
         Dim lEventID As Long
         Long.TryParse(pEID, lEventID)
+        If Not fp_EventAllowed("event_id", lEventID, 8, 9) Then Exit Sub
         Dim lSQLStatement As String = "SELECT * FROM event WHERE event_id = " & lEventID
         Dim lEvent_idDataAdapter As New SqlDataAdapter(lSQLStatement, CType(HttpContext.Current.Session("cnGlobal"), SqlConnection))
         Dim lDataTable As New DataTable
@@ -326,6 +332,22 @@ Partial Public Class EventList
 
         Response.Redirect("../Cal/CalendarDetailView.aspx?SelectedTab=EventDetails&pEventID=" & newEventId & "&Page=Calendar")
     End Sub
+
+    ''' <summary>
+    ''' True when the event (or the series) named by pColumn = pID is one of the session's firm and the
+    ''' user's right in Session("CalenderSec") allows it: at pOwnIndex for an event the user created, at
+    ''' pOthersIndex for another's, as gridEventList_ItemDataBound offers the row's icons.
+    ''' </summary>
+    Private Function fp_EventAllowed(ByVal pColumn As String, ByVal pID As Object, ByVal pOwnIndex As Integer, ByVal pOthersIndex As Integer) As Boolean
+        Dim lDataTable As New DataTable
+        Using lAdapter As New SqlDataAdapter("SELECT created_by_id FROM event WHERE " & pColumn & " = @id AND ol_client_id = @ol_client_id", CType(Session("cnGlobal"), SqlConnection))
+            lAdapter.SelectCommand.Parameters.AddWithValue("@id", pID)
+            lAdapter.SelectCommand.Parameters.AddWithValue("@ol_client_id", Session("gs_ol_client"))
+            lAdapter.Fill(lDataTable)
+        End Using
+        If lDataTable.Rows.Count = 0 Then Return False
+        Return Session("CalenderSec")(If(lDataTable.Rows(0)(0).ToString = Session("gs_user_id").ToString, pOwnIndex, pOthersIndex)) <> "0"
+    End Function
 
     Private Sub gridEventList_PageIndexChanged(ByVal source As System.Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs) Handles gridEventList.PageIndexChanged
         gridEventList.CurrentPageIndex = e.NewPageIndex
@@ -425,7 +447,7 @@ Nextiteration:
             lsReportName = "Event List"
             lsEventIds = Session("EventListIDs")
             lsEventIds = lsEventIds.Replace("|.", ",")
-            lsCriteria = "EVENTID IN (" & lsEventIds & ")"
+            lsCriteria = "EVENTID IN (" & If(lsEventIds = "", "0", lsEventIds) & ")"
             Dim lsSessionName As String = "ReportDocument_" & lsReportName
             If report.PrintReport(lsReportName, 0, llValue, Nothing, Nothing, Nothing, False, lsCriteria) = String.Empty Then
                 If Not Session(lsSessionName) Is Nothing Then

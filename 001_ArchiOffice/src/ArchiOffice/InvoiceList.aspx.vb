@@ -449,7 +449,7 @@ Partial Class InvoiceList
         Try
             reportname = "Invoice List"
             ' For example INVID IN ('id1','id2'), taken from the last list this page bound.
-            filterstring = "INVID IN (" & Session("invoiceIDs") & ")"
+            filterstring = "INVID IN (" & If(Session("invoiceIDs") & "" = "", "'" & Guid.Empty.ToString & "'", Session("invoiceIDs")) & ")"
             sSessionName = "ReportDocument_" & reportname
 
             ' An empty return string is treated as success.

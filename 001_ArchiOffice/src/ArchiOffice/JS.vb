@@ -93,7 +93,7 @@ Public Class JS
 
     'Escapes the single quotes in the string
     Public Shared Function RemoveSingleQuotes(ByVal pStringWithQuotes As String) As String
-        Dim v_Query As New Regex("(\w'|\s'|!'|@'|#'|\$'|%'|\^'|&'|\*'|\('|\)'|\-'|\+'|='|:'|;'|""'|,'|<'|\.'|>'|/'|\?'|\['|\]'|\{'|\}'|'')[^\']")
+        Dim v_Query As New Regex("(\w'|\s'|!'|@'|#'|\$'|%'|\^'|&'|\*'|\('|\)'|\-'|\+'|='|:'|;'|""'|,'|<'|\.'|>'|/'|\?'|\['|\]'|\{'|\}'|'')(?!')")
         Dim v_Matches As MatchCollection = v_Query.Matches(pStringWithQuotes)
         Dim v_Counter As Integer
         For v_Counter = 0 To v_Matches.Count - 1
@@ -166,8 +166,8 @@ Public Class JS
         attributes_IE = "dialogHeight:" + pHeight + "px;"
         attributes_IE = attributes_IE + "dialogWidth:" + pWidth + "px;"
 
-        attributes_IE += "dialogTop:"" + calcTop + ""px;"
-        attributes_IE += "dialogLeft:"" + calcLeft + ""px;"
+        attributes_IE += "dialogTop:' + calcTop + 'px;"
+        attributes_IE += "dialogLeft:' + calcLeft + 'px;"
 
 
         Dim attributes_FF As String = ""

@@ -53,8 +53,8 @@ Partial Public Class UsersQuickView
         If Not (DateFilterArr(1) = "") Then : sDateFrom = AOCulture.gf_ConvertToSystemDate(hdnRange.Value.Split(",")(1)) : End If
         If Not (DateFilterArr(2) = "") Then : sDateTo = AOCulture.gf_ConvertToSystemDate(hdnRange.Value.Split(",")(2)) : End If
 
-        If sDateFrom = "" And sDateTo = "" Then
-            sDateFrom = gf_ExecuteQueryScalar("Select MIN(slip_date) FROM time_expense", Session("cnGlobal"))
+        If sDateFrom = "" Or sDateTo = "" Then
+            If sDateFrom = "" Then sDateFrom = gf_ExecuteQueryScalar("Select MIN(slip_date) FROM time_expense", Session("cnGlobal"))
             If Not IsDate(sDateTo) Then sDateTo = gf_ExecuteQueryScalar("Select MAX(slip_date) FROM time_expense", Session("cnGlobal"))
             If Not IsDate(sDateTo) Then sDateTo = DateAdd(DateInterval.Year, 10, CDate(Today.Date))
             If sDateFrom = "" Then sDateFrom = Today.Date
