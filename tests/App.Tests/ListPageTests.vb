@@ -355,8 +355,11 @@ Public Class ListPageTests
         lists.GetPage("TimeExpense/PhaseJobCodeList.ashx?pid=" & s.ProjectId.ToString())
         Assert.Contains("""name"":""Phase1 " & s.Tag & """", lists.Html)
         Assert.Contains("""name"":""Job " & s.Tag & """", lists.Html)
+        ' A billed slip keeps its phase.
+        SiteData.Exec("UPDATE time_expense SET completion_image = '../AO_Images/slip_billed.png' WHERE time_expense_id = @p0", s.Billed)
         c.PostBack(fields:=F("hdnoptionChose", "1", "newPhaseID", s.Phases(1).ToString(), "txtPhase", "Phase1 " & s.Tag), button:="btnUpdatePhJb")
-        Assert.Equal(s.Phases(1), CType(Slip(s.Time, "phase_id"), Guid))
+        Assert.Equal({s.Phases(1), s.Phases(0)}, {CType(Slip(s.Time, "phase_id"), Guid), CType(Slip(s.Billed, "phase_id"), Guid)})
+        SiteData.Exec("UPDATE time_expense SET completion_image = '../AO_Images/slip_complete.png' WHERE time_expense_id = @p0", s.Billed)
         c.PostBack(fields:=F("hdnoptionChose", "2", "newJobCode", s.JobCode.ToString(), "txtjobCode", "Job " & s.Tag), button:="btnUpdatePhJb")
         Assert.Equal(s.JobCode, CType(Slip(s.Time, "job_code_id"), Guid))
         c.PostBack(fields:=F("hdnoptionChose", "0", "newPhaseID", s.Phases(0).ToString(), "newJobCode", s.JobCode.ToString()), button:="btnUpdatePhJb")
