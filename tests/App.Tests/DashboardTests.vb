@@ -315,6 +315,14 @@ Public Class DashboardTests
             Assert.Equal(1000 - 100 - 380 - 450, CDbl(performance(5)), 2)
             Assert.Contains("display:none", c.Element("div5"))
 
+            ' On a server whose dates are day first, the default year of each chart is the same.
+            HostedSite.Host.SetCulture("en-GB")
+            c = SignedIn(d.UserId, HostedSite.Client())
+            AssertOpenCharts(c, New Dictionary(Of String, String))
+            AssertSeries(ChartSeries(c, "chart_Hrs")("Charge"), Stored(HoursChart, "Charge", "Hours"))
+            AssertSeries(ChartSeries(c, "chart_time_expense")("Charge"), Stored(TEChart, "Charge", "FEES"))
+            HostedSite.Host.SetCulture("")
+
             ' A saved time & expense filter of this user's principal: the chart holds this user's slips only.
             SiteData.Exec("INSERT INTO ChartFilters (chart_filter_id, user_id, form_name, chart_id, filter_range, userfilter, departmentfilter, flagExcludeCurMonth, flagActiveProjects, ChargeStatus, reimbStatus, ol_client_id) " &
                           "VALUES (newid(), @p0, 'Dashboard', @p1, '-None-', @p2, '', 0, 0, 0, 0, 1)", d.UserId, New Guid(TEChart), d.UserId.ToString())
@@ -328,6 +336,7 @@ Public Class DashboardTests
             Assert.DoesNotContain("checked", c.Element("chkRealization"))
             Assert.DoesNotContain("checked", c.Element("chkProjects"))
         Finally
+            HostedSite.Host.SetCulture("")
             HostedSite.Host.SetEdition("")
         End Try
     End Sub

@@ -89,6 +89,11 @@ Public Class SiteHost
         GetType(ArchiOffice.SQLNative).Assembly.GetType("ArchiOffice.TimeLockRegLic").GetField("gs_ProdFlavorFullName").SetValue(Nothing, edition)
     End Sub
 
+    ''' <summary>The culture the hosted site's requests run under, as a server's locale sets it.</summary>
+    Public Sub SetCulture(ByVal name As String)
+        System.Globalization.CultureInfo.DefaultThreadCurrentCulture = New System.Globalization.CultureInfo(name)
+    End Sub
+
     ''' <summary>Runs one request; gives status, Location, Set-Cookie (comma-joined) and the body.</summary>
     Public Function Process(ByVal method As String, ByVal page As String, ByVal query As String, ByVal cookie As String, ByVal contentType As String, ByVal body As Byte()) As String()
         Dim request As New Request(page, query, method, cookie, contentType, body)

@@ -13,8 +13,8 @@ Public Class PanelTests
 
     ''' <summary>Signs the user in, opens the contact or project page showing the panel, then the panel
     ''' itself (the page's frame).</summary>
-    Private Shared Function OpenPanel(ByVal userId As Guid, ByVal page As String, ByVal panel As String) As PageClient
-        Dim c As New PageClient()
+    Private Shared Function OpenPanel(ByVal userId As Guid, ByVal page As String, ByVal panel As String, Optional ByVal client As PageClient = Nothing) As PageClient
+        Dim c As PageClient = If(client, New PageClient())
         c.SignIn(userId.ToString())
         c.GetPage(page & "&PanelToShow=" & Uri.EscapeDataString(panel))
         Assert.Contains("src=""" & panel & """", c.Html)
@@ -91,6 +91,23 @@ Public Class PanelTests
         Assert.Contains("has been generated", c.Html)
         Assert.Equal({"500.00", "200.00"}, amounts().OrderByDescending(Function(x) x.Length).ThenByDescending(Function(x) x).ToArray())
         Assert.Equal(1, CInt(SiteData.Scalar("SELECT COUNT(*) FROM invoice WHERE invoice_id = (SELECT invoice_id FROM time_expense WHERE time_expense_id = @p0) AND contact_id = @p1 AND invoice_amount = 200", slipId, contactId)))
+
+        ' On a server whose decimal separator is a comma, both panels' balances keep their cents.
+        contactId = NewClient(userId, a, b)
+        SiteData.Exec("UPDATE invoice SET contact_id = @p0 WHERE invoice_id = @p1", contactId, SiteData.NewInvoice(a, Today.AddDays(-40), 1000.5, 1000.5))
+        NewTransaction(contactId, a, 1, Today.AddDays(-30), "Payment", 600.25)
+        NewTransaction(contactId, a, 2, Today.AddDays(-30), "Retainer", 300.25, toRetainer:=1)
+        Try
+            HostedSite.Host.SetCulture("de-DE")
+            c = OpenPanel(userId, "Contact/ContactEdit.aspx?Page=Contact&ContactId=" & contactId.ToString(), "Contact_Invoice.aspx", HostedSite.Client())
+            Assert.Equal({"$400.25", "$300.25"}, {Box(c, "txtAcctBalValue"), Box(c, "txtRetBal")})
+            c = OpenPanel(userId, "Contact/ContactEdit.aspx?Page=Contact&ContactId=" & contactId.ToString(), "Contact_Transaction.aspx", HostedSite.Client())
+            Assert.Contains("lnkrefundAmount"">$400.25<", c.Html)
+            c.PostBack("TransFilter_FromDate", fields:=Fields("TransFilter_FromDate", Day(New Date(Today.Year + 1, 1, 20))))
+            Assert.Equal("$0.00", Box(c, "txtpayment"))
+        Finally
+            HostedSite.Host.SetCulture("")
+        End Try
     End Sub
 
     <Fact>

@@ -125,7 +125,7 @@ Partial Public Class Contact_Transaction
                 ' The box is rewritten in system date format. PreRender applies the display format
                 ' again.
                 TransFilter_FromDate.Text = AOCulture.gf_ConvertToSystemDate(TransFilter_FromDate.Text)
-                If Not DateTime.TryParse(TransFilter_FromDate.Text, dateFrom) Then
+                If Not DateTime.TryParse(TransFilter_FromDate.Text, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dateFrom) Then
                     ' A blank or unparseable start date falls back to 200 years ago, which in
                     ' effect removes the lower bound.
                     dateFrom = DateTime.Now.AddYears(-200).Date
@@ -135,7 +135,7 @@ Partial Public Class Contact_Transaction
             End If
             If Not String.IsNullOrEmpty(TransFilter_ToDate.Text) Then
                 TransFilter_ToDate.Text = AOCulture.gf_ConvertToSystemDate(TransFilter_ToDate.Text)
-                If Not DateTime.TryParse(TransFilter_ToDate.Text, dateTo) Then
+                If Not DateTime.TryParse(TransFilter_ToDate.Text, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dateTo) Then
                     ' A blank end date becomes 100 years ahead, and an unparseable one becomes
                     ' year 9499. Either way there is in effect no upper bound.
                     dateTo = DateTime.MaxValue.AddYears(-500).Date
@@ -144,7 +144,7 @@ Partial Public Class Contact_Transaction
                 dateTo = DateTime.Now.AddYears(+100).Date
             End If
 
-            ls_GridSql += " AND T.transaction_date BETWEEN '" & dateFrom & "' AND '" & dateTo & "'"
+            ls_GridSql += " AND T.transaction_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(dateFrom) & "' AND '" & AOCulture.gf_ConvertToSystemDate(dateTo) & "'"
             If dd_Transaction_projectfilter.SelectedIndex > 0 Then
                 ls_GridSql += " AND T.project_id = '" & dd_Transaction_projectfilter.SelectedValue.Replace("'", "''") & "'"
             End If
