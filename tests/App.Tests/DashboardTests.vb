@@ -244,7 +244,7 @@ Public Class DashboardTests
         Dim d As Day = NewDay()
         Dim month As String = d.Date.Month & "/" & d.Date.Year
         SiteData.NewInvoice(d.ProjectId, d.Date, 1000, 400)
-        SiteData.NewInvoice(d.ProjectId, Date.Today.AddDays(-45), 300, 300)
+        SiteData.NewInvoice(d.ProjectId, d.Date.AddMonths(-1), 300, 300)
         SiteData.NewInvoice(d.ProjectId, Date.Today, 50, 0)
         SiteData.NewSlip(d.UserId, d.ProjectId, d.Date, 1.5, chargeStatus:=0)
         AssertOpenCharts(SignedIn(d.UserId), New Dictionary(Of String, String))
