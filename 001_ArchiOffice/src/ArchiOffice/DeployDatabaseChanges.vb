@@ -37,7 +37,6 @@ Public Class DeployDatabaseChanges
 
         ''  Run Database scripts
         ''  This is where the one time scripts will run
-        Dim success As Boolean
 
         'get current database version from ol_client
         Dim li_currentDBVersion As Integer
