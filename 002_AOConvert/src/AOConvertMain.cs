@@ -18,7 +18,7 @@ namespace AOConvert
     public class AOConvertMain
     {
         public string gs_ArchiOfficeServer;
-        public string gs_ArchiOfficwENG;
+        public string gs_ArchiOfficeENG;
         public string gs_ArchiOfficePort;
         public string gs_SQLDB;
         public string gs_NetSQLDB;
@@ -50,7 +50,7 @@ namespace AOConvert
                 // treated as a SQL Server source.
                 if (g_ConvertFrom == 1)
                 {
-                    strSourceConn = "Provider=SAOLEDB.11;UID=dba;PWD=sql;ENG=" + gs_ArchiOfficwENG + ";DBN=archioffice;LINKS=tcpip(host=" + gs_ArchiOfficeServer + ";Port=" + gs_ArchiOfficePort + ";DoBroadcast=Direct;Verify=Yes)";
+                    strSourceConn = "Provider=SAOLEDB.11;UID=dba;PWD=sql;ENG=" + gs_ArchiOfficeENG + ";DBN=archioffice;LINKS=tcpip(host=" + gs_ArchiOfficeServer + ";Port=" + gs_ArchiOfficePort + ";DoBroadcast=Direct;Verify=Yes)";
                 }
                 else
                 {

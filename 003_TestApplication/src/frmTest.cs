@@ -358,7 +358,7 @@ namespace Test_Application
 
                     objConvert.gs_ArchiOfficeServer = txtAOServer.Text.Trim();
                     objConvert.gs_ArchiOfficePort = txtPortNo.Text.Trim();
-                    objConvert.gs_ArchiOfficwENG = txtEngName.Text.Trim();
+                    objConvert.gs_ArchiOfficeENG = txtEngName.Text.Trim();
                     objConvert.gs_SQLDB = txtDatabase.Text.Trim();
                     objConvert.gs_ServerName = txtServer.Text.Trim();
 
