@@ -898,7 +898,7 @@ namespace AOConvert
                 DataTable dtHUser = null;
                 DataTable dtMaster = null;
                 
-                OleDbCommand comHomeInser = null;
+                OleDbCommand comHomeInsert = null;
 
                 //get users
                 strSQL = "SELECT user_id FROM user_table;";
@@ -928,12 +928,12 @@ namespace AOConvert
                             strSQL += "',1";
                         strSQL += ");";
 
-                        comHomeInser = new OleDbCommand(strSQL);
-                        comHomeInser.Connection = cnDestination;
-                        comHomeInser.ExecuteNonQuery();
+                        comHomeInsert = new OleDbCommand(strSQL);
+                        comHomeInsert.Connection = cnDestination;
+                        comHomeInsert.ExecuteNonQuery();
                     }
                 }
-                comHomeInser.Dispose();
+                comHomeInsert.Dispose();
                 
             }
             catch (System.Exception Excep)
@@ -1030,7 +1030,7 @@ namespace AOConvert
                     limit = 50000;
                 else
                     limit = (int)totalDest;
-                int iCummulativeRecCnt = 0;
+                int iCumulativeRecCnt = 0;
                 short pCurrentPage = 0;
                 int cnt = 0;
                  // Transfer the Tables with blocks of max 50000 records
@@ -1046,7 +1046,7 @@ namespace AOConvert
 
                     foreach (DataRow row in dt.Rows)
                     {
-                        iCummulativeRecCnt++;
+                        iCumulativeRecCnt++;
                         DataRow drNew = dt_New.NewRow();
 
                         foreach (DataColumn col in dt.Columns)
@@ -1265,9 +1265,9 @@ namespace AOConvert
                             // The table progress value is the 1-based table index, which never
                             // exceeds progTables.Maximum because that is set to the table count.
                             objProgress.lblTableName.Text = "Upgrading Table " + ls_TableName + " (" + nIndex.ToString() + " of " + totalTables.ToString() + ")";
-                            objProgress.txtProg.Text = iCummulativeRecCnt.ToString() + "/" + totalDest;
+                            objProgress.txtProg.Text = iCumulativeRecCnt.ToString() + "/" + totalDest;
                             objProgress.progTables.Value = nIndex;
-                            objProgress.progRecords.Value = iCummulativeRecCnt;
+                            objProgress.progRecords.Value = iCumulativeRecCnt;
                             // DoEvents repaints the progress form and lets its cancel button set
                             // gb_cancelpressed while this loop runs on the UI thread.
                             Application.DoEvents();
@@ -1356,7 +1356,7 @@ namespace AOConvert
                     limit = 50000;
                 else
                     limit = (int)totalDest;
-                int iCummulativeRecCnt = 0;
+                int iCumulativeRecCnt = 0;
                 short pCurrentPage = 0;
                 int cnt = 0;
 
@@ -1370,7 +1370,7 @@ namespace AOConvert
 
                     foreach (DataRow row in dt.Rows)
                     {
-                        iCummulativeRecCnt++;
+                        iCumulativeRecCnt++;
                         DataRow drNew = dt_New.NewRow();
 
                         foreach (DataColumn col in dt.Columns)
@@ -1458,9 +1458,9 @@ namespace AOConvert
                                 return false;
                             }
                             objProgress.lblTableName.Text = "Upgrading Table " + ls_TableName + " (" + nIndex.ToString() + " of " + totalTables.ToString() + ")";
-                            objProgress.txtProg.Text = iCummulativeRecCnt.ToString() + "/" + totalDest;
+                            objProgress.txtProg.Text = iCumulativeRecCnt.ToString() + "/" + totalDest;
                             objProgress.progTables.Value = nIndex;
-                            objProgress.progRecords.Value = iCummulativeRecCnt;
+                            objProgress.progRecords.Value = iCumulativeRecCnt;
                             Application.DoEvents();
                         }
                         catch (Exception Excep)
@@ -2831,7 +2831,7 @@ namespace AOConvert
 
             OleDbDataAdapter objMyDA1 = new OleDbDataAdapter("", cnDestination);
             
-            OleDbCommand comHomeInser = null;
+            OleDbCommand comHomeInsert = null;
             try
             {
                 strSQL = "SELECT User_id FROM User_table";
@@ -2842,7 +2842,7 @@ namespace AOConvert
                 objMyDA1.SelectCommand.CommandText = strSQL;
                 objMyDA1.Fill(dtHomeMaster);
 
-                comHomeInser = cnDestination.CreateCommand();
+                comHomeInsert = cnDestination.CreateCommand();
                 int iRec = 0;
 
                 List<string> systemFilterList = new List<string>();
@@ -2859,21 +2859,21 @@ namespace AOConvert
                     {
                         // The count guard makes this safe to run after fp_InsertHomeRecords
                         // without creating duplicates.
-                        comHomeInser.CommandText = "SELECT isnull(count(*),0) from home where user_id='" + dr["User_id"].ToString() + "' AND home_master_id='" + drHome["home_master_id"].ToString() + "'";
-                        iRec = int.Parse(comHomeInser.ExecuteScalar().ToString());
+                        comHomeInsert.CommandText = "SELECT isnull(count(*),0) from home where user_id='" + dr["User_id"].ToString() + "' AND home_master_id='" + drHome["home_master_id"].ToString() + "'";
+                        iRec = int.Parse(comHomeInsert.ExecuteScalar().ToString());
 
                         if (iRec == 0)
                         {
-                            comHomeInser.CommandText = "INSERT INTO home(home_id, home_name, home_master_id, user_id, flag_system, ol_client_id)" +
+                            comHomeInsert.CommandText = "INSERT INTO home(home_id, home_name, home_master_id, user_id, flag_system, ol_client_id)" +
                                                         "VALUES(newid(), '" + drHome["form_name"].ToString().Replace("'", "''") + "', '" + drHome["home_master_id"].ToString() + "', '" + dr["User_id"].ToString() + "', ";
 
                             if (systemFilterList.Contains(drHome["form_name"].ToString().ToUpper()))
-                                comHomeInser.CommandText += "1";
+                                comHomeInsert.CommandText += "1";
                             else
-                                comHomeInser.CommandText += "0";
+                                comHomeInsert.CommandText += "0";
 
-                            comHomeInser.CommandText += ", 1);";
-                            iRec = comHomeInser.ExecuteNonQuery();
+                            comHomeInsert.CommandText += ", 1);";
+                            iRec = comHomeInsert.ExecuteNonQuery();
                         }
                     }
                 }
