@@ -341,9 +341,9 @@ namespace AOConvert
         {
             try
             {
-                OleDbCommand objCommHRdePt = new OleDbCommand(sSQL);
-                objCommHRdePt.Connection = cnDestination;
-                objCommHRdePt.ExecuteNonQuery();
+                OleDbCommand objCommand = new OleDbCommand(sSQL);
+                objCommand.Connection = cnDestination;
+                objCommand.ExecuteNonQuery();
             }
             catch (Exception Excep)
             {
@@ -361,9 +361,9 @@ namespace AOConvert
             try
             {
                 string strResult = "";
-                OleDbCommand objCommHRdePt = new OleDbCommand(sSQL);
-                objCommHRdePt.Connection = cnDestination;
-                strResult = objCommHRdePt.ExecuteScalar().ToString();
+                OleDbCommand objCommand = new OleDbCommand(sSQL);
+                objCommand.Connection = cnDestination;
+                strResult = objCommand.ExecuteScalar().ToString();
                 return strResult;
             }
             catch (Exception Excep)
@@ -687,15 +687,15 @@ namespace AOConvert
                 if (sCurrentPath == "")
                     return;
 
-                string sDriveLetter = "";
+                string sStoragePath = "";
                 string pTempPath = "";
                 if (gb_UseMacPath == true)
                 {
                     // For Mac, the server's share path is built from the Mac path and its slashes
                     // are turned into backslashes.
-                    sDriveLetter = "\\\\" + gs_ArchiOfficeServer + sCurrentPath + "\\Storage";
+                    sStoragePath = "\\\\" + gs_ArchiOfficeServer + sCurrentPath + "\\Storage";
                     pTempPath = "\\\\" + gs_ArchiOfficeServer + sCurrentPath + "\\Templates 2012\\Storage";
-                    sDriveLetter = sDriveLetter.Replace(@"/", @"\");
+                    sStoragePath = sStoragePath.Replace(@"/", @"\");
                     pTempPath = pTempPath.Replace(@"/", @"\");
                     sCurrentPath = "\\\\" + gs_ArchiOfficeServer + sCurrentPath;
                 }
@@ -953,7 +953,7 @@ namespace AOConvert
             DataTable dt, dt_New;
             OleDbDataAdapter objAdapter1;
             OleDbCommandBuilder objCommandBuilder1;
-            string sSQLNew;
+            string sDestTable;
             bool isPrimaryKey = false;
             long numOut;
             
@@ -990,11 +990,11 @@ namespace AOConvert
                 // user_table in the destination. The source is still read under its own name.
                 if ((ls_TableName == "transaction") || (ls_TableName == "user"))
                 {
-                    sSQLNew = ls_TableName + "_table";
+                    sDestTable = ls_TableName + "_table";
                 }
                 else
                 {
-                    sSQLNew = ls_TableName;
+                    sDestTable = ls_TableName;
                 }
 
                 Errfile.WriteLine("Start Converting Table : " + ls_TableName);
@@ -1002,7 +1002,7 @@ namespace AOConvert
 
                 // WHERE 1=2 loads only the destination schema. This gives an empty DataTable typed
                 // like the target, and the command builder derives the INSERT from it.
-                objAdapter1 = new OleDbDataAdapter("SELECT * FROM [" + sSQLNew + "] WHERE 1=2;", cnDestination);
+                objAdapter1 = new OleDbDataAdapter("SELECT * FROM [" + sDestTable + "] WHERE 1=2;", cnDestination);
                 objAdapter1.Fill(dt_New);
                 objCommandBuilder1 = new OleDbCommandBuilder(objAdapter1);
                 // For Primary key update constraint
@@ -1100,7 +1100,7 @@ namespace AOConvert
                                 #region Save actual transaction no in tansaction no
                                 // The numeric transaction id is kept in trans_no as well,
                                 // because trans_id itself becomes a GUID below.
-                                if ((sSQLNew == "transaction_table") && (col.ColumnName == "trans_id"))
+                                if ((sDestTable == "transaction_table") && (col.ColumnName == "trans_id"))
                                 {
                                     if (!String.IsNullOrEmpty(row[col].ToString()))
                                     {
@@ -1115,7 +1115,7 @@ namespace AOConvert
                                 if ((dt_New.Columns[col.ColumnName].DataType.FullName == "System.Guid") && ((col.DataType.FullName != "System.String") || (col.ColumnName == "payment_terms")))
                                 {
                                     
-                                    if ((col.ColumnName == "payment_terms") && (sSQLNew == "invoice"))
+                                    if ((col.ColumnName == "payment_terms") && (sDestTable == "invoice"))
                                     {
                                         // Payment terms can arrive as text with a decimal part.
                                         // Only the whole part is kept, so "30.00" becomes 30 and
@@ -1141,7 +1141,7 @@ namespace AOConvert
                                     {
                                         long nOldKey;
                                         nOldKey = (int)row[col];
-                                        string sPrimarykey = GetprimaryKey(sSQLNew, cnDestination);
+                                        string sPrimarykey = GetprimaryKey(sDestTable, cnDestination);
                                         if (col.Caption == sPrimarykey)
                                         {
                                             isPrimaryKey = true;
@@ -1308,7 +1308,7 @@ namespace AOConvert
             DataTable dt, dt_New;
             OleDbDataAdapter objAdapter1;
             OleDbCommandBuilder objCommandBuilder1;
-            string sSQLNew;
+            string sDestTable;
             bool isPrimaryKey = false;
             long numOut;
 
@@ -1329,12 +1329,12 @@ namespace AOConvert
                 objAdapter1 = null;
                 objCommandBuilder1 = null;
 
-                sSQLNew = ls_TableName;
+                sDestTable = ls_TableName;
 
                 Errfile.WriteLine("Start Converting Table : " + ls_TableName);
                
 
-                objAdapter1 = new OleDbDataAdapter("SELECT * FROM [" + sSQLNew + "] WHERE 1=2;", cnDestination);
+                objAdapter1 = new OleDbDataAdapter("SELECT * FROM [" + sDestTable + "] WHERE 1=2;", cnDestination);
                 objAdapter1.Fill(dt_New);
                 objCommandBuilder1 = new OleDbCommandBuilder(objAdapter1);
                 // For Primary key update constraint
@@ -2630,22 +2630,22 @@ namespace AOConvert
         private void fp_UpdateChildren(string pParentId)
         {
             OleDbDataAdapter objMyDA1 = new OleDbDataAdapter();
-            OleDbCommand myCommInvoice = new OleDbCommand();
+            OleDbCommand myCommPhase = new OleDbCommand();
             DataTable dt = new DataTable();
 
             try
             {
                 string strSQLDup = "SELECT phase_name, project_phase_id FROM project_phase WHERE ISNULL(clc_display_phasename, '') = '' AND parent_id ='" + pParentId + "'";
-                myCommInvoice.Connection = cnDestination;
-                myCommInvoice.CommandText = strSQLDup;
-                objMyDA1.SelectCommand = myCommInvoice;
+                myCommPhase.Connection = cnDestination;
+                myCommPhase.CommandText = strSQLDup;
+                objMyDA1.SelectCommand = myCommPhase;
                 objMyDA1.Fill(dt);
 
 
                 strSQLDup = "UPDATE pp1 SET pp1.clc_display_phasename = pp2.clc_display_phasename + ':' + pp1.phase_name FROM project_phase PP1 INNER JOIN project_phase PP2 ";
                 strSQLDup = strSQLDup + "ON pp1.parent_id=pp2.project_phase_id WHERE pp1.parent_id ='" + pParentId + "'";
-                myCommInvoice.CommandText = strSQLDup;
-                myCommInvoice.ExecuteNonQuery();
+                myCommPhase.CommandText = strSQLDup;
+                myCommPhase.ExecuteNonQuery();
 
 
                 if ((dt != null) && (dt.Rows.Count > 0))
@@ -2669,7 +2669,7 @@ namespace AOConvert
         private void LoadMasterDBSettings(string sTableName, string whereClause = "")
         {
             OleDbDataAdapter objMyDA1;
-            OleDbCommand myCommandSecrty;
+            OleDbCommand myCommandMaster;
 
             string strConnSrce, connString;
             OleDbConnection objMyConnection;
@@ -2685,8 +2685,8 @@ namespace AOConvert
             {
 
                 objMyDA1 = new OleDbDataAdapter();
-                myCommandSecrty = new OleDbCommand();
-                myCommandSecrty.Connection = cnDestination;
+                myCommandMaster = new OleDbCommand();
+                myCommandMaster.Connection = cnDestination;
 
                 strConnSrce = Application.StartupPath + "\\Script\\MasterDB.cdb";
                 connString = "";
@@ -2699,9 +2699,9 @@ namespace AOConvert
                 strSQL = "SELECT * FROM " + sTableName + " " + whereClause + ";";
 
                 objDataTable = new DataTable();
-                myCommandSecrty.Connection = objMyConnection;
-                myCommandSecrty.CommandText = strSQL;
-                objMyDA1.SelectCommand = myCommandSecrty;
+                myCommandMaster.Connection = objMyConnection;
+                myCommandMaster.CommandText = strSQL;
+                objMyDA1.SelectCommand = myCommandMaster;
                 objMyDA1.Fill(objDataTable);
 
 
@@ -2710,7 +2710,7 @@ namespace AOConvert
                 objOleDataAdapter = new OleDbDataAdapter(strSQL, cnDestination);
                 objOleCommandBuilder = new OleDbCommandBuilder(objOleDataAdapter);
 
-                myCommandSecrty.Connection = cnDestination;
+                myCommandMaster.Connection = cnDestination;
                 objOleDataAdapter.Fill(objDataSet, sTableName);
 
                 for (nIndex = 0; nIndex < objDataTable.Rows.Count; nIndex++)
@@ -2734,7 +2734,7 @@ namespace AOConvert
                 }
 
                 objDataSet.Dispose();
-                myCommandSecrty.Dispose();
+                myCommandMaster.Dispose();
                 objMyConnection.Close();
                 objOleDataAdapter.Dispose();
 
@@ -2826,7 +2826,7 @@ namespace AOConvert
         private bool fp_AddHomeSettings()
         {
             string strSQL;
-            DataTable dtSecurGroup = new DataTable();
+            DataTable dtUsers = new DataTable();
             DataTable dtHomeMaster=new DataTable();
 
             OleDbDataAdapter objMyDA1 = new OleDbDataAdapter("", cnDestination);
@@ -2836,7 +2836,7 @@ namespace AOConvert
             {
                 strSQL = "SELECT User_id FROM User_table";
                 objMyDA1.SelectCommand.CommandText = strSQL;
-                objMyDA1.Fill(dtSecurGroup);
+                objMyDA1.Fill(dtUsers);
 
                 strSQL = "SELECT * FROM home_master";
                 objMyDA1.SelectCommand.CommandText = strSQL;
@@ -2853,7 +2853,7 @@ namespace AOConvert
                 systemFilterList.Add("INVOICING");
                 systemFilterList.Add("PROFITABILITY");
 
-                foreach (DataRow dr in dtSecurGroup.Rows)
+                foreach (DataRow dr in dtUsers.Rows)
                 {
                     foreach (DataRow drHome in dtHomeMaster.Rows)
                     {
