@@ -360,11 +360,9 @@ namespace AOConvert
         {
             try
             {
-                string strResult = "";
                 OleDbCommand objCommand = new OleDbCommand(sSQL);
                 objCommand.Connection = cnDestination;
-                strResult = objCommand.ExecuteScalar().ToString();
-                return strResult;
+                return objCommand.ExecuteScalar().ToString();
             }
             catch (Exception Excep)
             {
@@ -1753,10 +1751,7 @@ namespace AOConvert
                 ff_ShareFolder(sharedFolderpath, "AO2012_Docs", "");
                 // When no share for the folder is found, or on an exception, the lookup returns
                 // the local path unchanged.
-                string localFolderName = ConvertLocalFolderPathToIPBasedUNCPath(sharedFolderpath);
-
-                string orgPath = localFolderName;
-                return orgPath;
+                return ConvertLocalFolderPathToIPBasedUNCPath(sharedFolderpath);
             }
             catch (Exception Excep)
             {
@@ -1840,9 +1835,9 @@ namespace AOConvert
             //add the FileSystemAccessRule to the security settings
             try
             {
-                dSecurity.AddAccessRule(new FileSystemAccessRule(Environment.MachineName.ToString()
+                dSecurity.AddAccessRule(new FileSystemAccessRule(Environment.MachineName
                     + "\\ASPNET", FileSystemRights.FullControl, AccessControlType.Allow));
-                dSecurity.AddAccessRule(new FileSystemAccessRule(Environment.MachineName.ToString()
+                dSecurity.AddAccessRule(new FileSystemAccessRule(Environment.MachineName
                     + "\\ASPNET", FileSystemRights.FullControl, InheritanceFlags.ContainerInherit
                     | InheritanceFlags.ObjectInherit, PropagationFlags.InheritOnly, AccessControlType.Allow));
                 pdInfo.SetAccessControl(dSecurity);
@@ -1913,9 +1908,8 @@ namespace AOConvert
                 accessFileSecurity = null;
                 //Get Current Security Information
                 accessFileSecurity = System.IO.File.GetAccessControl(pstrFilePathAndName);
-                Environment.MachineName.ToString();
                 //Specify file access.
-                fileSystemAccessRule = new System.Security.AccessControl.FileSystemAccessRule(Environment.MachineName.ToString() + "\\ASPNET", System.Security.AccessControl.FileSystemRights.FullControl, System.Security.AccessControl.AccessControlType.Allow);
+                fileSystemAccessRule = new System.Security.AccessControl.FileSystemAccessRule(Environment.MachineName + "\\ASPNET", System.Security.AccessControl.FileSystemRights.FullControl, System.Security.AccessControl.AccessControlType.Allow);
                 accessFileSecurity.AddAccessRule(fileSystemAccessRule);
                 //Apply to File
                 System.IO.File.SetAccessControl(pstrFilePathAndName, accessFileSecurity);
@@ -1926,9 +1920,8 @@ namespace AOConvert
                 accessFileSecurity = null;
                 //Get Current Security Information
                 accessFileSecurity = System.IO.File.GetAccessControl(pstrFilePathAndName);
-                Environment.MachineName.ToString();
                 //Specify file access.
-                fileSystemAccessRule = new System.Security.AccessControl.FileSystemAccessRule(Environment.MachineName.ToString() + "\\IUSR", System.Security.AccessControl.FileSystemRights.FullControl, System.Security.AccessControl.AccessControlType.Allow);
+                fileSystemAccessRule = new System.Security.AccessControl.FileSystemAccessRule(Environment.MachineName + "\\IUSR", System.Security.AccessControl.FileSystemRights.FullControl, System.Security.AccessControl.AccessControlType.Allow);
                 accessFileSecurity.AddAccessRule(fileSystemAccessRule);
                 //Apply to File
                 System.IO.File.SetAccessControl(pstrFilePathAndName, accessFileSecurity);
@@ -1939,9 +1932,8 @@ namespace AOConvert
                 accessFileSecurity = null;
                 //Get Current Security Information
                 accessFileSecurity = System.IO.File.GetAccessControl(pstrFilePathAndName);
-                Environment.MachineName.ToString();
                 //Specify file access.
-                fileSystemAccessRule = new System.Security.AccessControl.FileSystemAccessRule(Environment.MachineName.ToString() + "\\IIS_IUSRS", System.Security.AccessControl.FileSystemRights.FullControl, System.Security.AccessControl.AccessControlType.Allow);
+                fileSystemAccessRule = new System.Security.AccessControl.FileSystemAccessRule(Environment.MachineName + "\\IIS_IUSRS", System.Security.AccessControl.FileSystemRights.FullControl, System.Security.AccessControl.AccessControlType.Allow);
                 accessFileSecurity.AddAccessRule(fileSystemAccessRule);
                 //Apply to File
                 System.IO.File.SetAccessControl(pstrFilePathAndName, accessFileSecurity);
@@ -2568,7 +2560,7 @@ namespace AOConvert
 
             strSQL = "UPDATE ol_client ";
             strSQL = strSQL + "SET minor_version = " + pUpdateBuild.ToString();
-            strSQL = strSQL + " WHERE id = '" + ls_strClient.ToString() + "';";
+            strSQL = strSQL + " WHERE id = '" + ls_strClient + "';";
             cmdAppVersion.CommandText = strSQL;
             cmdAppVersion.ExecuteNonQuery();
 
