@@ -1015,7 +1015,7 @@ namespace AOConvert
                 {
                     objCount.Connection.Open();
                 }
-                double totalDest = Convert.ToDouble(objCount.ExecuteScalar());
+                double totalSource = Convert.ToDouble(objCount.ExecuteScalar());
 
                 
                 // Block of total records to be converted.
@@ -1024,22 +1024,22 @@ namespace AOConvert
                 // three pages, at offsets 0, 50000 and 100000. With zero rows the limit is 0, so
                 // the loop body never runs and the table is reported as converted with nothing
                 // copied.
-                if (totalDest > 50000)
+                if (totalSource > 50000)
                     limit = 50000;
                 else
-                    limit = (int)totalDest;
+                    limit = (int)totalSource;
                 int iCumulativeRecCnt = 0;
                 short pCurrentPage = 0;
                 int cnt = 0;
                  // Transfer the Tables with blocks of max 50000 records
-                for (cnt = 0; cnt < totalDest; cnt += limit)
+                for (cnt = 0; cnt < totalSource; cnt += limit)
                 {
                     
                     // The page is fetched with GetAllRows false, so the page index times the limit
                     // is the start offset. The count only advances after a whole page has been
                     // processed.
                     dt = gf_GetDataTable(this.cnSource, ls_SQL, pCurrentPage, limit, 500000, false);
-                    objProgress.progRecords.Maximum = (int)totalDest;
+                    objProgress.progRecords.Maximum = (int)totalSource;
 
 
                     foreach (DataRow row in dt.Rows)
@@ -1263,7 +1263,7 @@ namespace AOConvert
                             // The table progress value is the 1-based table index, which never
                             // exceeds progTables.Maximum because that is set to the table count.
                             objProgress.lblTableName.Text = "Upgrading Table " + ls_TableName + " (" + nIndex.ToString() + " of " + totalTables.ToString() + ")";
-                            objProgress.txtProg.Text = iCumulativeRecCnt.ToString() + "/" + totalDest;
+                            objProgress.txtProg.Text = iCumulativeRecCnt.ToString() + "/" + totalSource;
                             objProgress.progTables.Value = nIndex;
                             objProgress.progRecords.Value = iCumulativeRecCnt;
                             // DoEvents repaints the progress form and lets its cancel button set
@@ -1345,25 +1345,25 @@ namespace AOConvert
                 {
                     objCount.Connection.Open();
                 }
-                double totalDest = Convert.ToDouble(objCount.ExecuteScalar());
+                double totalSource = Convert.ToDouble(objCount.ExecuteScalar());
 
                 
                 // Block of total records to be converted.
                 int limit;
-                if (totalDest > 50000)
+                if (totalSource > 50000)
                     limit = 50000;
                 else
-                    limit = (int)totalDest;
+                    limit = (int)totalSource;
                 int iCumulativeRecCnt = 0;
                 short pCurrentPage = 0;
                 int cnt = 0;
 
                 // Transfer the Tables with blocks of max 50000 records
-                for (cnt = 0; cnt < totalDest; cnt += limit)
+                for (cnt = 0; cnt < totalSource; cnt += limit)
                 {
 
                     dt = gf_GetDataTable(this.cnSource, ls_SQL, pCurrentPage, limit, 500000, false);
-                    objProgress.progRecords.Maximum = (int)totalDest;
+                    objProgress.progRecords.Maximum = (int)totalSource;
 
 
                     foreach (DataRow row in dt.Rows)
@@ -1456,7 +1456,7 @@ namespace AOConvert
                                 return false;
                             }
                             objProgress.lblTableName.Text = "Upgrading Table " + ls_TableName + " (" + nIndex.ToString() + " of " + totalTables.ToString() + ")";
-                            objProgress.txtProg.Text = iCumulativeRecCnt.ToString() + "/" + totalDest;
+                            objProgress.txtProg.Text = iCumulativeRecCnt.ToString() + "/" + totalSource;
                             objProgress.progTables.Value = nIndex;
                             objProgress.progRecords.Value = iCumulativeRecCnt;
                             Application.DoEvents();
