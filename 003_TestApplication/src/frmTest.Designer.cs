@@ -43,7 +43,7 @@ namespace Test_Application
             this.label3 = new System.Windows.Forms.Label();
             this.label4 = new System.Windows.Forms.Label();
             this.lblLogin = new System.Windows.Forms.Label();
-            this.lblPasword = new System.Windows.Forms.Label();
+            this.lblPassword = new System.Windows.Forms.Label();
             this.txtDatabase = new System.Windows.Forms.TextBox();
             this.txtPassword = new System.Windows.Forms.TextBox();
             this.cmbAuthentication = new System.Windows.Forms.ComboBox();
@@ -158,14 +158,14 @@ namespace Test_Application
             this.lblLogin.Text = "SQL Server Login:";
             this.lblLogin.TextAlign = System.Drawing.ContentAlignment.MiddleRight;
             // 
-            // lblPasword
+            // lblPassword
             // 
-            this.lblPasword.Location = new System.Drawing.Point(26, 96);
-            this.lblPasword.Name = "lblPasword";
-            this.lblPasword.Size = new System.Drawing.Size(163, 13);
-            this.lblPasword.TabIndex = 20;
-            this.lblPasword.Text = "SQL Server Password:";
-            this.lblPasword.TextAlign = System.Drawing.ContentAlignment.MiddleRight;
+            this.lblPassword.Location = new System.Drawing.Point(26, 96);
+            this.lblPassword.Name = "lblPassword";
+            this.lblPassword.Size = new System.Drawing.Size(163, 13);
+            this.lblPassword.TabIndex = 20;
+            this.lblPassword.Text = "SQL Server Password:";
+            this.lblPassword.TextAlign = System.Drawing.ContentAlignment.MiddleRight;
             // 
             // txtDatabase
             // 
@@ -307,7 +307,7 @@ namespace Test_Application
             this.groupBox1.Controls.Add(this.label4);
             this.groupBox1.Controls.Add(this.txtLogin);
             this.groupBox1.Controls.Add(this.txtPassword);
-            this.groupBox1.Controls.Add(this.lblPasword);
+            this.groupBox1.Controls.Add(this.lblPassword);
             this.groupBox1.Controls.Add(this.lblAODatabaseName);
             this.groupBox1.Controls.Add(this.txtDatabase);
             this.groupBox1.Location = new System.Drawing.Point(11, 219);
@@ -483,7 +483,7 @@ namespace Test_Application
         private System.Windows.Forms.Label label3;
         private System.Windows.Forms.Label label4;
         private System.Windows.Forms.Label lblLogin;
-        private System.Windows.Forms.Label lblPasword;
+        private System.Windows.Forms.Label lblPassword;
         private System.Windows.Forms.TextBox txtDatabase;
         private System.Windows.Forms.TextBox txtPassword;
         private System.Windows.Forms.ComboBox cmbAuthentication;

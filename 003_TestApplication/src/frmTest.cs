@@ -99,14 +99,14 @@ namespace Test_Application
                 txtLogin.Enabled = false;
                 txtPassword.Enabled = false;
                 lblLogin.Enabled = false;
-                lblPasword.Enabled = false;
+                lblPassword.Enabled = false;
             }
             else
             {
                 txtLogin.Enabled = true;
                 txtPassword.Enabled = true;
                 lblLogin.Enabled = true;
-                lblPasword.Enabled = true;
+                lblPassword.Enabled = true;
             }
         }
 
