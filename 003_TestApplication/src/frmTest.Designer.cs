@@ -61,7 +61,7 @@ namespace Test_Application
             this.lblRefreshServerList = new System.Windows.Forms.Label();
             this.txtServer = new System.Windows.Forms.ComboBox();
             this.lblProgress = new System.Windows.Forms.Label();
-            this.chkUserMacPath = new System.Windows.Forms.CheckBox();
+            this.chkUseMacPath = new System.Windows.Forms.CheckBox();
             this.groupBox2 = new System.Windows.Forms.GroupBox();
             this.txtDocTemplate = new System.Windows.Forms.TextBox();
             this.label6 = new System.Windows.Forms.Label();
@@ -348,15 +348,15 @@ namespace Test_Application
             this.lblProgress.Size = new System.Drawing.Size(250, 13);
             this.lblProgress.TabIndex = 23;
             // 
-            // chkUserMacPath
+            // chkUseMacPath
             // 
-            this.chkUserMacPath.AutoSize = true;
-            this.chkUserMacPath.Location = new System.Drawing.Point(11, 377);
-            this.chkUserMacPath.Name = "chkUserMacPath";
-            this.chkUserMacPath.Size = new System.Drawing.Size(158, 17);
-            this.chkUserMacPath.TabIndex = 14;
-            this.chkUserMacPath.Text = "Documents are on Mac OS.";
-            this.chkUserMacPath.UseVisualStyleBackColor = true;
+            this.chkUseMacPath.AutoSize = true;
+            this.chkUseMacPath.Location = new System.Drawing.Point(11, 377);
+            this.chkUseMacPath.Name = "chkUseMacPath";
+            this.chkUseMacPath.Size = new System.Drawing.Size(158, 17);
+            this.chkUseMacPath.TabIndex = 14;
+            this.chkUseMacPath.Text = "Documents are on Mac OS.";
+            this.chkUseMacPath.UseVisualStyleBackColor = true;
             // 
             // groupBox2
             // 
@@ -446,7 +446,7 @@ namespace Test_Application
             this.CancelButton = this.btExit;
             this.ClientSize = new System.Drawing.Size(544, 417);
             this.Controls.Add(this.groupBox3);
-            this.Controls.Add(this.chkUserMacPath);
+            this.Controls.Add(this.chkUseMacPath);
             this.Controls.Add(this.lblProgress);
             this.Controls.Add(this.groupBox2);
             this.Controls.Add(this.grpConvertFrom);
@@ -494,7 +494,7 @@ namespace Test_Application
         private System.Windows.Forms.TextBox txtAOServer;
         private System.Windows.Forms.Label lblAOServername;
         private System.Windows.Forms.Label lblProgress;
-        private System.Windows.Forms.CheckBox chkUserMacPath;
+        private System.Windows.Forms.CheckBox chkUseMacPath;
         internal System.Windows.Forms.Label lblRefreshServerList;
         private System.Windows.Forms.ComboBox txtServer;
         private System.Windows.Forms.GroupBox groupBox2;

@@ -374,7 +374,7 @@ namespace Test_Application
                         objConvert.EngOffice = true;
                     }
 
-                    if (chkUserMacPath.Checked)
+                    if (chkUseMacPath.Checked)
                     {
                         objConvert.gb_UseMacPath = true;
                     }
@@ -592,7 +592,7 @@ namespace Test_Application
                         objConvert.EngOffice = true;
                     }
 
-                    if (chkUserMacPath.Checked)
+                    if (chkUseMacPath.Checked)
                     {
                         objConvert.gb_UseMacPath = true;
                     }
