@@ -299,13 +299,13 @@ namespace Test_Application
                     return;
                 }
 
-                bool IS_WIN_AUT = false;
+                bool IS_WIN_AUTH = false;
 
                 System.Windows.Forms.Cursor.Current = Cursors.WaitCursor;
 
                 if (this.cmbAuthentication.SelectedIndex == 1)
                 {
-                    IS_WIN_AUT = true;
+                    IS_WIN_AUTH = true;
                 }
 
                 string OutFileName;
@@ -324,7 +324,7 @@ namespace Test_Application
                 // repaint.
                 System.Windows.Forms.Application.DoEvents();
                 AONewDB objDB = new AONewDB();
-                objDB.gb_WindowsAuthentication = IS_WIN_AUT;
+                objDB.gb_WindowsAuthentication = IS_WIN_AUTH;
                 objDB.gs_DatabaseName = txtDatabase.Text.Trim();
                 objDB.gs_ServerName = txtServer.Text.Trim();
                 objDB.gs_UserName = txtLogin.Text.Trim();
@@ -364,7 +364,7 @@ namespace Test_Application
 
                     objConvert.gs_LoginName = txtLogin.Text;
                     objConvert.gs_Password = txtPassword.Text;
-                    objConvert.gs_isWinAuth = IS_WIN_AUT;
+                    objConvert.gs_isWinAuth = IS_WIN_AUTH;
 
                     // The converter writes into the same open log. It is closed below only after
                     // StartConversion returns.
@@ -510,12 +510,12 @@ namespace Test_Application
                     return;
                 }
 
-                bool IS_WIN_AUT = false;
+                bool IS_WIN_AUTH = false;
 
                 System.Windows.Forms.Cursor.Current = Cursors.WaitCursor;
                 if (this.cmbAuthentication.SelectedIndex == 1)
                 {
-                    IS_WIN_AUT = true;
+                    IS_WIN_AUTH = true;
                 }
 
                 string OutFileName;
@@ -529,7 +529,7 @@ namespace Test_Application
                 lblProgress.Visible = true;
                 System.Windows.Forms.Application.DoEvents();
                 AONewDB objDB = new AONewDB();
-                objDB.gb_WindowsAuthentication = IS_WIN_AUT;
+                objDB.gb_WindowsAuthentication = IS_WIN_AUTH;
                 objDB.gs_DatabaseName = txtDatabase.Text.Trim();
                 objDB.gs_ServerName = txtServer.Text.Trim();
                 objDB.gs_UserName = txtLogin.Text.Trim();
@@ -584,7 +584,7 @@ namespace Test_Application
 
                     objConvert.gs_LoginName = txtLogin.Text;
                     objConvert.gs_Password = txtPassword.Text;
-                    objConvert.gs_isWinAuth = IS_WIN_AUT;
+                    objConvert.gs_isWinAuth = IS_WIN_AUTH;
 
                     objConvert.Errfile = Errfile;
                     if (EngOffice)
