@@ -36,9 +36,9 @@ namespace Test_Application
             cmbSQLAuth.SelectedIndex = 0;
 
             //************** Detect EngineerOffice app *************//
-            string s_AppPath = (System.Windows.Forms.Application.StartupPath + "\\engineeroffice.txt");
+            string s_MarkerPath = (System.Windows.Forms.Application.StartupPath + "\\engineeroffice.txt");
 
-            if (File.Exists(s_AppPath))
+            if (File.Exists(s_MarkerPath))
             {
                 EngOffice = true;
                 this.Text = "EngineerOffice 2013 Conversion Tool";
