@@ -265,7 +265,7 @@ namespace Test_Application
                     }
                     catch (System.Exception ex)
                     {
-                        MessageBox.Show(ex.Message.ToString ());
+                        MessageBox.Show(ex.Message);
                         // Connection failures stop here, before any log file or database is
                         // created.
                         return;
@@ -481,7 +481,7 @@ namespace Test_Application
                     }
                     catch (System.Exception ex)
                     {
-                        MessageBox.Show(ex.Message.ToString());
+                        MessageBox.Show(ex.Message);
                         return;
                     }
                     SqlCommand command = new SqlCommand(s_sql);
