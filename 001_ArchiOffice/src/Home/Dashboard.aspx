@@ -1,6 +1,6 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="ArchiOffice.Dashboard" %>
 <%@ Register Src="~/ArchiOffice/DateTimeRangeSelector.ascx" TagPrefix="uc" TagName="DateTimeRangeSelector" %>
-<%-- The home screen. Its code is the class ArchiOffice.Dashboard (ArchiOffice/Dashboard*.vb, ElriTec/DashBoard.aspx.vb, ElriTec/Dashboard.2.aspx.vb). --%>
+<%-- The home screen. Its code is the class ArchiOffice.Dashboard (ArchiOffice/Dashboard*.vb). --%>
 <!DOCTYPE html>
 <html>
 <head id="Head1" runat="server">
