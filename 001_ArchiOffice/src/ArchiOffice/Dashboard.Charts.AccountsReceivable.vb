@@ -14,7 +14,7 @@ Partial Public Class Dashboard
 
     Inherits System.Web.UI.Page
 #Region "Methods"
-    Private Function fp_BuildAccountsRecievableChart()
+    Private Function fp_BuildAccountsReceivableChart()
 
         Dim DR, DR2, DR3, DR5 As SqlDataReader
 

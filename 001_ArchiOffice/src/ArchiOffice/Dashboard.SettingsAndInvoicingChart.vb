@@ -30,7 +30,7 @@ Partial Public Class Dashboard
                 ElseIf (hdnFilters_Profitability.Value = "True") Then
                     fp_BuildProfitabilityChart()
                 ElseIf (hdnFilters_AR.Value = "True") Then
-                    fp_BuildAccountsRecievableChart()
+                    fp_BuildAccountsReceivableChart()
                 ElseIf (hdnFilters_TE.Value = "True") Then
                     fp_BuildTimeExpenseChart()
                 ElseIf (hdnFilters_Hrs.Value = "True") Then
@@ -161,7 +161,7 @@ Partial Public Class Dashboard
                 fp_BuildInvoicingChart()
                 fp_BuildProfitabilityChart()
                 fp_BuildRealizationChart()
-                fp_BuildAccountsRecievableChart()
+                fp_BuildAccountsReceivableChart()
                 fp_BuildTimeExpenseChart()
                 fp_BuildHoursChart()
             End If
