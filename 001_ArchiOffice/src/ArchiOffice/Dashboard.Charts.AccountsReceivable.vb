@@ -36,31 +36,31 @@ Partial Public Class Dashboard
                 fp_LoadFilterData("3B3B98B5-875A-40C0-8699-CFB5E29BA0A7") 'should load AR filter
             End If
             If dtAR Is Nothing OrElse dtAR.Rows.Count = 0 Then Exit Try
-            Dim Series0_20, Series21_40, Series41_60, Series61_Up As New Series
+            Dim Series0_30, SeriesOver90, Series31_60, Series61_90 As New Series
             f_AR_Filter = "WHERE"
-            Series0_20.LegendText = "0-30"
-            Series0_20.Color = ColorTranslator.FromHtml("#2F9143")
-            Series0_20.ChartType = SeriesChartType.StackedColumn
-            Series0_20.BackSecondaryColor = ColorTranslator.FromHtml("#96C440")
-            Series0_20.BackGradientStyle = GradientStyle.TopBottom
+            Series0_30.LegendText = "0-30"
+            Series0_30.Color = ColorTranslator.FromHtml("#2F9143")
+            Series0_30.ChartType = SeriesChartType.StackedColumn
+            Series0_30.BackSecondaryColor = ColorTranslator.FromHtml("#96C440")
+            Series0_30.BackGradientStyle = GradientStyle.TopBottom
 
-            Series41_60.LegendText = "31-60"
-            Series41_60.Color = ColorTranslator.FromHtml("#3D89C8")
-            Series41_60.ChartType = SeriesChartType.StackedColumn
-            Series41_60.BackSecondaryColor = ColorTranslator.FromHtml("#28AAE6")
-            Series41_60.BackGradientStyle = GradientStyle.TopBottom
+            Series31_60.LegendText = "31-60"
+            Series31_60.Color = ColorTranslator.FromHtml("#3D89C8")
+            Series31_60.ChartType = SeriesChartType.StackedColumn
+            Series31_60.BackSecondaryColor = ColorTranslator.FromHtml("#28AAE6")
+            Series31_60.BackGradientStyle = GradientStyle.TopBottom
 
 
-            Series61_Up.LegendText = "61-90"
-            Series61_Up.Color = ColorTranslator.FromHtml("#E46E17")
-            Series61_Up.ChartType = SeriesChartType.StackedColumn
-            Series61_Up.BackSecondaryColor = Color.SandyBrown
-            Series61_Up.BackGradientStyle = GradientStyle.TopBottom
+            Series61_90.LegendText = "61-90"
+            Series61_90.Color = ColorTranslator.FromHtml("#E46E17")
+            Series61_90.ChartType = SeriesChartType.StackedColumn
+            Series61_90.BackSecondaryColor = Color.SandyBrown
+            Series61_90.BackGradientStyle = GradientStyle.TopBottom
 
-            Series21_40.LegendText = ">90"
-            Series21_40.Color = ColorTranslator.FromHtml("#EF3124")
-            Series21_40.ChartType = SeriesChartType.StackedColumn
-            Series21_40.BorderWidth = 5
+            SeriesOver90.LegendText = ">90"
+            SeriesOver90.Color = ColorTranslator.FromHtml("#EF3124")
+            SeriesOver90.ChartType = SeriesChartType.StackedColumn
+            SeriesOver90.BorderWidth = 5
 
             ViewState("Current") = dtAR.Select("series_label='Current'")(0).ItemArray(2).ToString
             ViewState("31-60") = dtAR.Select("series_label='31-60'")(0).ItemArray(2).ToString
@@ -134,10 +134,10 @@ Partial Public Class Dashboard
                     ViewState(">90") = ViewState(">90").ToString.Replace("WHERE", "  INNER JOIN PROJECT_MEMBER PM ON PM.user_ID='" & Session("gs_user_id") & "' AND PM.Project_ID=P.Project_ID  WHERE P.Status = 'Active' AND ")
                     f_AR_Filter = f_AR_Filter.Replace("WHERE", If(chkPrincipal.SelectedItem IsNot Nothing OrElse chkDepartment.SelectedItem IsNot Nothing, "", " left join project p on p.project_id=i.project_id ") & "  INNER JOIN PROJECT_MEMBER PM ON PM.user_ID='" & Session("gs_user_id") & "' AND PM.Project_ID=P.Project_ID  WHERE P.Status = 'Active' AND ")
                 End If
-                Series0_20.Points.Clear()
-                Series41_60.Points.Clear()
-                Series61_Up.Points.Clear()
-                Series21_40.Points.Clear()
+                Series0_30.Points.Clear()
+                Series31_60.Points.Clear()
+                Series61_90.Points.Clear()
+                SeriesOver90.Points.Clear()
                 AR_Chart.Series.Clear()
             Else
 
@@ -148,56 +148,56 @@ Partial Public Class Dashboard
                 f_AR_Filter = f_AR_Filter.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
             End If
 
-            Dim o As New ArrayList()
-            o.Add("0-30")
-            o.Add("31-60")
-            o.Add("61-90")
-            o.Add(">90")
+            Dim bucketLabels As New ArrayList()
+            bucketLabels.Add("0-30")
+            bucketLabels.Add("31-60")
+            bucketLabels.Add("61-90")
+            bucketLabels.Add(">90")
 
             Dim i As Integer
-            For i = 0 To o.Count - 1
-                Series0_20.Points.AddXY(o(i), 0)
-                Series41_60.Points.AddXY(o(i), 0)
-                Series61_Up.Points.AddXY(o(i), 0)
-                Series21_40.Points.AddXY(o(i), 0)
+            For i = 0 To bucketLabels.Count - 1
+                Series0_30.Points.AddXY(bucketLabels(i), 0)
+                Series31_60.Points.AddXY(bucketLabels(i), 0)
+                Series61_90.Points.AddXY(bucketLabels(i), 0)
+                SeriesOver90.Points.AddXY(bucketLabels(i), 0)
 
             Next
 
             ' DataReader
             DR = sqlNative.ExecuteSqlReader(ViewState("Current"))
             While DR.Read
-                Series0_20.Points(0).SetValueY(DR.Item("TOTAL"))
-                Series0_20.Points(0).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR.Item("TOTAL"), 2)
+                Series0_30.Points(0).SetValueY(DR.Item("TOTAL"))
+                Series0_30.Points(0).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR.Item("TOTAL"), 2)
             End While
             DR.Close()
 
 
             DR2 = sqlNative.ExecuteSqlReader(ViewState("31-60"))
             While DR2.Read
-                Series41_60.Points(1).SetValueY(DR2.Item("TOTAL"))
-                Series41_60.Points(1).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR2.Item("TOTAL"), 2)
+                Series31_60.Points(1).SetValueY(DR2.Item("TOTAL"))
+                Series31_60.Points(1).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR2.Item("TOTAL"), 2)
             End While
             DR2.Close()
 
             DR3 = sqlNative.ExecuteSqlReader(ViewState("61-90"))
             While DR3.Read
-                Series61_Up.Points(2).SetValueY(DR3.Item("TOTAL"))
-                Series61_Up.Points(2).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR3.Item("TOTAL"), 2)
+                Series61_90.Points(2).SetValueY(DR3.Item("TOTAL"))
+                Series61_90.Points(2).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR3.Item("TOTAL"), 2)
             End While
             DR3.Close()
 
             DR5 = sqlNative.ExecuteSqlReader(ViewState(">90"))
             While DR5.Read
-                Series21_40.Points(3).SetValueY(DR5.Item("TOTAL"))
-                Series21_40.Points(3).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR5.Item("TOTAL"), 2)
+                SeriesOver90.Points(3).SetValueY(DR5.Item("TOTAL"))
+                SeriesOver90.Points(3).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR5.Item("TOTAL"), 2)
             End While
             DR5.Close()
 
             'Add all the series in sequence, It is necessary
-            AR_Chart.Series.Add(Series0_20)
-            AR_Chart.Series.Add(Series41_60)
-            AR_Chart.Series.Add(Series61_Up)
-            AR_Chart.Series.Add(Series21_40)
+            AR_Chart.Series.Add(Series0_30)
+            AR_Chart.Series.Add(Series31_60)
+            AR_Chart.Series.Add(Series61_90)
+            AR_Chart.Series.Add(SeriesOver90)
             If f_AR_Filter = "WHERE" Then
                 f_AR_Filter = "where flag_finalized=1"
             Else
