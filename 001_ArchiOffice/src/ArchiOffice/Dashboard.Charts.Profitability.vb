@@ -14,7 +14,7 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
 
         Dim rdr As SqlClient.SqlDataReader = Nothing
         Dim cls_rdr As SqlClient.SqlDataReader = Nothing
-        Dim May As Integer
+        Dim monthIndex As Integer
         Dim rdr1 As SqlClient.SqlDataReader = Nothing
 
         Try
@@ -194,19 +194,19 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
                     ' Maps the month name to its row in dt1. For example, rows "Jan", "Feb" and a
                     ' reader month "Feb" give index 1. A month missing from dt1 throws and ends
                     ' the whole chart.
-                    May = dt1.Rows.IndexOf(dt1.Select("MyMonthName='" & rdr("MyMonthName") & "'")(0))
-                    Gross.Points.Item(May).SetValueY(New Object() {rdr.Item("MyRevenue")})
-                    Gross.Points(May).ToolTip = AOCulture.gf_ApplyCurrencyFormat(rdr.Item("MyRevenue"), 2)
+                    monthIndex = dt1.Rows.IndexOf(dt1.Select("MyMonthName='" & rdr("MyMonthName") & "'")(0))
+                    Gross.Points.Item(monthIndex).SetValueY(New Object() {rdr.Item("MyRevenue")})
+                    Gross.Points(monthIndex).ToolTip = AOCulture.gf_ApplyCurrencyFormat(rdr.Item("MyRevenue"), 2)
                 End While
                 rdr.Close()
 
                 'Bind Timeexpense Values
                 rdr1 = sqlNative.ExecuteSqlReader(ViewState("FullQueryCost"))
                 While rdr1.Read
-                    May = dt1.Rows.IndexOf(dt1.Select("MyMonthName='" & rdr1("MyMonthName") & "'")(0))
+                    monthIndex = dt1.Rows.IndexOf(dt1.Select("MyMonthName='" & rdr1("MyMonthName") & "'")(0))
 
-                    Cost.Points.Item(May).SetValueY(New Object() {rdr1.Item("TOTALCOST")})
-                    Cost.Points(May).ToolTip = AOCulture.gf_ApplyCurrencyFormat(rdr1.Item("TOTALCOST") & "", 2)
+                    Cost.Points.Item(monthIndex).SetValueY(New Object() {rdr1.Item("TOTALCOST")})
+                    Cost.Points(monthIndex).ToolTip = AOCulture.gf_ApplyCurrencyFormat(rdr1.Item("TOTALCOST") & "", 2)
 
                 End While
                 rdr1.Close()
