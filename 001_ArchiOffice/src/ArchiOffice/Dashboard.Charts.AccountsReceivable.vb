@@ -29,7 +29,7 @@ Partial Public Class Dashboard
                 & "WHERE chart.chart_id='3B3B98B5-875A-40C0-8699-CFB5E29BA0A7' " _
                 & "ORDER By chart_name ASC;"
             f_dt = gf_GetDataTable2(CType(Session("cnGlobal"), SqlConnection), f_sql)
-            Dim dtAR As DataTable = CType(f_dt, DataTable)
+            Dim dtAR As DataTable = f_dt
             If Not Page.IsPostBack Then
                 ViewState("dt_AR") = f_dt
                 'initialize filter

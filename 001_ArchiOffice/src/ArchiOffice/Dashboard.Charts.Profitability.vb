@@ -77,12 +77,12 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
                             ' String.Replace is case-sensitive and hits every "WHERE" in the
                             ' query, so each WHERE gets the clause. Each later filter is inserted
                             ' directly after WHERE, ahead of earlier ones.
-                            ViewState.Item("FullQueryGross") = CType(ViewState.Item("FullQueryGross").ToString, String).Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
-                            ViewState.Item("FullQueryCost") = CType(ViewState.Item("FullQueryCost").ToString, String).Replace("WHERE", "WHERE TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
+                            ViewState.Item("FullQueryGross") = ViewState.Item("FullQueryGross").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
+                            ViewState.Item("FullQueryCost") = ViewState.Item("FullQueryCost").ToString.Replace("WHERE", "WHERE TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
                             ' The union query is matched on this exact text, including the two
                             ' spaces after the first WHERE. If the stored SQL differs in spacing,
                             ' no date filter is added to that part.
-                            ViewState.Item("Unionquery") = CType(ViewState.Item("Unionquery").ToString, String).Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "'  AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND  TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
+                            ViewState.Item("Unionquery") = ViewState.Item("Unionquery").ToString.Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "'  AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND  TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
                         End If
                     End If
 
@@ -90,9 +90,9 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
 
                         ' Compares "M-YYYY" strings built without zero padding on both sides, for
                         ' example "3-2024". The current month comes from the web server's clock.
-                        ViewState.Item("FullQueryGross") = CType(ViewState.Item("FullQueryGross").ToString, String).Replace("WHERE", "WHERE CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ")
-                        ViewState.Item("FullQueryCost") = CType(ViewState.Item("FullQueryCost").ToString, String).Replace("WHERE", "WHERE (CONVERT(varchar(100), MONTH(TE.slip_date))+'-'+  Convert(varchar(100),YEAR(TE.slip_Date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "') AND  ")
-                        ViewState.Item("Unionquery") = CType(ViewState.Item("Unionquery").ToString, String).Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND CONVERT(varchar(100), MONTH(TE.Slip_date))+'-'+  Convert(varchar(100),YEAR(TE.Slip_Date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ")
+                        ViewState.Item("FullQueryGross") = ViewState.Item("FullQueryGross").ToString.Replace("WHERE", "WHERE CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ")
+                        ViewState.Item("FullQueryCost") = ViewState.Item("FullQueryCost").ToString.Replace("WHERE", "WHERE (CONVERT(varchar(100), MONTH(TE.slip_date))+'-'+  Convert(varchar(100),YEAR(TE.slip_Date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "') AND  ")
+                        ViewState.Item("Unionquery") = ViewState.Item("Unionquery").ToString.Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND CONVERT(varchar(100), MONTH(TE.Slip_date))+'-'+  Convert(varchar(100),YEAR(TE.Slip_Date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ")
 
                     End If
 
@@ -166,11 +166,11 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
                 Else
 
                     ' The default range runs from one year ago to today.
-                    ViewState.Item("FullQueryGross") = CType(ViewState.Item("FullQueryGross").ToString, String).Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
+                    ViewState.Item("FullQueryGross") = ViewState.Item("FullQueryGross").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
 
-                    ViewState.Item("FullQueryCost") = CType(ViewState.Item("FullQueryCost").ToString, String).Replace("WHERE", "WHERE TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
+                    ViewState.Item("FullQueryCost") = ViewState.Item("FullQueryCost").ToString.Replace("WHERE", "WHERE TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
 
-                    ViewState.Item("Unionquery") = CType(ViewState.Item("Unionquery").ToString, String).Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
+                    ViewState.Item("Unionquery") = ViewState.Item("Unionquery").ToString.Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
 
                 End If
 

@@ -35,7 +35,7 @@ Partial Public Class Dashboard
         txtPrincipal.Text = "" : txtDepartment.Text = ""
         rdlCharge.SelectedIndex = 0 : rdlReimbursable.SelectedIndex = 0
         ' Quotes are doubled so the user id and chart id stay inside their SQL string literals.
-        Dim sSQL As String = "SELECT * FROM ChartFilters where user_id = '" + Session("gs_user_id").ToString.Replace("'", "''") + "' AND  form_name='Dashboard' AND  chart_id = '" + chart_id.ToString.Replace("'", "''") + "'"
+        Dim sSQL As String = "SELECT * FROM ChartFilters where user_id = '" + Session("gs_user_id").ToString.Replace("'", "''") + "' AND  form_name='Dashboard' AND  chart_id = '" + chart_id.Replace("'", "''") + "'"
 
         Dim dt As New DataTable
         dt = mdlData.gf_GetDataTable2(Session("cnGlobal"), sSQL)
@@ -326,7 +326,7 @@ Partial Public Class Dashboard
             ' Both the session user id and the hidden chart id must parse as GUIDs. Otherwise the
             ' catch is reached and nothing is saved.
             o_ChartFilters.user_id = Guid.Parse(Session("gs_user_id").ToString)
-            o_ChartFilters.chart_id = Guid.Parse(hdn_charId.Value.ToString)
+            o_ChartFilters.chart_id = Guid.Parse(hdn_charId.Value)
             ' With "-None-" as the range, no dates are saved even if the selector holds some.
             If ChartsDateRange.FromDate.ToString <> "" AndAlso Not ChartsDateRange.ddRange = "-None-" Then
                 o_ChartFilters.datefrom = AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate)
@@ -348,9 +348,9 @@ Partial Public Class Dashboard
             For x As Integer = 0 To chkPrincipal.Items.Count - 1
                 If chkPrincipal.Items(x).Selected = True Then
                     If sDropdownPrincipal = "" Then
-                        sDropdownPrincipal = chkPrincipal.Items(x).Value.ToString
+                        sDropdownPrincipal = chkPrincipal.Items(x).Value
                     Else
-                        sDropdownPrincipal = sDropdownPrincipal & "," & chkPrincipal.Items(x).Value.ToString
+                        sDropdownPrincipal = sDropdownPrincipal & "," & chkPrincipal.Items(x).Value
                     End If
                 End If
             Next
@@ -366,9 +366,9 @@ Partial Public Class Dashboard
             For x As Integer = 0 To chkDepartment.Items.Count - 1
                 If chkDepartment.Items(x).Selected = True Then
                     If sDropdownDepartment = "" Then
-                        sDropdownDepartment = chkDepartment.Items(x).Value.ToString
+                        sDropdownDepartment = chkDepartment.Items(x).Value
                     Else
-                        sDropdownDepartment = sDropdownDepartment & "," & chkDepartment.Items(x).Value.ToString
+                        sDropdownDepartment = sDropdownDepartment & "," & chkDepartment.Items(x).Value
                     End If
                 End If
             Next
@@ -392,10 +392,10 @@ Partial Public Class Dashboard
             ' Both radio lists need a selected item with an integer value. Otherwise the save
             ' stops here and goes to the catch. Both statuses are saved for every chart, although
             ' loading reads them only for certain charts.
-            o_ChartFilters.reimbStatus = Integer.Parse(rdlReimbursable.SelectedItem.Value.ToString)
-            o_ChartFilters.chargeStatus = Integer.Parse(rdlCharge.SelectedItem.Value.ToString)
+            o_ChartFilters.reimbStatus = Integer.Parse(rdlReimbursable.SelectedItem.Value)
+            o_ChartFilters.chargeStatus = Integer.Parse(rdlCharge.SelectedItem.Value)
             o_ChartFilters.ol_client_id = Session("gs_ol_client")
-            o_ChartFilters.saveChartFilters(Session("gs_user_id").ToString, hdn_charId.Value.ToString)
+            o_ChartFilters.saveChartFilters(Session("gs_user_id").ToString, hdn_charId.Value)
         Catch ex As Exception
 
         End Try

@@ -43,7 +43,7 @@ Partial Public Class Dashboard
         JS.RegisterHiddenField("hdnFlavor", TimeLockRegLic.gs_ProdFlavorFullName)
         JS.RegisterHiddenField("hdnMode", mdlGlobalDeclarations.gs_ProductMode)
 
-        If mdlGlobalDeclarations.gs_ProductMode.ToString().ToUpper() = "ENGINEEROFFICE" Then
+        If mdlGlobalDeclarations.gs_ProductMode.ToUpper() = "ENGINEEROFFICE" Then
 
             mdlGlobalDeclarations.gc_NewsURL = "http://www.brinomex.com/Userservice/EO2013_News.txt"
 
@@ -79,7 +79,7 @@ Partial Public Class Dashboard
                         ' quote-comma-quote. For example, u1, Chr(254), u2 becomes 'u1','u2', so
                         ' every entry carries its own quotes.
                         ls_ShowList = "'" & ls_ShowList & "'"
-                        ls_ShowList = ls_ShowList.Replace(",", "','").Replace(";", "','").Replace(CChar(Chr(254)), "','")
+                        ls_ShowList = ls_ShowList.Replace(",", "','").Replace(";", "','").Replace(Chr(254), "','")
                     End If
 
                     ' Any error in this block is swallowed. The notice is then skipped, but the

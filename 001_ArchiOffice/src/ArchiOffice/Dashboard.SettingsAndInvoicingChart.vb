@@ -231,7 +231,7 @@ Partial Public Class Dashboard
                         If ChartsDateRange.ToDate.HasValue Then
                             If ChartsDateRange.FromDate.Value.ToString() <> "" Then
                                 If ChartsDateRange.ToDate.Value.ToString() <> "" Then
-                                    ViewState("FullQuery") = ViewState("FullQuery").ToString().Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & CStr(AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate)) & "' AND '" & CStr(AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate)) & "' AND ")
+                                    ViewState("FullQuery") = ViewState("FullQuery").ToString().Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
                                 End If
                             End If
                         End If
@@ -271,7 +271,7 @@ Partial Public Class Dashboard
                     invoiceSeries.Points.Clear()
                     Invoicing_Chart.Series.Clear()
                 Else
-                    ViewState("FullQuery") = ViewState("FullQuery").ToString().Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & CStr(AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today))) & "' AND '" & CStr(AOCulture.gf_ConvertToSystemDate(Today)) & "' AND ")
+                    ViewState("FullQuery") = ViewState("FullQuery").ToString().Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
                 End If
                 If ViewState("FullQuery") IsNot Nothing Then
                     reader = sqlNative.ExecuteSqlReader(CStr(ViewState("FullQuery")))
