@@ -13,7 +13,6 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
     Private Function fp_BuildProfitabilityChart()
 
         Dim rdr As SqlClient.SqlDataReader = Nothing
-        Dim cls_rdr As SqlClient.SqlDataReader = Nothing
         Dim monthIndex As Integer
         Dim rdr1 As SqlClient.SqlDataReader = Nothing
 
@@ -253,10 +252,6 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
 
             If rdr1 IsNot Nothing Then
                 rdr1.Close()
-            End If
-
-            If cls_rdr IsNot Nothing Then
-                cls_rdr.Close()
             End If
         End Try
     End Function

@@ -416,15 +416,12 @@ Partial Public Class Dashboard
     ''' </summary>
     Private Function fp_GetDashboardState(ByRef hdnState As HiddenField) As String
 
-        Dim dtState As New DataTable
-
         Try
 
             hdnState.Value = gf_GetSettings(Session("gs_user_id"), "DashboardState").Trim
 
         Catch ex As Exception
         Finally
-            dtState = Nothing
         End Try
 
     End Function
