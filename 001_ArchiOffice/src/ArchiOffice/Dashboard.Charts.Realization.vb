@@ -73,12 +73,12 @@ Partial Public Class Dashboard
                     'PRINCIPAL
                     If Not chkPrincipal.SelectedItem Is Nothing Then
                         Dim PrincipalList As String = ""
-                        For Each Prinicipal In chkPrincipal.Items
-                            If Prinicipal.Selected = True Then
+                        For Each Principal In chkPrincipal.Items
+                            If Principal.Selected = True Then
                                 If PrincipalList = "" Then
-                                    PrincipalList += ("'" & Replace(CStr(Prinicipal.Value), "'", "''") & "'")
+                                    PrincipalList += ("'" & Replace(CStr(Principal.Value), "'", "''") & "'")
                                 Else
-                                    PrincipalList += (",'" & Replace(CStr(Prinicipal.Value), "'", "''") & "'")
+                                    PrincipalList += (",'" & Replace(CStr(Principal.Value), "'", "''") & "'")
                                 End If
                             End If
                         Next
