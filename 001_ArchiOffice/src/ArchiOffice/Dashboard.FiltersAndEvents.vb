@@ -76,15 +76,15 @@ Partial Public Class Dashboard
             End If
 
             'UserFilter
-            Dim sFilterValue As String = ""
-            sFilterValue = dt.Rows(0).Item("userfilter") & ""
-            If sFilterValue <> "" Then
+            Dim sPrincipalFilter As String = ""
+            sPrincipalFilter = dt.Rows(0).Item("userfilter") & ""
+            If sPrincipalFilter <> "" Then
                 ' The count comes from the comma split, so "a,b,c" shows "3 Principal(s)
                 ' Selected". A saved value no longer in the list is skipped.
-                txtPrincipal.Text = sFilterValue.Split(",").Length.ToString & " Principal(s) Selected"
-                For l As Integer = 0 To sFilterValue.Split(",").Length - 1
-                    If chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)) IsNot Nothing Then
-                        chkPrincipal.Items.FindByValue(sFilterValue.Split(",")(l)).Selected = True
+                txtPrincipal.Text = sPrincipalFilter.Split(",").Length.ToString & " Principal(s) Selected"
+                For l As Integer = 0 To sPrincipalFilter.Split(",").Length - 1
+                    If chkPrincipal.Items.FindByValue(sPrincipalFilter.Split(",")(l)) IsNot Nothing Then
+                        chkPrincipal.Items.FindByValue(sPrincipalFilter.Split(",")(l)).Selected = True
                         ViewState("DashBoard_HasFiltersSaved") = True
                     End If
                 Next
@@ -96,15 +96,15 @@ Partial Public Class Dashboard
             End If
 
             'DepartmentFilter
-            Dim sFilterValue2 As String = ""
-            sFilterValue2 = dt.Rows(0).Item("departmentfilter") & ""
+            Dim sDepartmentFilter As String = ""
+            sDepartmentFilter = dt.Rows(0).Item("departmentfilter") & ""
 
             ' With no saved departments, none stays selected from the reset above.
-            If sFilterValue2 <> "" Then
-                txtDepartment.Text = sFilterValue2.Split(",").Length.ToString & " Department(s) Selected"
-                For l As Integer = 0 To sFilterValue2.Split(",").Length - 1
-                    If chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)) IsNot Nothing Then
-                        chkDepartment.Items.FindByValue(sFilterValue2.Split(",")(l)).Selected = True
+            If sDepartmentFilter <> "" Then
+                txtDepartment.Text = sDepartmentFilter.Split(",").Length.ToString & " Department(s) Selected"
+                For l As Integer = 0 To sDepartmentFilter.Split(",").Length - 1
+                    If chkDepartment.Items.FindByValue(sDepartmentFilter.Split(",")(l)) IsNot Nothing Then
+                        chkDepartment.Items.FindByValue(sDepartmentFilter.Split(",")(l)).Selected = True
                         ViewState("DashBoard_HasFiltersSaved") = True
                     End If
                 Next
