@@ -119,7 +119,7 @@ Partial Public Class Dashboard
     ''' Lists the user's open type-2 events due on or before the to-do date plus the look-ahead.
     ''' </summary>
     Private Function fp_GetToDoLists(Optional ByVal isTextChange As Boolean = False, Optional ByVal orderBy As String = "E.event_id ASC")
-        Dim start_date As DateTime
+        Dim cutoff_date As DateTime
         Dim dtTodo As New DataTable
         If Not isTextChange Then
             txt_TodoDate.Text = FormatDateTime(Date.Now.Date, DateFormat.ShortDate)
@@ -134,13 +134,13 @@ Partial Public Class Dashboard
             End If
             ' Cutoff is the to-do date plus the look-ahead. The query has no lower bound, so
             ' overdue open to-dos are listed too.
-            start_date = AOCulture.gf_ConvertToSystemDate(CDate(txt_TodoDate.Text).AddDays(CDbl(todo_look_ahead)))
+            cutoff_date = AOCulture.gf_ConvertToSystemDate(CDate(txt_TodoDate.Text).AddDays(CDbl(todo_look_ahead)))
             f_sql = "SELECT DISTINCT(E.event_id), p.project_number, p.project_name, E.name," &
                     "E.project_id FROM event E INNER JOIN event_attendee EA" &
                     " ON E.event_id = EA.event_id LEFT OUTER JOIN project p ON E.project_id = p.project_id" &
                     " WHERE E.ol_client_id = " & Session("gs_ol_client") & " AND EA.user_id = '" & Session("gs_user_id").ToString() & "'" &
                     " AND E.event_type_id = '00000002-0000-0000-0000-000000000000' AND   (E.flag_progress_done = 0 " &
-                    "OR (E.flag_progress_done IS NULL OR E.flag_progress_done = 0)) AND E.event_date <= '" & start_date.Date & "'"
+                    "OR (E.flag_progress_done IS NULL OR E.flag_progress_done = 0)) AND E.event_date <= '" & cutoff_date.Date & "'"
 
             ' The pattern omits the leading "S" but must still match the query text exactly.
             Session("grid_ToDo_Dashboard_SQL") = f_sql.Replace("ELECT DISTINCT(E.event_id)", "ELECT DISTINCT(E.event_id) as ID")
