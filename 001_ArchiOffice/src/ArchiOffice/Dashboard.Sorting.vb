@@ -68,7 +68,7 @@ Partial Public Class Dashboard
     End Sub
 
 
-    Protected Sub AR_Chart_chart_PostPaint(sender As Object, e As System.Web.UI.DataVisualization.Charting.ChartPaintEventArgs) Handles AR_Chart.PostPaint
+    Protected Sub AR_Chart_PostPaint(sender As Object, e As System.Web.UI.DataVisualization.Charting.ChartPaintEventArgs) Handles AR_Chart.PostPaint
         Try
             ' Checking for the Chart element draws the line once per paint, not once per chart
             ' element.
