@@ -3,10 +3,9 @@ Imports System.Data.SqlClient
 Namespace ArchiOffice
 
 ''' <summary>
-''' Stand-in for the product's sign-in, which the first commit does not hold (markup: Default.aspx at
-''' the site root). It lists the active, licensed users and signs the chosen one in: it sets the
-''' user-level session keys every page reads, brings the database schema up to this version through
-''' DeployDatabaseChanges.ApplySchemaPatches, and opens the Dashboard.
+''' The sign-in page (markup: Default.aspx at the site root). It lists the active, licensed users and
+''' signs the chosen one in: it sets the user-level session keys every page reads, brings the database
+''' schema up to this version through DeployDatabaseChanges.ApplySchemaPatches, and opens the Dashboard.
 ''' </summary>
 Public Class SignIn
     Inherits System.Web.UI.Page
@@ -20,8 +19,7 @@ Public Class SignIn
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         If IsPostBack Then Exit Sub
-        Dim ldt_Users As DataTable = New SQLNative().ExecuteSqlDatatable(cs_Users & " ORDER BY clc_user_name")
-        lstUsers.DataSource = ldt_Users
+        lstUsers.DataSource = New SQLNative().ExecuteSqlDatatable(cs_Users & " ORDER BY clc_user_name")
         lstUsers.DataTextField = "clc_user_name"
         lstUsers.DataValueField = "user_id"
         lstUsers.DataBind()
