@@ -16,14 +16,14 @@ Partial Public Class Dashboard
 #Region "Methods"
     Private Function fp_BuildAccountsReceivableChart()
 
-        Dim DR, DR2, DR3, DR5 As SqlDataReader
+        Dim drCurrent, dr31_60, dr61_90, drOver90 As SqlDataReader
 
 
         Dim f_AR_Filter As String
-        DR = Nothing
-        DR2 = Nothing
-        DR3 = Nothing
-        DR5 = Nothing
+        drCurrent = Nothing
+        dr31_60 = Nothing
+        dr61_90 = Nothing
+        drOver90 = Nothing
         Try
             f_sql = "SELECT chart.chart_id,chart.chart_name,chart_series.series_sql_query,chart_series.series_label from chart INNER JOIN chart_series ON chart.chart_id=chart_series.chart_id " _
                 & "WHERE chart.chart_id='3B3B98B5-875A-40C0-8699-CFB5E29BA0A7' " _
@@ -164,34 +164,34 @@ Partial Public Class Dashboard
             Next
 
             ' DataReader
-            DR = sqlNative.ExecuteSqlReader(ViewState("Current"))
-            While DR.Read
-                Series0_30.Points(0).SetValueY(DR.Item("TOTAL"))
-                Series0_30.Points(0).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR.Item("TOTAL"), 2)
+            drCurrent = sqlNative.ExecuteSqlReader(ViewState("Current"))
+            While drCurrent.Read
+                Series0_30.Points(0).SetValueY(drCurrent.Item("TOTAL"))
+                Series0_30.Points(0).ToolTip = AOCulture.gf_ApplyCurrencyFormat(drCurrent.Item("TOTAL"), 2)
             End While
-            DR.Close()
+            drCurrent.Close()
 
 
-            DR2 = sqlNative.ExecuteSqlReader(ViewState("31-60"))
-            While DR2.Read
-                Series31_60.Points(1).SetValueY(DR2.Item("TOTAL"))
-                Series31_60.Points(1).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR2.Item("TOTAL"), 2)
+            dr31_60 = sqlNative.ExecuteSqlReader(ViewState("31-60"))
+            While dr31_60.Read
+                Series31_60.Points(1).SetValueY(dr31_60.Item("TOTAL"))
+                Series31_60.Points(1).ToolTip = AOCulture.gf_ApplyCurrencyFormat(dr31_60.Item("TOTAL"), 2)
             End While
-            DR2.Close()
+            dr31_60.Close()
 
-            DR3 = sqlNative.ExecuteSqlReader(ViewState("61-90"))
-            While DR3.Read
-                Series61_90.Points(2).SetValueY(DR3.Item("TOTAL"))
-                Series61_90.Points(2).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR3.Item("TOTAL"), 2)
+            dr61_90 = sqlNative.ExecuteSqlReader(ViewState("61-90"))
+            While dr61_90.Read
+                Series61_90.Points(2).SetValueY(dr61_90.Item("TOTAL"))
+                Series61_90.Points(2).ToolTip = AOCulture.gf_ApplyCurrencyFormat(dr61_90.Item("TOTAL"), 2)
             End While
-            DR3.Close()
+            dr61_90.Close()
 
-            DR5 = sqlNative.ExecuteSqlReader(ViewState(">90"))
-            While DR5.Read
-                SeriesOver90.Points(3).SetValueY(DR5.Item("TOTAL"))
-                SeriesOver90.Points(3).ToolTip = AOCulture.gf_ApplyCurrencyFormat(DR5.Item("TOTAL"), 2)
+            drOver90 = sqlNative.ExecuteSqlReader(ViewState(">90"))
+            While drOver90.Read
+                SeriesOver90.Points(3).SetValueY(drOver90.Item("TOTAL"))
+                SeriesOver90.Points(3).ToolTip = AOCulture.gf_ApplyCurrencyFormat(drOver90.Item("TOTAL"), 2)
             End While
-            DR5.Close()
+            drOver90.Close()
 
             'Add all the series in sequence, It is necessary
             AR_Chart.Series.Add(Series0_30)
@@ -214,10 +214,10 @@ Partial Public Class Dashboard
 
         Finally
             f_dt = Nothing
-            If DR IsNot Nothing Then DR.Close()
-            If DR2 IsNot Nothing Then DR2.Close()
-            If DR3 IsNot Nothing Then DR3.Close()
-            If DR5 IsNot Nothing Then DR5.Close()
+            If drCurrent IsNot Nothing Then drCurrent.Close()
+            If dr31_60 IsNot Nothing Then dr31_60.Close()
+            If dr61_90 IsNot Nothing Then dr61_90.Close()
+            If drOver90 IsNot Nothing Then drOver90.Close()
         End Try
     End Function
 
