@@ -13,8 +13,7 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
     Private Function fp_BuildProfitabilityChart()
 
         Dim rdr As SqlClient.SqlDataReader = Nothing
-        Dim cls_rdr As SqlClient.SqlDataReader = Nothing
-        Dim May As Integer
+        Dim monthIndex As Integer
         Dim rdr1 As SqlClient.SqlDataReader = Nothing
 
         Try
@@ -77,12 +76,12 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
                             ' String.Replace is case-sensitive and hits every "WHERE" in the
                             ' query, so each WHERE gets the clause. Each later filter is inserted
                             ' directly after WHERE, ahead of earlier ones.
-                            ViewState.Item("FullQueryGross") = CType(ViewState.Item("FullQueryGross").ToString, String).Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
-                            ViewState.Item("FullQueryCost") = CType(ViewState.Item("FullQueryCost").ToString, String).Replace("WHERE", "WHERE TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
+                            ViewState.Item("FullQueryGross") = ViewState.Item("FullQueryGross").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
+                            ViewState.Item("FullQueryCost") = ViewState.Item("FullQueryCost").ToString.Replace("WHERE", "WHERE TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
                             ' The union query is matched on this exact text, including the two
                             ' spaces after the first WHERE. If the stored SQL differs in spacing,
                             ' no date filter is added to that part.
-                            ViewState.Item("Unionquery") = CType(ViewState.Item("Unionquery").ToString, String).Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "'  AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND  TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
+                            ViewState.Item("Unionquery") = ViewState.Item("Unionquery").ToString.Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "'  AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND  TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.FromDate) & "' AND '" & AOCulture.gf_ConvertToSystemDate(ChartsDateRange.ToDate) & "' AND ")
                         End If
                     End If
 
@@ -90,9 +89,9 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
 
                         ' Compares "M-YYYY" strings built without zero padding on both sides, for
                         ' example "3-2024". The current month comes from the web server's clock.
-                        ViewState.Item("FullQueryGross") = CType(ViewState.Item("FullQueryGross").ToString, String).Replace("WHERE", "WHERE CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ")
-                        ViewState.Item("FullQueryCost") = CType(ViewState.Item("FullQueryCost").ToString, String).Replace("WHERE", "WHERE (CONVERT(varchar(100), MONTH(TE.slip_date))+'-'+  Convert(varchar(100),YEAR(TE.slip_Date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "') AND  ")
-                        ViewState.Item("Unionquery") = CType(ViewState.Item("Unionquery").ToString, String).Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND CONVERT(varchar(100), MONTH(TE.Slip_date))+'-'+  Convert(varchar(100),YEAR(TE.Slip_Date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ")
+                        ViewState.Item("FullQueryGross") = ViewState.Item("FullQueryGross").ToString.Replace("WHERE", "WHERE CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ")
+                        ViewState.Item("FullQueryCost") = ViewState.Item("FullQueryCost").ToString.Replace("WHERE", "WHERE (CONVERT(varchar(100), MONTH(TE.slip_date))+'-'+  Convert(varchar(100),YEAR(TE.slip_Date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "') AND  ")
+                        ViewState.Item("Unionquery") = ViewState.Item("Unionquery").ToString.Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND CONVERT(varchar(100), MONTH(I.invoice_date))+'-'+  Convert(varchar(100),YEAR(I.invoice_date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND CONVERT(varchar(100), MONTH(TE.Slip_date))+'-'+  Convert(varchar(100),YEAR(TE.Slip_Date))  <> '" & DateTime.Now.Month & "-" & DateTime.Now.Year & "' AND ")
 
                     End If
 
@@ -166,11 +165,11 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
                 Else
 
                     ' The default range runs from one year ago to today.
-                    ViewState.Item("FullQueryGross") = CType(ViewState.Item("FullQueryGross").ToString, String).Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
+                    ViewState.Item("FullQueryGross") = ViewState.Item("FullQueryGross").ToString.Replace("WHERE", "WHERE I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
 
-                    ViewState.Item("FullQueryCost") = CType(ViewState.Item("FullQueryCost").ToString, String).Replace("WHERE", "WHERE TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
+                    ViewState.Item("FullQueryCost") = ViewState.Item("FullQueryCost").ToString.Replace("WHERE", "WHERE TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
 
-                    ViewState.Item("Unionquery") = CType(ViewState.Item("Unionquery").ToString, String).Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
+                    ViewState.Item("Unionquery") = ViewState.Item("Unionquery").ToString.Replace("WHERE  I.ol_client_id = 1 AND", "WHERE  I.ol_client_id = 1 AND I.invoice_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ").Replace("WHERE TE.ol_client_id = 1 AND", "WHERE TE.ol_client_id = 1 AND TE.slip_date BETWEEN '" & AOCulture.gf_ConvertToSystemDate(DateAdd(DateInterval.Year, -1, Today)) & "' AND '" & AOCulture.gf_ConvertToSystemDate(Today) & "' AND ")
 
                 End If
 
@@ -194,19 +193,19 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
                     ' Maps the month name to its row in dt1. For example, rows "Jan", "Feb" and a
                     ' reader month "Feb" give index 1. A month missing from dt1 throws and ends
                     ' the whole chart.
-                    May = dt1.Rows.IndexOf(dt1.Select("MyMonthName='" & rdr("MyMonthName") & "'")(0))
-                    Gross.Points.Item(May).SetValueY(New Object() {rdr.Item("MyRevenue")})
-                    Gross.Points(May).ToolTip = AOCulture.gf_ApplyCurrencyFormat(rdr.Item("MyRevenue"), 2)
+                    monthIndex = dt1.Rows.IndexOf(dt1.Select("MyMonthName='" & rdr("MyMonthName") & "'")(0))
+                    Gross.Points.Item(monthIndex).SetValueY(New Object() {rdr.Item("MyRevenue")})
+                    Gross.Points(monthIndex).ToolTip = AOCulture.gf_ApplyCurrencyFormat(rdr.Item("MyRevenue"), 2)
                 End While
                 rdr.Close()
 
                 'Bind Timeexpense Values
                 rdr1 = sqlNative.ExecuteSqlReader(ViewState("FullQueryCost"))
                 While rdr1.Read
-                    May = dt1.Rows.IndexOf(dt1.Select("MyMonthName='" & rdr1("MyMonthName") & "'")(0))
+                    monthIndex = dt1.Rows.IndexOf(dt1.Select("MyMonthName='" & rdr1("MyMonthName") & "'")(0))
 
-                    Cost.Points.Item(May).SetValueY(New Object() {rdr1.Item("TOTALCOST")})
-                    Cost.Points(May).ToolTip = AOCulture.gf_ApplyCurrencyFormat(rdr1.Item("TOTALCOST") & "", 2)
+                    Cost.Points.Item(monthIndex).SetValueY(New Object() {rdr1.Item("TOTALCOST")})
+                    Cost.Points(monthIndex).ToolTip = AOCulture.gf_ApplyCurrencyFormat(rdr1.Item("TOTALCOST") & "", 2)
 
                 End While
                 rdr1.Close()
@@ -253,10 +252,6 @@ Partial Public Class Dashboard : Inherits System.Web.UI.Page
 
             If rdr1 IsNot Nothing Then
                 rdr1.Close()
-            End If
-
-            If cls_rdr IsNot Nothing Then
-                cls_rdr.Close()
             End If
         End Try
     End Function
