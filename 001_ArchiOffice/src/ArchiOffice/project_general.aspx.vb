@@ -2,7 +2,7 @@ Namespace ArchiOffice
 
 ''' <summary>
 ''' The loading of the project page's general panel (Project/ProjectGeneral.aspx), around the handlers
-''' of project_general_File4 and the grid sources of project_general_File5. On the first request for
+''' of project_general_Handlers and the grid sources of project_general_GridSources. On the first request for
 ''' the project Session("pid"): the tree of the project's document folders (a node's value is the
 ''' folder's path, as btnOk_Click looks it up in document.file_unc_path), the photos of the photo folder
 ''' chosen before (project_misc.photo_folder_id), the basic and additional services and the team.
