@@ -129,10 +129,10 @@ Partial Public Class ProjectGeneral
         End If
     End Sub
 
-    Public Function TruncateString(ByVal strText As String, ByVal truncteove As Integer) As String
+    Public Function TruncateString(ByVal strText As String, ByVal truncateAbove As Integer) As String
 
-        If strText.Length > truncteove Then
-            TruncateString = (strText.Substring(0, truncteove - 3) & " ...")
+        If strText.Length > truncateAbove Then
+            TruncateString = (strText.Substring(0, truncateAbove - 3) & " ...")
         Else
             TruncateString = (strText)
         End If
