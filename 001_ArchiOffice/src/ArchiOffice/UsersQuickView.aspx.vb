@@ -56,7 +56,7 @@ Partial Public Class UsersQuickView
         If sDateFrom = "" Or sDateTo = "" Then
             If sDateFrom = "" Then sDateFrom = gf_ExecuteQueryScalar("Select MIN(slip_date) FROM time_expense", Session("cnGlobal"))
             If Not IsDate(sDateTo) Then sDateTo = gf_ExecuteQueryScalar("Select MAX(slip_date) FROM time_expense", Session("cnGlobal"))
-            If Not IsDate(sDateTo) Then sDateTo = DateAdd(DateInterval.Year, 10, CDate(Today.Date))
+            If Not IsDate(sDateTo) Then sDateTo = DateAdd(DateInterval.Year, 10, Today.Date)
             If sDateFrom = "" Then sDateFrom = Today.Date
         End If
         sDateFrom = Replace(sDateFrom, "'", "''")
@@ -268,7 +268,7 @@ Partial Public Class UsersQuickView
 
             sSessionName = "ReportDocument_" & ReportName
 
-            If report.PrintReport(ReportName, CShort(iFormulaNum), sRecordFilter, Nothing, sFormula, sValue, bSuppressDetailSection, "") = String.Empty Then
+            If report.PrintReport(ReportName, iFormulaNum, sRecordFilter, Nothing, sFormula, sValue, bSuppressDetailSection, "") = String.Empty Then
                 If Not Session(sSessionName) Is Nothing Then
                     Me.Page.ClientScript.RegisterClientScriptBlock(GetType(Reports), "MyWin", "<script language=Javascript>window.open('../ReportCenter/ReportView.aspx?SessionName=" & Server.UrlEncode(sSessionName) & "','_Blank','status=0,top=20,left=70,toolbar=0,height=800,scrollbars=1,resizable=1, width=900');</script>")
                 End If

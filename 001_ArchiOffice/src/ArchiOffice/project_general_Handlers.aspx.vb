@@ -52,7 +52,7 @@ Partial Public Class ProjectGeneral
                 Data_project_misc.Update_project_misc(Guid.Parse(project_miscId))
             Else
                 Data_project_misc.project_misc_id = Guid.NewGuid()
-                Data_project_misc.project_id = Guid.Parse(CStr(projectId))
+                Data_project_misc.project_id = Guid.Parse(projectId)
                 Data_project_misc.photo_folder_id = Guid.Parse(nodepath)
                 Data_project_misc.ol_client_id = 1
                 Data_project_misc.Insert_project_misc()
