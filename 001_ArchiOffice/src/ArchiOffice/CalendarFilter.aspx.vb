@@ -116,8 +116,8 @@ Public Class CalendarFilter
             sSql = sSql & " WHERE E.ol_client_id = '" & Session("gs_ol_client").ToString & "'"
 
             If ddlProjectNo.SelectedValue <> "" AndAlso Guid.Parse(ddlProjectNo.SelectedValue) <> Guid.Empty Then
-                sSql &= " AND E.project_id ='" & ddlProjectNo.SelectedValue.ToString & "' "
-                Session("CalendarFilter_ddlProjectNo") = ddlProjectNo.SelectedValue.ToString
+                sSql &= " AND E.project_id ='" & ddlProjectNo.SelectedValue & "' "
+                Session("CalendarFilter_ddlProjectNo") = ddlProjectNo.SelectedValue
             Else
                 If Not isLoad Then
                     Session("CalendarFilter_ddlProjectNo") = ""
@@ -125,30 +125,30 @@ Public Class CalendarFilter
             End If
 
             If ddlType.SelectedValue <> "" AndAlso Guid.Parse(ddlType.SelectedValue) <> Guid.Empty Then
-                sSql = sSql & " AND" & vbTab & "E.event_type_id = '" & ddlType.SelectedValue.ToString & "'"
-                Session("CalendarFilter_ddlType") = ddlType.SelectedValue.ToString
+                sSql = sSql & " AND" & vbTab & "E.event_type_id = '" & ddlType.SelectedValue & "'"
+                Session("CalendarFilter_ddlType") = ddlType.SelectedValue
             Else
                 Session("CalendarFilter_ddlType") = ""
             End If
 
             If ddlAssignedUser.SelectedValue <> "" AndAlso Guid.Parse(ddlAssignedUser.SelectedValue) <> Guid.Empty Then
-                sSql = sSql & " AND" & vbTab & "EA.user_id = '" & ddlAssignedUser.SelectedValue.ToString & "'"
-                Session("CalendarFilter_ddlAssignedUser") = ddlAssignedUser.SelectedValue.ToString
+                sSql = sSql & " AND" & vbTab & "EA.user_id = '" & ddlAssignedUser.SelectedValue & "'"
+                Session("CalendarFilter_ddlAssignedUser") = ddlAssignedUser.SelectedValue
             Else
                 Session("CalendarFilter_ddlAssignedUser") = ""
             End If
 
             If ddlStatus.SelectedValue <> "" AndAlso ddlStatus.SelectedValue <> "" Then
-                sSql = sSql & " AND" & vbTab & "E.clc_eventstatus = '" & ddlStatus.SelectedValue.ToString.Replace("'", "''") & "'"
-                Session("CalendarFilter_ddlStatus") = ddlStatus.SelectedValue.ToString
+                sSql = sSql & " AND" & vbTab & "E.clc_eventstatus = '" & ddlStatus.SelectedValue.Replace("'", "''") & "'"
+                Session("CalendarFilter_ddlStatus") = ddlStatus.SelectedValue
             Else
                 Session("CalendarFilter_ddlStatus") = ""
             End If
 
 
             If ddlAssignedContact.SelectedValue <> "" AndAlso Guid.Parse(ddlAssignedContact.SelectedValue) <> Guid.Empty Then
-                sSql = sSql & " AND" & vbTab & "EA.contact_id = '" & ddlAssignedContact.SelectedValue.ToString & "'"
-                Session("CalendarFilter_ddlAssignedContact") = ddlAssignedContact.SelectedValue.ToString
+                sSql = sSql & " AND" & vbTab & "EA.contact_id = '" & ddlAssignedContact.SelectedValue & "'"
+                Session("CalendarFilter_ddlAssignedContact") = ddlAssignedContact.SelectedValue
             Else
                 Session("CalendarFilter_ddlAssignedContact") = ""
             End If
@@ -180,7 +180,7 @@ Public Class CalendarFilter
             End If
 
             If txtevent.Text.Trim() & "" <> "" Then
-                sSql = sSql & " AND" & vbTab & "E.name LIKE '%" & txtevent.Text.ToString.Replace("'", "''") & "%'"
+                sSql = sSql & " AND" & vbTab & "E.name LIKE '%" & txtevent.Text.Replace("'", "''") & "%'"
                 Session("CalendarFilter_txtevent") = txtevent.Text
             Else
                 Session("CalendarFilter_txtevent") = ""

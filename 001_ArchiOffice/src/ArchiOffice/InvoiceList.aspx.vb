@@ -256,7 +256,7 @@ Partial Class InvoiceList
             '----------------------------------------------------------------------------- 
             If Not ViewState("SortExpression") Is Nothing Then
                 ' Clicking the same column flips ASC/DESC; a new column starts at ASC.
-                If ViewState("SortExpression").ToString = e.SortExpression.ToString Then
+                If ViewState("SortExpression").ToString = e.SortExpression Then
                     If ViewState("SortOrder").ToString = "ASC" Then
                         ViewState("SortOrder") = "DESC"
                     Else
@@ -264,10 +264,10 @@ Partial Class InvoiceList
                     End If
                 Else
                     ViewState("SortOrder") = "ASC"
-                    ViewState("SortExpression") = e.SortExpression.ToString
+                    ViewState("SortExpression") = e.SortExpression
                 End If
             Else
-                ViewState("SortExpression") = e.SortExpression.ToString
+                ViewState("SortExpression") = e.SortExpression
                 ViewState("SortOrder") = "ASC"
             End If
 
@@ -368,7 +368,7 @@ Partial Class InvoiceList
         If IsNothing(Request.QueryString("ReturnPage")) Then
             sRef = "Project_Invoices"
         Else
-            sRef = Request.QueryString("ReturnPage").ToString()
+            sRef = Request.QueryString("ReturnPage")
         End If
 
 

@@ -215,7 +215,7 @@ Partial Public Class TEList
                 If projectIDList.Count > 1 Then
                     hdnProjectID.Value = "MoreThanOne"
                 ElseIf projectIDList.Count = 1 Then
-                    hdnProjectID.Value = projectIDList(0).ToString
+                    hdnProjectID.Value = projectIDList(0)
                 Else
                     hdnProjectID.Value = ""
                 End If
@@ -227,7 +227,7 @@ Partial Public Class TEList
                 If phaseIDList.Count > 1 Then
                     hdnPhaseID.Value = "MoreThanOne"
                 ElseIf phaseIDList.Count = 1 Then
-                    hdnPhaseID.Value = phaseIDList(0).ToString
+                    hdnPhaseID.Value = phaseIDList(0)
                     newPhaseID.Value = hdnPhaseID.Value
                 Else
                     hdnPhaseID.Value = ""
@@ -295,18 +295,18 @@ Partial Public Class TEList
 
             If Not lf_IsGridSortField(e.SortExpression) Then Exit Sub
 
-            If ViewState("fs_LastSortField") = e.SortExpression.ToString() Then
+            If ViewState("fs_LastSortField") = e.SortExpression Then
                 ' Reverse the sort.
                 If ViewState("fs_LastSortOrder") = "ASC" Then
-                    ViewState("OrderBy") = e.SortExpression.ToString() & " DESC"
+                    ViewState("OrderBy") = e.SortExpression & " DESC"
                     ViewState("fs_LastSortOrder") = "DESC"
                 Else
-                    ViewState("OrderBy") = e.SortExpression.ToString() & " ASC"
+                    ViewState("OrderBy") = e.SortExpression & " ASC"
                     ViewState("fs_LastSortOrder") = "ASC"
                 End If
             Else
-                ViewState("OrderBy") = e.SortExpression.ToString() & " ASC"
-                ViewState("fs_LastSortField") = e.SortExpression.ToString()
+                ViewState("OrderBy") = e.SortExpression & " ASC"
+                ViewState("fs_LastSortField") = e.SortExpression
                 ViewState("fs_LastSortOrder") = "ASC"
 
             End If
@@ -319,16 +319,16 @@ Partial Public Class TEList
                             gridTE.Columns(fs_CellIndex).HeaderStyle.CssClass = "gridHeaderSortDESC"
 
                             fs_Controls = CStr(fs_CellIndex) & "|gridHeaderSortDESC"
-                            ViewState("OrderBy") = e.SortExpression.ToString() & " DESC"
+                            ViewState("OrderBy") = e.SortExpression & " DESC"
                         ElseIf gridTE.Columns(fs_CellIndex).HeaderStyle.CssClass = "gridHeaderSortASC" Then
                             gridTE.Columns(fs_CellIndex).HeaderStyle.CssClass = "gridHeaderSortDESC"
 
                             fs_Controls = CStr(fs_CellIndex) & "|gridHeaderSortDESC"
-                            ViewState("OrderBy") = e.SortExpression.ToString() & " DESC"
+                            ViewState("OrderBy") = e.SortExpression & " DESC"
                         ElseIf gridTE.Columns(fs_CellIndex).HeaderStyle.CssClass = "gridHeaderSortDESC" Then
                             gridTE.Columns(fs_CellIndex).HeaderStyle.CssClass = "gridHeaderSortASC"
                             fs_Controls = CStr(fs_CellIndex) & "|gridHeaderSortASC"
-                            ViewState("OrderBy") = e.SortExpression.ToString() & " ASC"
+                            ViewState("OrderBy") = e.SortExpression & " ASC"
                         Else
                             gridTE.Columns(fs_CellIndex).HeaderStyle.CssClass = "gridHeaderNoSort"
                         End If

@@ -170,7 +170,7 @@ Partial Public Class UsersQuickView
         If e.Item.ItemType = ListItemType.Item Or
                   e.Item.ItemType = ListItemType.AlternatingItem Or
                   e.Item.ItemType = ListItemType.SelectedItem Then
-            bCellIndex = (CType(e.Item.FindControl("lblWKEfficiency"), Label).Text.ToString.Replace("%", "").Trim)
+            bCellIndex = (CType(e.Item.FindControl("lblWKEfficiency"), Label).Text.Replace("%", "").Trim)
 
             If IsNumeric(bCellIndex) AndAlso IsNumeric(Ef) Then
                 If Decimal.Parse(bCellIndex) < Decimal.Parse(Ef) Then

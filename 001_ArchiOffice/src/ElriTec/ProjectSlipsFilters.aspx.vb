@@ -56,28 +56,28 @@ Public Class ProjectSlipsFilters
             Dim parentID As String = String.Empty
             Dim Pid As String = Session("pid").ToString()
             If Not Request.QueryString("uid") Is Nothing Then
-                If Not Request.QueryString("uid").ToString() = "" Then
-                    User_id = Request.QueryString("uid").ToString()
+                If Not Request.QueryString("uid") = "" Then
+                    User_id = Request.QueryString("uid")
                 End If
             End If
             If Not Request.QueryString("parentID") Is Nothing Then
-                If Not Request.QueryString("parentID").ToString() = "" Then
-                    parentID = Request.QueryString("parentID").ToString()
+                If Not Request.QueryString("parentID") = "" Then
+                    parentID = Request.QueryString("parentID")
                 End If
             End If
             If Not Request.QueryString("Pid") Is Nothing Then
-                If Not Request.QueryString("Pid").ToString() = "" Then
-                    phase_id = Request.QueryString("Pid").ToString()
-                    lbldisplayPhaseName.Text = gf_ExecuteQueryScalar("select phase_name from project_phase where project_phase_id='" & SqlText(Request.QueryString("Pid").ToString()) & "';", HttpContext.Current.Session("cnGlobal"))
+                If Not Request.QueryString("Pid") = "" Then
+                    phase_id = Request.QueryString("Pid")
+                    lbldisplayPhaseName.Text = gf_ExecuteQueryScalar("select phase_name from project_phase where project_phase_id='" & SqlText(Request.QueryString("Pid")) & "';", HttpContext.Current.Session("cnGlobal"))
                 End If
             End If
             If Not Request.QueryString("stype") Is Nothing Then
-                If Not Request.QueryString("stype").ToString() = "" Then
-                    If Request.QueryString("stype").ToString() = "T" Then
+                If Not Request.QueryString("stype") = "" Then
+                    If Request.QueryString("stype") = "T" Then
                         Me.ViewState("Slip_type") = "T"
                         Slip_type = 1
                     End If
-                    If Request.QueryString("stype").ToString() = "E" Then
+                    If Request.QueryString("stype") = "E" Then
                         Me.ViewState("Slip_type") = "E"
                         Slip_type = 2
                     End If
