@@ -11,11 +11,11 @@ Partial Class InvoiceList
     Inherits System.Web.UI.Page
 
     ''' <summary>
-    ''' The query ends in "from " so callers append the table name and then gs_JoinClaus. The
+    ''' The query ends in "from " so callers append the table name and then gs_JoinClause. The
     ''' aliases AMT, clc_leader_name and contact_name are what the grid and the total refer to.
     ''' </summary>
     Public Shared gs_SQL As String = "select distinct invoice_id,flag_fully_paid,invoice.invoice_date,project.clc_project_leader_name as clc_leader_name,invoice.invoice_number,invoice.invoice_method, project.project_number,project.project_name,project.clc_contact_name as contact_name,isnull(invoice_amount,0) as AMT,invoice.created_by_id from "
-    Public Shared gs_JoinClaus = " left outer join project on project.project_id = invoice.project_id"
+    Public Shared gs_JoinClause = " left outer join project on project.project_id = invoice.project_id"
 
 
     ''' <summary>
@@ -83,7 +83,7 @@ Partial Class InvoiceList
         Dim dsInvCopy As DataTable = New DataTable
         Dim totalrec As Single
         Dim objTot As DataTable = New DataTable
-        Dim foundFiles() As DataRow
+        Dim foundRows() As DataRow
 
         Try
 
@@ -95,11 +95,11 @@ Partial Class InvoiceList
                 ' Keeps the in() clause from receiving an empty list.
                 If String.IsNullOrEmpty(InvoiceIDs) Then InvoiceIDs = Guid.Empty.ToString
 
-                gf_BindGrid(grdInvoices, "Invoice", True, gs_SQL + " invoice " + gs_JoinClaus + " where invoice.invoice_id in(" + InvoiceIDs + ")", 15)
+                gf_BindGrid(grdInvoices, "Invoice", True, gs_SQL + " invoice " + gs_JoinClause + " where invoice.invoice_id in(" + InvoiceIDs + ")", 15)
             Else
                 'Added space as it is not taking the other SQL statement
                 If Page.Request.QueryString("requestFromSearch") Is Nothing Then
-                    gf_BindGrid(grdInvoices, "Invoice", True, gs_SQL + " invoice " + gs_JoinClaus, 15)
+                    gf_BindGrid(grdInvoices, "Invoice", True, gs_SQL + " invoice " + gs_JoinClause, 15)
                 ElseIf pFind Then
                     ' ReDim (4) gives five slots, indices 0 to 4.
                     ReDim aryQuickSearchColumns(4)
@@ -109,7 +109,7 @@ Partial Class InvoiceList
                     aryQuickSearchColumns(3) = "project.project_name"
                     aryQuickSearchColumns(4) = "project.clc_contact_name"
 
-                    grdInvoices.DataSource = gf_QuickSearchTable(gs_SQL + " invoice " + gs_JoinClaus,
+                    grdInvoices.DataSource = gf_QuickSearchTable(gs_SQL + " invoice " + gs_JoinClause,
                                                                  " invoice",
                                                                  aryQuickSearchColumns,
                                                                  txtFind.Text.Trim())
@@ -130,9 +130,9 @@ Partial Class InvoiceList
             ' Previous data
             If pInvDel And hdnInvId.Value <> "" Then
                 ' Only the first matching row is removed, and only from the in-memory table.
-                foundFiles = objTable.Select("invoice_id=" & "'" & hdnInvId.Value & "'")
-                If (foundFiles.Length > 0) Then
-                    objTable.Rows.Remove(foundFiles(0))
+                foundRows = objTable.Select("invoice_id=" & "'" & hdnInvId.Value & "'")
+                If (foundRows.Length > 0) Then
+                    objTable.Rows.Remove(foundRows(0))
                     grdInvoices.DataSource = objTable
                     grdInvoices.DataBind()
                 End If
@@ -171,7 +171,7 @@ Partial Class InvoiceList
         '----------------------------------------------------------------------------- 
 
 
-        Dim dsInvCopy As DataTable = New DataTable
+        Dim dtProject As DataTable = New DataTable
 
         Try
 
@@ -182,15 +182,15 @@ Partial Class InvoiceList
 
 
             ' These session values are set for every row command, not only Select. If the project
-            ' row is missing, dsInvCopy(0) throws before the CommandName check is reached.
+            ' row is missing, dtProject(0) throws before the CommandName check is reached.
             Session("pid") = InvoiceData.project_id.ToString
 
             Dim sSQL As String = "select project_number, project_name, clc_contact_name from project PRJ" & " where PRJ.project_id = '" + Session("pid").ToString + "'"
-            dsInvCopy = gf_GetDataTable2(CType(Session("cnGlobal"), SqlConnection), sSQL)
-            Session("pnum") = dsInvCopy(0)("project_number").ToString
-            Session("pnumber") = dsInvCopy(0)("project_number").ToString
-            Session("pname") = dsInvCopy(0)("project_name").ToString
-            Session("clientname") = dsInvCopy(0)("clc_contact_name").ToString
+            dtProject = gf_GetDataTable2(CType(Session("cnGlobal"), SqlConnection), sSQL)
+            Session("pnum") = dtProject(0)("project_number").ToString
+            Session("pnumber") = dtProject(0)("project_number").ToString
+            Session("pname") = dtProject(0)("project_name").ToString
+            Session("clientname") = dtProject(0)("clc_contact_name").ToString
 
 
             If e.CommandName = "Select" Then
@@ -210,10 +210,10 @@ Partial Class InvoiceList
     End Sub
 
     Private Sub grdInvoices_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles grdInvoices.RowDataBound
-        Dim InvoiceList As String
+        Dim sInvoiceID As String
         Try
             If e.Row.RowType = DataControlRowType.DataRow Then
-                InvoiceList = CType(e.Row.FindControl("invoiceid"), HiddenField).Value
+                sInvoiceID = CType(e.Row.FindControl("invoiceid"), HiddenField).Value
                 ' Both halves of the Or require entry 6 to be "0", so the owner comparison does
                 ' not change the outcome. Any user with "0" there gets the security message.
                 If ((Session("InvoiceSec")(6) = "0" And Session("gs_user_id") = CType(e.Row.FindControl("hdnuserid"), HiddenField).Value) Or (Session("InvoiceSec")(6) = "0" And (Not Session("gs_user_id") = CType(e.Row.FindControl("hdnuserid"), HiddenField).Value))) Then
@@ -221,7 +221,7 @@ Partial Class InvoiceList
                 Else
                     ' Users allowed to edit get a popup of the invoice detail for this row's
                     ' InvoiceID.
-                    CType(e.Row.FindControl("cmd_copyitem"), ImageButton).Attributes.Add("onclick", "window.open('../Billing/InvoiceDetail.aspx?sCaller=INVLIST&InvoiceID=" & InvoiceList & "','newwin','toolbar=no,menubar=no,scrollbars=no,statusbar=no,resizable:no,height=650,width=1125,left=80,top=109.5');")
+                    CType(e.Row.FindControl("cmd_copyitem"), ImageButton).Attributes.Add("onclick", "window.open('../Billing/InvoiceDetail.aspx?sCaller=INVLIST&InvoiceID=" & sInvoiceID & "','newwin','toolbar=no,menubar=no,scrollbars=no,statusbar=no,resizable:no,height=650,width=1125,left=80,top=109.5');")
                 End If
             End If
         Catch ex As Exception
@@ -342,7 +342,7 @@ Partial Class InvoiceList
 
             ' The total textbox is not recalculated here, only the record count and the saved ID
             ' list.
-            gf_BindGrid(grdInvoices, "Invoice", True, gs_SQL + " invoice " + gs_JoinClaus, 15)
+            gf_BindGrid(grdInvoices, "Invoice", True, gs_SQL + " invoice " + gs_JoinClause, 15)
 
             objTable = grdInvoices.DataSource
             InvoiceIDs = String.Join(",", objTable.AsEnumerable().Select(Function(d) "'" & Convert.ToString(d.Field(Of Guid)("invoice_id")) & "'").ToArray())
