@@ -176,7 +176,7 @@ Partial Public Class TEList
             'Time_Expense StaticTable :
             '[hours]
             '[total]
-            Dim KNTotal As Decimal = 0
+            Dim parsedValue As Decimal = 0
             Dim selectedid As String
             Dim projectIDList As New List(Of String)
             Dim phaseIDList As New List(Of String)
@@ -186,16 +186,16 @@ Partial Public Class TEList
                 selectedid &= " '" & obj("time_expense_id").ToString & "'"
                 If obj("slip_type_id").ToString.ToUpper = "Time".ToUpper Then
 
-                    If Decimal.TryParse(obj("hours").ToString, KNTotal) Then
-                        time_agg_time_hours += KNTotal
+                    If Decimal.TryParse(obj("hours").ToString, parsedValue) Then
+                        time_agg_time_hours += parsedValue
                     End If
-                    If Decimal.TryParse(obj("total").ToString, KNTotal) Then
-                        time_agg_time_total += KNTotal
+                    If Decimal.TryParse(obj("total").ToString, parsedValue) Then
+                        time_agg_time_total += parsedValue
                     End If
 
                 Else
-                    If Decimal.TryParse(obj("total").ToString, KNTotal) Then
-                        time_agg_exp_total += KNTotal
+                    If Decimal.TryParse(obj("total").ToString, parsedValue) Then
+                        time_agg_exp_total += parsedValue
                     End If
                 End If
                 If Guid.TryParse(obj("project_id").ToString, id) Then
@@ -255,16 +255,16 @@ Partial Public Class TEList
         If e.Row.RowType = DataControlRowType.Header Then
 
             Dim i As Integer
-            Dim tt As String
+            Dim toolTip As String
             For i = 0 To (gridTE.Columns.Count - 1)
                 If String.IsNullOrEmpty(gridTE.Columns(i).HeaderText) Then Continue For
                 If "Ext".ToUpper() = gridTE.Columns(i).HeaderText.ToUpper() Then
-                    tt = "Sort By Extended Price"
+                    toolTip = "Sort By Extended Price"
                 Else
-                    tt = "Sort by " & gridTE.Columns(i).HeaderText
+                    toolTip = "Sort by " & gridTE.Columns(i).HeaderText
                 End If
 
-                e.Row.Cells(i).ToolTip = tt
+                e.Row.Cells(i).ToolTip = toolTip
             Next
         End If
 
@@ -369,15 +369,15 @@ Partial Public Class TEList
     Protected Sub lnkduplicate_Click(sender As Object, e As EventArgs) Handles lnkduplicate.Click
         Try
             Dim fu_selectedid As String
-            Dim slipsdevlist As DataTable
+            Dim slipDetails As DataTable
             Dim sliptableobject As Time_Expense
             Dim id As Guid
             fu_selectedid = teselectedid.Value
             If Not String.IsNullOrEmpty(fu_selectedid) Then
                 id = New Guid(fu_selectedid)
 
-                slipsdevlist = Time_Expense.gf_GetTimeExpenseDetail(id)
-                For Each obj As Object In slipsdevlist.Rows
+                slipDetails = Time_Expense.gf_GetTimeExpenseDetail(id)
+                For Each obj As Object In slipDetails.Rows
                     sliptableobject = New Time_Expense()
                     TypeHelper.gf_FillObjectProperties(sliptableobject, obj)
                     If Not sliptableobject Is Nothing Then
@@ -573,13 +573,13 @@ Partial Public Class TEList
         Dim filterwhere As String
 
         Try
-            Dim fs_optionChoosed As String = hdnoptionChose.Value
-            If String.IsNullOrEmpty(fs_optionChoosed) Then
+            Dim fs_optionChosen As String = hdnoptionChose.Value
+            If String.IsNullOrEmpty(fs_optionChosen) Then
                 Exit Sub
             End If
             Dim updateParamValue As New Time_Expense.UpdateParamValue()
             filterwhere = " (upper(completion_image) not like '%BILLED%' and upper(completion_image) not like '%DRAFT%' ) "
-            If fs_optionChoosed = "0" Then
+            If fs_optionChosen = "0" Then
                 updateParamValue.NewPhaseName = txtPhase.Text
                 updateParamValue.NewJobCodeName = txtjobCode.Text
                 If (Guid.TryParse(newPhaseID.Value, updateParamValue.NewPhaseID) AndAlso Guid.TryParse(newJobCode.Value, updateParamValue.NewJobCodeID)) Then
@@ -587,21 +587,21 @@ Partial Public Class TEList
                     Time_Expense.gf_Update(Me, Time_Expense.UpdateType.BOTHPHJB, updateParamValue, filterwhere, False)
 
                 End If
-            ElseIf fs_optionChoosed = "1" Then
+            ElseIf fs_optionChosen = "1" Then
                 If Guid.TryParse(newPhaseID.Value, updateParamValue.NewPhaseID) Then
                     updateParamValue.NewPhaseName = txtPhase.Text
                     Time_Expense.gf_Update(Me, Time_Expense.UpdateType.PHASE, updateParamValue, filterwhere, False)
 
                 End If
 
-            ElseIf fs_optionChoosed = "2" Then
+            ElseIf fs_optionChosen = "2" Then
                 updateParamValue.NewJobCodeName = txtjobCode.Text
                 If Guid.TryParse(newJobCode.Value, updateParamValue.NewJobCodeID) Then
                     Time_Expense.gf_Update(Me, Time_Expense.UpdateType.JOBCODE, updateParamValue, filterwhere, False)
 
                 End If
             End If
-            If fs_optionChoosed = "0" OrElse fs_optionChoosed = "1" OrElse fs_optionChoosed = "2" Then
+            If fs_optionChosen = "0" OrElse fs_optionChosen = "1" OrElse fs_optionChosen = "2" Then
                 BindUpdatedSlips()
             End If
         Catch ex As Exception
@@ -625,7 +625,7 @@ Partial Public Class TEList
     End Sub
 
 
-    Private Sub lnkUpdte_Click(sender As Object, e As EventArgs) Handles lnkUnBill.Click, lnkApplyMarkUP.Click, lnkApprove.Click, lnkUnApprove.Click, lnkBillRate.Click, lnkChrgStatus.Click,
+    Private Sub lnkUpdate_Click(sender As Object, e As EventArgs) Handles lnkUnBill.Click, lnkApplyMarkUP.Click, lnkApprove.Click, lnkUnApprove.Click, lnkBillRate.Click, lnkChrgStatus.Click,
         lnkReimb.Click, lnkNonReimb.Click, lnkEmpReimb.Click, lnkEmpNonReimb.Click, lnkEmpPaidOut.Click, lnkEmpNotPaidOut.Click, lnkCostRate.Click, lnkRemoveMarkUp.Click
         Try
             Dim fs_lnkButton As LinkButton = CType(sender, LinkButton)
