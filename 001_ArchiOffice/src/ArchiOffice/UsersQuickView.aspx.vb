@@ -160,8 +160,8 @@ Partial Public Class UsersQuickView
     Private Sub gridEmployeeQuickView_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles gridEmployeeQuickView.ItemDataBound
         Dim sToolTip As String
         Dim iCntr As Integer
-        Dim bCellIndex As String
-        Dim Ef As String = txtEfficiencyThreshold.Text.Replace("%", "").Trim
+        Dim sEfficiency As String
+        Dim sThreshold As String = txtEfficiencyThreshold.Text.Replace("%", "").Trim
         For iCntr = 0 To gridEmployeeQuickView.Columns.Count - 1 Step 1
             sToolTip = "Sort by " & gridEmployeeQuickView.Columns(iCntr).HeaderText
             e.Item.Cells(iCntr).ToolTip = sToolTip
@@ -170,10 +170,10 @@ Partial Public Class UsersQuickView
         If e.Item.ItemType = ListItemType.Item Or
                   e.Item.ItemType = ListItemType.AlternatingItem Or
                   e.Item.ItemType = ListItemType.SelectedItem Then
-            bCellIndex = (CType(e.Item.FindControl("lblWKEfficiency"), Label).Text.Replace("%", "").Trim)
+            sEfficiency = (CType(e.Item.FindControl("lblWKEfficiency"), Label).Text.Replace("%", "").Trim)
 
-            If IsNumeric(bCellIndex) AndAlso IsNumeric(Ef) Then
-                If Decimal.Parse(bCellIndex) < Decimal.Parse(Ef) Then
+            If IsNumeric(sEfficiency) AndAlso IsNumeric(sThreshold) Then
+                If Decimal.Parse(sEfficiency) < Decimal.Parse(sThreshold) Then
                     CType(e.Item.FindControl("lblWKEfficiency"), Label).ForeColor = Drawing.Color.Red
                     e.Item.Cells(1).ForeColor = Drawing.Color.Red
                 End If
