@@ -306,7 +306,7 @@ Partial Public Class report
     Dim DaysLabel As String
     Dim BillToLabel As String
     Dim ProjectDescLabel As String
-    Dim InvocieNumHdrBLabel As String
+    Dim InvoiceNumHdrBLabel As String
     Dim InvoiceDateLabel As String
     Dim PayDueDateLabel As String
     Dim OurProjectNoLabel As String
@@ -652,9 +652,9 @@ Partial Public Class report
           End If
         Case "LBL_INVOICENUMBER"
           On Error Resume Next
-          InvocieNumHdrBLabel = fp_GetPrefCustomLabel("INVOICENUMBER", "InvoiceHeaderB")
-          If InvocieNumHdrBLabel <> "" Then
-            _rptDoc_view_report.DataDefinition.FormulaFields(i).Text = """" & InvocieNumHdrBLabel & """"
+          InvoiceNumHdrBLabel = fp_GetPrefCustomLabel("INVOICENUMBER", "InvoiceHeaderB")
+          If InvoiceNumHdrBLabel <> "" Then
+            _rptDoc_view_report.DataDefinition.FormulaFields(i).Text = """" & InvoiceNumHdrBLabel & """"
           End If
         Case "LBL_INVOICEDATE"
           On Error Resume Next
