@@ -238,11 +238,9 @@ Public Class CalendarFilter
             If e.Row.Cells(8).Text.Length > 20 Then
                 e.Row.Cells(8).Text = e.Row.Cells(8).Text.Substring(0, 20) & "..."
             End If
-            Dim strVal As String = String.Empty
-            strVal = e.Row.Cells(1).Text
 
 
-            CType(e.Row.FindControl("cmd_copyitem"), ImageButton).Attributes.Add("onclick", "javascript: parent.window.location = '../Cal/CalendarDetailView.aspx?SelectedTab=EventDetails&pEventID=" & strVal & "&Page=Calendar'; return false;")
+            CType(e.Row.FindControl("cmd_copyitem"), ImageButton).Attributes.Add("onclick", "javascript: parent.window.location = '../Cal/CalendarDetailView.aspx?SelectedTab=EventDetails&pEventID=" & e.Row.Cells(1).Text & "&Page=Calendar'; return false;")
 
 
         End If

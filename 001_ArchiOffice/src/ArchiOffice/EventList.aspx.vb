@@ -149,10 +149,8 @@ Partial Public Class EventList
             'Display the total count in the clientside JS function
             Dim lRecordCount As Single
             If Not gridEventList.DataSource Is Nothing Then
-                Dim lDataTable1 As New DataTable
-                lDataTable1 = lDataTable
 
-                lRecordCount = lDataTable1.Rows.Count
+                lRecordCount = lDataTable.Rows.Count
 
             End If
             ScriptManager.RegisterStartupScript(Me, Me.GetType(), "Tot", "gf_SetGridTotalRecords('gridEventList', " & lRecordCount & ", 25);", True)

@@ -78,9 +78,7 @@ Partial Public Class ProjectGeneral
             str = str & "WHERE d.document_id = b.document_id  and b.project_id = '" & strProjectId & "' "
             str = str & "and d.document_status = 'active' and d.is_folder is null "
             str = str & "AND d.parent_id is not null AND d.parent_id='" & documentId & "' AND d.clc_file_type='Image';"
-            Dim DATA As New DataTable
-            DATA = gf_GetDataTable2(CType(HttpContext.Current.Session("cnGlobal"), SqlConnection), str)
-            gridProjectPhoto.DataSource = DATA
+            gridProjectPhoto.DataSource = gf_GetDataTable2(CType(HttpContext.Current.Session("cnGlobal"), SqlConnection), str)
             gridProjectPhoto.DataBind()
 
         Catch ex As Exception
