@@ -85,7 +85,7 @@ Partial Public Class ReportView
                         Response.Clear()
                         Response.ContentType = "Application/pdf"
                         If HttpContext.Current.Session("InvoicePDF" & InvID) IsNot Nothing Then
-                            Dim isPDF As String = System.IO.Path.GetFileName(CType(Session("InvoicePDF" & InvID),
+                            Dim pdfFileName As String = System.IO.Path.GetFileName(CType(Session("InvoicePDF" & InvID),
                                                                 CrystalDecisions.CrystalReports.Engine.ReportDocument).FilePath)
                             If CType(Session("InvoicePDF" & InvID), CrystalDecisions.CrystalReports.Engine.ReportDocument).FilePath.Contains("\Reports\Custom\") Then
                                 If Session("currentReport") IsNot Nothing Then
@@ -96,14 +96,14 @@ Partial Public Class ReportView
                                 ' This builds the export file name from the report file name plus
                                 ' the user id. For example, with "Invoice A.rpc" and user 42 the
                                 ' target is "../ReportExport/Invoice A_42.pdf".
-                                Response.Redirect("../ReportExport/" & isPDF.Replace(".rpc", "_" & HttpContext.Current.Session("gs_user_id") & ".pdf"))
+                                Response.Redirect("../ReportExport/" & pdfFileName.Replace(".rpc", "_" & HttpContext.Current.Session("gs_user_id") & ".pdf"))
                             Else
                                 If Session("currentReport") IsNot Nothing Then
                                     fp_AddSessionArray("currentReport")
                                 ElseIf Session("crReportDocument") IsNot Nothing Then
                                     fp_AddSessionArray("crReportDocument")
                                 End If
-                                Response.Redirect("../ReportExport/" & isPDF.Replace(".rpc", "_" & HttpContext.Current.Session("gs_user_id") & ".pdf"))
+                                Response.Redirect("../ReportExport/" & pdfFileName.Replace(".rpc", "_" & HttpContext.Current.Session("gs_user_id") & ".pdf"))
                             End If
                         End If
 
@@ -149,7 +149,7 @@ Partial Public Class ReportView
                     Case "PDF"
                         Response.Clear()
                         Response.ContentType = "Application/pdf"
-                        Dim isPDF As String = System.IO.Path.GetFileName(CType(Session(Request.QueryString("SessionName")),
+                        Dim pdfFileName As String = System.IO.Path.GetFileName(CType(Session(Request.QueryString("SessionName")),
                                                                 CrystalDecisions.CrystalReports.Engine.ReportDocument).FilePath)
                         If CType(Session(Request.QueryString("SessionName")),
                                                                 CrystalDecisions.CrystalReports.Engine.ReportDocument).FilePath.Contains("\Reports\Custom\") Then
@@ -160,21 +160,21 @@ Partial Public Class ReportView
                             End If
                             ' Here ".rpt" is replaced. For example, "Invoice A.rpt" with user 42
                             ' gives "../ReportExport/Invoice A_42.pdf".
-                            Response.Redirect("../ReportExport/" & isPDF.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".pdf"))
+                            Response.Redirect("../ReportExport/" & pdfFileName.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".pdf"))
                         Else
                             If Session("currentReport") IsNot Nothing Then
                                 fp_AddSessionArray("currentReport")
                             ElseIf Session("crReportDocument") IsNot Nothing Then
                                 fp_AddSessionArray("crReportDocument")
                             End If
-                            Response.Redirect("../ReportExport/" & isPDF.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".pdf"))
+                            Response.Redirect("../ReportExport/" & pdfFileName.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".pdf"))
                         End If
                     Case "VIEWER"
                         CrystalReportViewer1.ReportSource = CType(Session(Request.QueryString("SessionName")), ReportDocument)
                     Case "RTF"
                         Response.Clear()
                         Response.ContentType = "Application/rtf"
-                        Dim isRTF As String = System.IO.Path.GetFileName(CType(Session(Request.QueryString("SessionName")),
+                        Dim rtfFileName As String = System.IO.Path.GetFileName(CType(Session(Request.QueryString("SessionName")),
                                                                 CrystalDecisions.CrystalReports.Engine.ReportDocument).FilePath)
                         If CType(Session(Request.QueryString("SessionName")),
                                                                 CrystalDecisions.CrystalReports.Engine.ReportDocument).FilePath.Contains("\Reports\Custom\") Then
@@ -183,19 +183,19 @@ Partial Public Class ReportView
                             ElseIf Session("crReportDocument") IsNot Nothing Then
                                 fp_AddSessionArray("crReportDocument")
                             End If
-                            Response.Redirect("../ReportExport/" & isRTF.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".rtf"))
+                            Response.Redirect("../ReportExport/" & rtfFileName.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".rtf"))
                         Else
                             If Session("currentReport") IsNot Nothing Then
                                 fp_AddSessionArray("currentReport")
                             ElseIf Session("crReportDocument") IsNot Nothing Then
                                 fp_AddSessionArray("crReportDocument")
                             End If
-                            Response.Redirect("../ReportExport/" & isRTF.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".rtf"))
+                            Response.Redirect("../ReportExport/" & rtfFileName.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".rtf"))
                         End If
                     Case "EXPORT"
                         Response.Clear()
                         Response.ContentType = "Application/xls"
-                        Dim isCSV As String = System.IO.Path.GetFileName(CType(Session(Request.QueryString("SessionName")),
+                        Dim csvFileName As String = System.IO.Path.GetFileName(CType(Session(Request.QueryString("SessionName")),
                                                                 CrystalDecisions.CrystalReports.Engine.ReportDocument).FilePath)
                         If CType(Session(Request.QueryString("SessionName")),
                                                                 CrystalDecisions.CrystalReports.Engine.ReportDocument).FilePath.Contains("\Reports\Custom\") Then
@@ -204,14 +204,14 @@ Partial Public Class ReportView
                             ElseIf Session("crReportDocument") IsNot Nothing Then
                                 fp_AddSessionArray("crReportDocument")
                             End If
-                            Response.Redirect("../ReportExport/" & isCSV.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".csv"))
+                            Response.Redirect("../ReportExport/" & csvFileName.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".csv"))
                         Else
                             If Session("currentReport") IsNot Nothing Then
                                 fp_AddSessionArray("currentReport")
                             ElseIf Session("crReportDocument") IsNot Nothing Then
                                 fp_AddSessionArray("crReportDocument")
                             End If
-                            Response.Redirect("../ReportExport/" & isCSV.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".csv"))
+                            Response.Redirect("../ReportExport/" & csvFileName.Replace(".rpt", "_" & HttpContext.Current.Session("gs_user_id") & ".csv"))
                         End If
                 End Select
             End If
@@ -250,14 +250,14 @@ Partial Public Class ReportView
             Dim crTableLogOnInfos As New CrystalDecisions.Shared.TableLogOnInfos
             Dim crTableLogOnInfo As New CrystalDecisions.Shared.TableLogOnInfo
             Dim crConnectionInfo As New CrystalDecisions.Shared.ConnectionInfo
-            Dim SqlServer As String
-            Dim strExisitingFormula As String
+            Dim strFileName As String
+            Dim strExistingFormula As String
             Dim strAppendFormula As String
             ' Report_Name is copied into s_FileName only for these backslash forms of CalledFrom.
             If Session.Item("CalledFrom") = "Billing\InvReview.aspx" Or Session.Item("CalledFrom") = "Billing\BReview.aspx" Then
                 Session.Item("s_FileName") = Session.Item("Report_Name")
             End If
-            SqlServer = Session.Item("s_FileName")
+            strFileName = Session.Item("s_FileName")
             Try
                 ' The match is case-insensitive, so "Stipulated Sum" picks "Stipulated Sum.rpt".
                 ' Every other name, including an empty one, picks "Invoice A.rpt".
@@ -279,10 +279,10 @@ Partial Public Class ReportView
 
             If Session("CalledFrom") = "Billing/InvReview.aspx" Then
                 Session.Item("TempCalledFrom") = "Billing/InvReview.aspx"
-                strExisitingFormula = objRpt.RecordSelectionFormula.Trim
+                strExistingFormula = objRpt.RecordSelectionFormula.Trim
                 strAppendFormula = "{invoice.invoice_number}='" & Session.Item("IR_InvNum") & "'"
             ElseIf Session("CalledFrom") = "Billing\BR.aspx" Then
-                strExisitingFormula = objRpt.RecordSelectionFormula.Trim
+                strExistingFormula = objRpt.RecordSelectionFormula.Trim
                 If Session.Item("BR_TEDProjectID") IsNot Nothing Then
                     ' A trailing comma is trimmed before the IN list is built. For example,
                     ' "12,15," becomes "{Project.ProjectID} IN[12,15]".
@@ -292,15 +292,15 @@ Partial Public Class ReportView
                     strAppendFormula = "{Project.ProjectID} IN[" & Session("BR_TEDProjectID") & "]"
                 End If
             Else
-                strExisitingFormula = objRpt.RecordSelectionFormula.ToString
+                strExistingFormula = objRpt.RecordSelectionFormula.ToString
             End If
             ' An unset strAppendFormula is Nothing. In Visual Basic, Nothing compares equal to "",
             ' so it counts as empty in these tests.
-            If strExisitingFormula <> "" And strAppendFormula <> "" Then
-                If strExisitingFormula <> "" Then
-                    strExisitingFormula = strExisitingFormula.Trim
-                    If Not (strExisitingFormula.StartsWith("(")) Then
-                        strExisitingFormula = "(" + strExisitingFormula & ")"
+            If strExistingFormula <> "" And strAppendFormula <> "" Then
+                If strExistingFormula <> "" Then
+                    strExistingFormula = strExistingFormula.Trim
+                    If Not (strExistingFormula.StartsWith("(")) Then
+                        strExistingFormula = "(" + strExistingFormula & ")"
                     End If
                 End If
                 If strAppendFormula <> "" Then
@@ -313,19 +313,19 @@ Partial Public Class ReportView
                     End If
                 End If
                 ' When both filters exist, both must hold.
-                objRpt.RecordSelectionFormula = strExisitingFormula & " AND " & strAppendFormula
+                objRpt.RecordSelectionFormula = strExistingFormula & " AND " & strAppendFormula
             End If
 
-            If strExisitingFormula <> "" And strAppendFormula = "" Then
-                If strExisitingFormula <> "" Then
-                    strExisitingFormula = strExisitingFormula.Trim
-                    If Not (strExisitingFormula.StartsWith("(")) Then
-                        strExisitingFormula = "(" + strExisitingFormula & ")"
+            If strExistingFormula <> "" And strAppendFormula = "" Then
+                If strExistingFormula <> "" Then
+                    strExistingFormula = strExistingFormula.Trim
+                    If Not (strExistingFormula.StartsWith("(")) Then
+                        strExistingFormula = "(" + strExistingFormula & ")"
                     End If
                 End If
-                objRpt.RecordSelectionFormula = strExisitingFormula
+                objRpt.RecordSelectionFormula = strExistingFormula
             End If
-            If strExisitingFormula = "" And strAppendFormula <> "" Then
+            If strExistingFormula = "" And strAppendFormula <> "" Then
                 If strAppendFormula <> "" Then
                     strAppendFormula = strAppendFormula.Trim
                     If Not strAppendFormula.StartsWith("(") Then
