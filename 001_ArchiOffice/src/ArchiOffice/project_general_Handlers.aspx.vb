@@ -52,7 +52,7 @@ Partial Public Class ProjectGeneral
                 Data_project_misc.Update_project_misc(Guid.Parse(project_miscId))
             Else
                 Data_project_misc.project_misc_id = Guid.NewGuid()
-                Data_project_misc.project_id = Guid.Parse(CStr(projectId))
+                Data_project_misc.project_id = Guid.Parse(projectId)
                 Data_project_misc.photo_folder_id = Guid.Parse(nodepath)
                 Data_project_misc.ol_client_id = 1
                 Data_project_misc.Insert_project_misc()
@@ -78,9 +78,7 @@ Partial Public Class ProjectGeneral
             str = str & "WHERE d.document_id = b.document_id  and b.project_id = '" & strProjectId & "' "
             str = str & "and d.document_status = 'active' and d.is_folder is null "
             str = str & "AND d.parent_id is not null AND d.parent_id='" & documentId & "' AND d.clc_file_type='Image';"
-            Dim DATA As New DataTable
-            DATA = gf_GetDataTable2(CType(HttpContext.Current.Session("cnGlobal"), SqlConnection), str)
-            gridProjectPhoto.DataSource = DATA
+            gridProjectPhoto.DataSource = gf_GetDataTable2(CType(HttpContext.Current.Session("cnGlobal"), SqlConnection), str)
             gridProjectPhoto.DataBind()
 
         Catch ex As Exception
@@ -129,10 +127,10 @@ Partial Public Class ProjectGeneral
         End If
     End Sub
 
-    Public Function TruncateString(ByVal strText As String, ByVal truncteove As Integer) As String
+    Public Function TruncateString(ByVal strText As String, ByVal truncateAbove As Integer) As String
 
-        If strText.Length > truncteove Then
-            TruncateString = (strText.Substring(0, truncteove - 3) & " ...")
+        If strText.Length > truncateAbove Then
+            TruncateString = (strText.Substring(0, truncateAbove - 3) & " ...")
         Else
             TruncateString = (strText)
         End If
