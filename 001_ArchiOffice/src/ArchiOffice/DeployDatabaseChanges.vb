@@ -78,7 +78,7 @@ Public Class DeployDatabaseChanges
             'start applying patches here
             '#########################################################
             '#########################################################
-            If CInt(li_currentDBVersion) < 21 Then
+            If li_currentDBVersion < 21 Then
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "UPDATE contact_checkbox SET is_selected = 0 WHERE is_selected IS NULL")
             End If
 
@@ -86,7 +86,7 @@ Public Class DeployDatabaseChanges
             'patch v32
             '#########################################################
             '#########################################################
-            If CInt(li_currentDBVersion) < 32 Then
+            If li_currentDBVersion < 32 Then
 
             End If
 
@@ -94,7 +94,7 @@ Public Class DeployDatabaseChanges
             'patch v 33
             '#########################################################
             '#########################################################
-            If CInt(li_currentDBVersion) < 33 And Not isDPA Then
+            If li_currentDBVersion < 33 And Not isDPA Then
                 ls_sql = "ALTER TABLE ol_client ALTER COLUMN company_name VARCHAR(100) NULL"
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), ls_sql)
                 ls_sql = "ALTER TABLE contact ALTER COLUMN company_name VARCHAR(100) NULL"
@@ -109,39 +109,39 @@ Public Class DeployDatabaseChanges
             End If
 
             'patch v 38
-            If CInt(li_currentDBVersion) < 38 And Not isDPA Then
+            If li_currentDBVersion < 38 And Not isDPA Then
                 ls_sql = "UPDATE time_expense SET task_id = NULL WHERE task_id = '00000000-0000-0000-0000-000000000000'"
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), ls_sql)
 
                 fp_UpdateAppVersion(38)
             End If
 
-            If CInt(li_currentDBVersion) < 43 Then
+            If li_currentDBVersion < 43 Then
 
             End If
 
             'patch v 44
-            If CInt(li_currentDBVersion) < 44 Then
+            If li_currentDBVersion < 44 Then
 
             End If
 
             'patch v 45
-            If CInt(li_currentDBVersion) < 45 Then
+            If li_currentDBVersion < 45 Then
 
             End If
 
             'patch v 46
-            If CInt(li_currentDBVersion) < 46 Then
+            If li_currentDBVersion < 46 Then
 
             End If
 
             'patch v 47
-            If CInt(li_currentDBVersion) < 47 Then
+            If li_currentDBVersion < 47 Then
 
             End If
 
             'patch v 48
-            If CInt(li_currentDBVersion) < 48 Then
+            If li_currentDBVersion < 48 Then
                 ls_sql = "ALTER TABLE invoice_options ALTER COLUMN invoice_message VARCHAR(MAX) NULL;"
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), ls_sql)
 
@@ -149,22 +149,22 @@ Public Class DeployDatabaseChanges
             End If
 
             'patch v 49
-            If CInt(li_currentDBVersion) < 49 Then
+            If li_currentDBVersion < 49 Then
                 fp_UpdateAppVersion(48)
             End If
 
             'patch v 51
-            If CInt(li_currentDBVersion) < 51 Then
+            If li_currentDBVersion < 51 Then
 
             End If
 
 
-            If CInt(li_currentDBVersion) < 52 Then
+            If li_currentDBVersion < 52 Then
                 fp_UpdateAppVersion(51)
             End If
 
 
-            If CInt(li_currentDBVersion) < 53 Then
+            If li_currentDBVersion < 53 Then
 
                 ' The column is altered to 700 before Doc_UNC_Index2013 is built on it, and as an
                 ' index key it must stay within SQL Server's 900-byte key limit. Each index is
@@ -184,7 +184,7 @@ Public Class DeployDatabaseChanges
                 fp_UpdateAppVersion(52)
             End If
 
-            If CInt(li_currentDBVersion) < 57 Then
+            If li_currentDBVersion < 57 Then
                 ' This runs before the recalculation below. Every negative value is flipped, so
                 ' -250 becomes 250, and the recalculation then overwrites only invoices found in
                 ' TEMP.
@@ -211,20 +211,20 @@ Public Class DeployDatabaseChanges
                 fp_UpdateAppVersion(57)
             End If
 
-            If CInt(li_currentDBVersion) < 59 Then
+            If li_currentDBVersion < 59 Then
                 fp_UpdateAppVersion(58)
             End If
 
-            If CInt(li_currentDBVersion) < 61 Then
+            If li_currentDBVersion < 61 Then
 
             End If
 
 
-            If CInt(li_currentDBVersion) < 74 Then
+            If li_currentDBVersion < 74 Then
                 fp_UpdateAppVersion(73)
             End If
 
-            If CInt(li_currentDBVersion) < 75 Then
+            If li_currentDBVersion < 75 Then
                 ' SUM over no matching slips is NULL, so phases without time slips end with NULL
                 ' rather than 0. Expenses are bill_rate times hours per slip, for example 12.50 ×
                 ' 4 = 50.
@@ -236,11 +236,11 @@ Public Class DeployDatabaseChanges
             End If
 
             'patch v 77
-            If CInt(li_currentDBVersion) < 77 Then
+            If li_currentDBVersion < 77 Then
 
             End If
 
-            If CInt(li_currentDBVersion) < 85 Then
+            If li_currentDBVersion < 85 Then
                 ' The delete has to come before the reload so system reports are not duplicated.
                 ' Rows with IsCustom 1 or 3 are kept, while a NULL IsCustom counts as 0 and is
                 ' deleted.
