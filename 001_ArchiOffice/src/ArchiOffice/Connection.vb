@@ -22,8 +22,7 @@ Public Class Connection
     Public Shared ReadOnly Property ConnectionString() As String
         Get
             ' Each read asks SQLNative for its value, and nothing is cached here.
-            Dim connString As String = SQLNative.ConnectionString
-            Return connString
+            Return SQLNative.ConnectionString
         End Get
     End Property
 

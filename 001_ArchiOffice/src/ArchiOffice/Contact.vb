@@ -510,8 +510,7 @@ Public Class Contact
     ''' Throws ApplicationException when the id is not in the contact table.
     ''' </summary>
     Public Shared Function Getcontact(ByVal id As Guid) As Contact
-        Dim tempcontact As New Contact(id)
-        Return tempcontact
+        Return New Contact(id)
     End Function
 
     ''' <summary>
