@@ -531,7 +531,7 @@ Public Class Contact
             lStrBuilder = "SELECT SUM(ISNULL(invoice_amount, 0)) " & _
                           "  FROM Invoice" & _
                           " WHERE contact_id = '" & Guid.Parse(pContactID).ToString() & _
-                              "' AND remit_date < '" & CStr(AOCulture.gf_ConvertToSystemDate(CStr(System.DateTime.Today))) & _
+                              "' AND remit_date < '" & AOCulture.gf_ConvertToSystemDate(CStr(System.DateTime.Today)) & _
                            "'"
             ' Invoices count only when remit_date is strictly before today. The sum comes back as
             ' text in the current culture; an empty scalar result becomes 0 through TryParse.
@@ -540,7 +540,7 @@ Public Class Contact
             lStrBuilder = "SELECT SUM(ISNULL(amount, 0)) " & _
                           "  FROM transaction_table" & _
                           " WHERE contact_id = '" & Guid.Parse(pContactID).ToString() & "' AND " & "(flag_payment_to_retainer <> 1  or flag_payment_to_retainer is Null)"
-            lStrBuilder &= " AND transaction_date <= '" & CStr(AOCulture.gf_ConvertToSystemDate(CStr(System.DateTime.Today))) & "'"
+            lStrBuilder &= " AND transaction_date <= '" & AOCulture.gf_ConvertToSystemDate(CStr(System.DateTime.Today)) & "'"
             ' Payments count up to and including today. Payments flagged as going to the retainer
             ' are left out, so retainer deposits do not lower the balance.
             Decimal.TryParse(mdlData.gf_ExecuteQueryScalar(lStrBuilder, HttpContext.Current.Session("cnGlobal")), lDblPaid)
