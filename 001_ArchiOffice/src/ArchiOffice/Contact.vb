@@ -1023,7 +1023,7 @@ Public Class Contact
     ''' SQLNative.ConnectionString and does not read the HTTP session.
     ''' </summary>
     Public Shared Function gf_ContactTotalPaid(ByVal contact_id As Guid, ByVal olclientID As Short) As Decimal
-        Dim strClientCnt As String
+        Dim strNetOverpayment As String
         Using cn As New SqlConnection(SQLNative.ConnectionString)
 
 
@@ -1040,17 +1040,17 @@ Public Class Contact
                 .Parameters.Add(New SqlParameter("@contact_id", SqlDbType.UniqueIdentifier)).Value = contact_id
                 .Parameters.Add(New SqlParameter("@ol_client_id", SqlDbType.Int)).Value = olclientID
                 .Transaction = Nothing
-                strClientCnt = cmd.ExecuteScalar().ToString()
+                strNetOverpayment = cmd.ExecuteScalar().ToString()
 
                 ' This value only decides whether refunds are subtracted below. Empty text becomes
                 ' 0 and an exact zero becomes 1, so refunds count only when the first result is
                 ' zero or positive. Example: overpayments 300 and refunds 100 give 200, so refunds
                 ' are subtracted. Overpayments 100 and refunds 300 give -200, so refunds fall to
                 ' ELSE NULL and are left out.
-                If Not IsNumeric(strClientCnt) Then
-                    strClientCnt = 0
-                ElseIf CDbl(strClientCnt) = 0 Then
-                    strClientCnt = 1
+                If Not IsNumeric(strNetOverpayment) Then
+                    strNetOverpayment = 0
+                ElseIf CDbl(strNetOverpayment) = 0 Then
+                    strNetOverpayment = 1
                 End If
                 ' Each item is rounded to two places before summing, so the total is a sum of
                 ' rounded amounts. Payment, Overpayment and Credit items add in full.
@@ -1060,7 +1060,7 @@ Public Class Contact
                                " WHEN T.trans_type = 'Credit' THEN T.amount "
                 ' Refunds enter as negative amounts only in this branch; otherwise they match no
                 ' WHEN and add nothing.
-                If CDbl(strClientCnt) > 0 Then
+                If CDbl(strNetOverpayment) > 0 Then
                     .CommandText += "   WHEN T.trans_type = 'Refund' THEN T.amount * -1 "
                 End If
                 ' Retainer items count only when the parent transaction is flagged as paid from
