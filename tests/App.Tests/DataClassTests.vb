@@ -111,11 +111,11 @@ Public Class DataClassTests
     Public Sub Contact_CheckBoxProceduresWriteTheRow()
         Using s As New AppSession
             Dim c As New Contact With {.contact_id = Guid.NewGuid(), .contact_check_box_id = Guid.NewGuid(), .vl_values_id = Guid.NewGuid(), .is_selected = 1, .is_visible = 1, .sort_order = 3, .ol_client_id = 1}
-            c.InsertCheckBoxDtails()
+            c.InsertCheckBoxDetails()
             Dim read = Function() s.Scalar("SELECT CAST(is_selected AS varchar(5)) + '|' + CAST(sort_order AS varchar(5)) + '|' + CAST(vl_values_id AS varchar(40)) FROM contact_checkbox WHERE contact_check_box_id = @p0", c.contact_check_box_id).ToString().ToUpperInvariant()
             Assert.Equal(("1|3|" & c.vl_values_id.ToString()).ToUpperInvariant(), read())
             c.is_selected = 0 : c.sort_order = 5
-            c.UpdateCheckBoxDtails()
+            c.UpdateCheckBoxDetails()
             Assert.Equal(("0|5|" & c.vl_values_id.ToString()).ToUpperInvariant(), read())
         End Using
     End Sub

@@ -55,7 +55,7 @@ Public Class Contact
 
     ''' <summary>
     ''' These fields are not part of the contact row. LoadFromReader never sets them, so the caller
-    ''' must fill them before InsertCheckBoxDtails or UpdateCheckBoxDtails.
+    ''' must fill them before InsertCheckBoxDetails or UpdateCheckBoxDetails.
     ''' </summary>
     Private _sort_order As Integer
     Private _contact_check_box_id As Guid
@@ -947,7 +947,7 @@ Public Class Contact
     ''' Writes one check box row through a stored procedure, using the check box fields together
     ''' with contact_id and ol_client_id.
     ''' </summary>
-    Public Sub InsertCheckBoxDtails()
+    Public Sub InsertCheckBoxDetails()
         Dim oSqlUtils As New SQLNative
         Dim strProperties As New StringBuilder
 
@@ -962,7 +962,7 @@ Public Class Contact
         oSqlUtils.ExecuteSP("sp_ContactCheckBox_INS_byPK")
     End Sub
 
-    Public Sub UpdateCheckBoxDtails()
+    Public Sub UpdateCheckBoxDetails()
         Dim oSqlUtils As New SQLNative
         Dim strProperties As New StringBuilder
         oSqlUtils.AddParameter("@contact_check_box_id", SqlDbType.UniqueIdentifier, contact_check_box_id)

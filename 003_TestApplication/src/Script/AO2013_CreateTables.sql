@@ -1207,7 +1207,7 @@ CREATE TABLE user_stats (user_stats_id uniqueidentifier NOT NULL PRIMARY KEY)
 CREATE TABLE user_sync_email (user_sync_email_id uniqueidentifier NOT NULL PRIMARY KEY)
 GO
 -- ====================================================================================================
--- Stored procedures of the web application (Contact.InsertCheckBoxDtails / UpdateCheckBoxDtails).
+-- Stored procedures of the web application (Contact.InsertCheckBoxDetails / UpdateCheckBoxDetails).
 -- ====================================================================================================
 CREATE PROCEDURE sp_ContactCheckBox_INS_byPK
     @contact_check_box_id uniqueidentifier,
