@@ -218,8 +218,8 @@ Public Class DataClassTests
             Assert.True(u.Update_project_address(id))
             Assert.False(u.Update_project_address(Guid.NewGuid()))
             Assert.Equal("Bergen|5003", s.Scalar("SELECT project_city + '|' + project_zip FROM project_address WHERE project_address_id = @p0", id))
-            Assert.True(u.Delete_project_member(id))
-            Assert.False(u.Delete_project_member(id))
+            Assert.True(u.Delete_project_address(id))
+            Assert.False(u.Delete_project_address(id))
         End Using
     End Sub
 

@@ -189,7 +189,7 @@ Public Class project_address
     ''' <summary>
     ''' Deletes from project_address. Returns True only when ExecuteSql returns a nonzero value.
     ''' </summary>
-    Public Function Delete_project_member(p_id As Guid) As Boolean
+    Public Function Delete_project_address(p_id As Guid) As Boolean
         Dim qryString As String = "DELETE FROM project_address WHERE project_address_id = '" & p_id.ToString & "';"
         Dim oSQLNative As New SQLNative
         Return oSQLNative.ExecuteSql(qryString, False) <> 0
