@@ -76,7 +76,7 @@ Public Class AOCulture
         gs_TimeSeparator = ":"
         gs_decCurrSym = ps_symbol
         gs_decChar = ps_decimal
-        gs_DecimalSeperator = ps_decimal
+        gs_DecimalSeparator = ps_decimal
         gs_decGroupSep = ps_group
         gs_DecimalPlaces = Math.Max(0, Math.Min(pi_places, 10))
         gs_CurrencyFormat = ms_SymbolPatterns(li_position)

@@ -30,7 +30,7 @@ Module mdlGlobalDeclarations
     Public gs_decChar As String = ""
     Public gs_decGroupSep As String = ""
     Public gs_decCurrSym As String = ""
-    Public gs_DecimalSeperator As String = ""
+    Public gs_DecimalSeparator As String = ""
     Public gs_DateSeparator As String = ""
     Public gs_dateFormat As String = ""
     Public gs_TimeSeparator As String = ""
