@@ -59,7 +59,7 @@ Public Class Connection
     'This shared (or static) function recovers the connection string based on a given provider name in the web.config:
     'Namespace: System.Configuration
     'Dll: System.Configuration.dll
-    Public Shared Function GetConnectionStringByProvider(ByVal _ConnectionStringByProvider As String) As String
+    Public Shared Function GetConnectionStringByProvider(ByVal providerName As String) As String
 
         ' Assume failure.
         Dim returnValue As String = Nothing
@@ -76,7 +76,7 @@ Public Class Connection
 
                 ' Look for the connection string based 
                 ' on the provider in the connection string settings.
-                If cs.ProviderName = _ConnectionStringByProvider Then
+                If cs.ProviderName = providerName Then
 
                     ' Assign the appropriate provider based on the
                     ' provider name in the connection string settings.
@@ -100,14 +100,14 @@ Public Class Connection
     'This shared (or static) function recovers the connection string based on a given connectionstring name in the web.config:
     'Namespace: System.Configuration
     'Dll: System.Configuration.dll
-    Public Shared Function GetConnectionStringByName(ByVal _ConnectionStringByName As String) As String
+    Public Shared Function GetConnectionStringByName(ByVal connectionStringName As String) As String
 
         ' Assume failure.
         Dim returnValue As String = Nothing
 
         ' Look for the name in the connectionStrings section.
         Dim settings As ConnectionStringSettings =
-          ConfigurationManager.ConnectionStrings(_ConnectionStringByName)
+          ConfigurationManager.ConnectionStrings(connectionStringName)
 
         ' If found, return the connection string.
         If (Not (settings) Is Nothing) Then
