@@ -1223,10 +1223,10 @@ Public Class Contact
     ''' </summary>
     Public Sub DeletedocumentDetail(ByVal doc_id As Guid)
 
-        Dim param As New SQLNative
-        param.AddParameter("@doc_id", SqlDbType.UniqueIdentifier, doc_id)
+        Dim oSqlUtils As New SQLNative
+        oSqlUtils.AddParameter("@doc_id", SqlDbType.UniqueIdentifier, doc_id)
 
-        param.ExecuteSql("Delete document where document_id= @doc_id ", True)
+        oSqlUtils.ExecuteSql("Delete document where document_id= @doc_id ", True)
 
     End Sub
     ''' <summary>
@@ -1234,10 +1234,10 @@ Public Class Contact
     ''' </summary>
     Public Sub DeleteprojectDetail(ByVal id As Guid)
 
-        Dim param As New SQLNative
-        param.AddParameter("@proj_id", SqlDbType.UniqueIdentifier, id)
+        Dim oSqlUtils As New SQLNative
+        oSqlUtils.AddParameter("@proj_id", SqlDbType.UniqueIdentifier, id)
 
-        param.ExecuteSql("Delete  project where project_id=@proj_id", True)
+        oSqlUtils.ExecuteSql("Delete  project where project_id=@proj_id", True)
 
     End Sub
     ''' <summary>
