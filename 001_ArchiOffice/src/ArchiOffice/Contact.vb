@@ -577,7 +577,7 @@ Public Class Contact
     ''' Sets only modify_date and returns the affected row count, which is 0 when no contact has
     ''' this id. Errors are rethrown, and the Using block closes the connection either way.
     ''' </summary>
-    Public Shared Function fg_UpdateModifyDate(ByVal contact_id As Guid, ByVal modify_date As DateTime) As Integer
+    Public Shared Function gf_UpdateModifyDate(ByVal contact_id As Guid, ByVal modify_date As DateTime) As Integer
         Try
             Using cn As New SqlConnection(SQLNative.ConnectionString)
 
