@@ -55,7 +55,7 @@ Public Class Contact
 
     ''' <summary>
     ''' These fields are not part of the contact row. LoadFromReader never sets them, so the caller
-    ''' must fill them before InsertCheckBoxDtails or UpdateCheckBoxDtails.
+    ''' must fill them before InsertCheckBoxDetails or UpdateCheckBoxDetails.
     ''' </summary>
     Private _sort_order As Integer
     Private _contact_check_box_id As Guid
@@ -510,8 +510,7 @@ Public Class Contact
     ''' Throws ApplicationException when the id is not in the contact table.
     ''' </summary>
     Public Shared Function Getcontact(ByVal id As Guid) As Contact
-        Dim tempcontact As New Contact(id)
-        Return tempcontact
+        Return New Contact(id)
     End Function
 
     ''' <summary>
@@ -532,7 +531,7 @@ Public Class Contact
             lStrBuilder = "SELECT SUM(ISNULL(invoice_amount, 0)) " & _
                           "  FROM Invoice" & _
                           " WHERE contact_id = '" & Guid.Parse(pContactID).ToString() & _
-                              "' AND remit_date < '" & CStr(AOCulture.gf_ConvertToSystemDate(CStr(System.DateTime.Today))) & _
+                              "' AND remit_date < '" & AOCulture.gf_ConvertToSystemDate(CStr(System.DateTime.Today)) & _
                            "'"
             ' Invoices count only when remit_date is strictly before today. The sum comes back as
             ' text in the current culture; an empty scalar result becomes 0 through TryParse.
@@ -541,7 +540,7 @@ Public Class Contact
             lStrBuilder = "SELECT SUM(ISNULL(amount, 0)) " & _
                           "  FROM transaction_table" & _
                           " WHERE contact_id = '" & Guid.Parse(pContactID).ToString() & "' AND " & "(flag_payment_to_retainer <> 1  or flag_payment_to_retainer is Null)"
-            lStrBuilder &= " AND transaction_date <= '" & CStr(AOCulture.gf_ConvertToSystemDate(CStr(System.DateTime.Today))) & "'"
+            lStrBuilder &= " AND transaction_date <= '" & AOCulture.gf_ConvertToSystemDate(CStr(System.DateTime.Today)) & "'"
             ' Payments count up to and including today. Payments flagged as going to the retainer
             ' are left out, so retainer deposits do not lower the balance.
             Decimal.TryParse(mdlData.gf_ExecuteQueryScalar(lStrBuilder, HttpContext.Current.Session("cnGlobal")), lDblPaid)
@@ -578,7 +577,7 @@ Public Class Contact
     ''' Sets only modify_date and returns the affected row count, which is 0 when no contact has
     ''' this id. Errors are rethrown, and the Using block closes the connection either way.
     ''' </summary>
-    Public Shared Function fg_UpdateModifyDate(ByVal contact_id As Guid, ByVal modify_date As DateTime) As Integer
+    Public Shared Function gf_UpdateModifyDate(ByVal contact_id As Guid, ByVal modify_date As DateTime) As Integer
         Try
             Using cn As New SqlConnection(SQLNative.ConnectionString)
 
@@ -643,44 +642,44 @@ Public Class Contact
 
 
             If Not reader.IsClosed Then
-                If Not reader.IsDBNull(0) Then _contact_name = CType(reader.GetString(0), String)
-                If Not reader.IsDBNull(1) Then _ol_client_id = CType(reader.GetInt32(1), Integer)
-                If Not reader.IsDBNull(2) Then _company_name = CType(reader.GetString(2), String)
-                If Not reader.IsDBNull(3) Then _contact_id = CType(reader.GetGuid(3), Guid)
-                If Not reader.IsDBNull(4) Then _category = CType(reader.GetString(4), String)
-                If Not reader.IsDBNull(5) Then _user_id = CType(reader.GetGuid(5), Guid)
-                If Not reader.IsDBNull(6) Then _terms = CType(reader.GetGuid(6), Guid)
-                If Not reader.IsDBNull(7) Then _account_number = CType(reader.GetString(7), String)
-                If Not reader.IsDBNull(8) Then _job_title = CType(reader.GetString(8), String)
-                If Not reader.IsDBNull(9) Then _clc_primarycommunication = CType(reader.GetString(9), String)
-                If Not reader.IsDBNull(10) Then _first_name = CType(reader.GetString(10), String)
-                If Not reader.IsDBNull(11) Then _last_name = CType(reader.GetString(11), String)
-                If Not reader.IsDBNull(12) Then _salutation = CType(reader.GetString(12), String)
-                If Not reader.IsDBNull(13) Then _name_suffix = CType(reader.GetString(13), String)
-                If Not reader.IsDBNull(14) Then _middle_initial = CType(reader.GetString(14), String)
+                If Not reader.IsDBNull(0) Then _contact_name = reader.GetString(0)
+                If Not reader.IsDBNull(1) Then _ol_client_id = reader.GetInt32(1)
+                If Not reader.IsDBNull(2) Then _company_name = reader.GetString(2)
+                If Not reader.IsDBNull(3) Then _contact_id = reader.GetGuid(3)
+                If Not reader.IsDBNull(4) Then _category = reader.GetString(4)
+                If Not reader.IsDBNull(5) Then _user_id = reader.GetGuid(5)
+                If Not reader.IsDBNull(6) Then _terms = reader.GetGuid(6)
+                If Not reader.IsDBNull(7) Then _account_number = reader.GetString(7)
+                If Not reader.IsDBNull(8) Then _job_title = reader.GetString(8)
+                If Not reader.IsDBNull(9) Then _clc_primarycommunication = reader.GetString(9)
+                If Not reader.IsDBNull(10) Then _first_name = reader.GetString(10)
+                If Not reader.IsDBNull(11) Then _last_name = reader.GetString(11)
+                If Not reader.IsDBNull(12) Then _salutation = reader.GetString(12)
+                If Not reader.IsDBNull(13) Then _name_suffix = reader.GetString(13)
+                If Not reader.IsDBNull(14) Then _middle_initial = reader.GetString(14)
                 ' Columns 15 to 17 are read as Int32 and widened into Double fields.
-                If Not reader.IsDBNull(15) Then _clc_flag_active = CType(reader.GetInt32(15), Integer)
-                If Not reader.IsDBNull(16) Then _clc_flag_sync = CType(reader.GetInt32(16), Integer)
-                If Not reader.IsDBNull(17) Then _flag_lock = CType(reader.GetInt32(17), Integer)
-                If Not reader.IsDBNull(18) Then _clc_contact_name_display = CType(reader.GetString(18), String)
-                If Not reader.IsDBNull(19) Then _clc_sync_method = CType(reader.GetString(19), String)
-                If Not reader.IsDBNull(20) Then _misc_comments = CType(reader.GetString(20), String)
-                If Not reader.IsDBNull(21) Then _misc_keywords = CType(reader.GetString(21), String)
-                If Not reader.IsDBNull(22) Then _misc_referred = CType(reader.GetString(22), String)
-                If Not reader.IsDBNull(23) Then _misc_assignedto = CType(reader.GetGuid(23), Guid)
-                If Not reader.IsDBNull(24) Then _misc_image = CType(reader.GetString(24), String)
-                If Not reader.IsDBNull(25) Then _create_date = CType(reader.GetDateTime(25), DateTime)
-                If Not reader.IsDBNull(26) Then _modify_date = CType(reader.GetDateTime(26), DateTime)
-                If Not reader.IsDBNull(27) Then _created_by_id = CType(reader.GetGuid(27), Guid)
-                If Not reader.IsDBNull(28) Then _modified_by_id = CType(reader.GetGuid(28), Guid)
-                If Not reader.IsDBNull(29) Then _clc_flag_billing = CType(reader.GetString(29), String)
-                If Not reader.IsDBNull(30) Then _qb_id = CType(reader.GetString(30), String)
-                If Not reader.IsDBNull(31) Then _clc_account_balance = CType(reader.GetDouble(31), Double)
-                If Not reader.IsDBNull(32) Then _contact_type = CType(reader.GetString(32), String)
-                If Not reader.IsDBNull(33) Then _old_fmp_id = CType(reader.GetGuid(33), Guid)
-                If Not reader.IsDBNull(34) Then _qblinkid = CType(reader.GetString(34), String)
-                If Not reader.IsDBNull(35) Then _clc_primary_communication = CType(reader.GetString(35), String)
-                If Not reader.IsDBNull(36) Then _clc_retainer_balance = CType(reader.GetDouble(36), Double)
+                If Not reader.IsDBNull(15) Then _clc_flag_active = reader.GetInt32(15)
+                If Not reader.IsDBNull(16) Then _clc_flag_sync = reader.GetInt32(16)
+                If Not reader.IsDBNull(17) Then _flag_lock = reader.GetInt32(17)
+                If Not reader.IsDBNull(18) Then _clc_contact_name_display = reader.GetString(18)
+                If Not reader.IsDBNull(19) Then _clc_sync_method = reader.GetString(19)
+                If Not reader.IsDBNull(20) Then _misc_comments = reader.GetString(20)
+                If Not reader.IsDBNull(21) Then _misc_keywords = reader.GetString(21)
+                If Not reader.IsDBNull(22) Then _misc_referred = reader.GetString(22)
+                If Not reader.IsDBNull(23) Then _misc_assignedto = reader.GetGuid(23)
+                If Not reader.IsDBNull(24) Then _misc_image = reader.GetString(24)
+                If Not reader.IsDBNull(25) Then _create_date = reader.GetDateTime(25)
+                If Not reader.IsDBNull(26) Then _modify_date = reader.GetDateTime(26)
+                If Not reader.IsDBNull(27) Then _created_by_id = reader.GetGuid(27)
+                If Not reader.IsDBNull(28) Then _modified_by_id = reader.GetGuid(28)
+                If Not reader.IsDBNull(29) Then _clc_flag_billing = reader.GetString(29)
+                If Not reader.IsDBNull(30) Then _qb_id = reader.GetString(30)
+                If Not reader.IsDBNull(31) Then _clc_account_balance = reader.GetDouble(31)
+                If Not reader.IsDBNull(32) Then _contact_type = reader.GetString(32)
+                If Not reader.IsDBNull(33) Then _old_fmp_id = reader.GetGuid(33)
+                If Not reader.IsDBNull(34) Then _qblinkid = reader.GetString(34)
+                If Not reader.IsDBNull(35) Then _clc_primary_communication = reader.GetString(35)
+                If Not reader.IsDBNull(36) Then _clc_retainer_balance = reader.GetDouble(36)
 
 
             End If
@@ -948,7 +947,7 @@ Public Class Contact
     ''' Writes one check box row through a stored procedure, using the check box fields together
     ''' with contact_id and ol_client_id.
     ''' </summary>
-    Public Sub InsertCheckBoxDtails()
+    Public Sub InsertCheckBoxDetails()
         Dim oSqlUtils As New SQLNative
         Dim strProperties As New StringBuilder
 
@@ -963,7 +962,7 @@ Public Class Contact
         oSqlUtils.ExecuteSP("sp_ContactCheckBox_INS_byPK")
     End Sub
 
-    Public Sub UpdateCheckBoxDtails()
+    Public Sub UpdateCheckBoxDetails()
         Dim oSqlUtils As New SQLNative
         Dim strProperties As New StringBuilder
         oSqlUtils.AddParameter("@contact_check_box_id", SqlDbType.UniqueIdentifier, contact_check_box_id)
@@ -1024,7 +1023,7 @@ Public Class Contact
     ''' SQLNative.ConnectionString and does not read the HTTP session.
     ''' </summary>
     Public Shared Function gf_ContactTotalPaid(ByVal contact_id As Guid, ByVal olclientID As Short) As Decimal
-        Dim strClientCnt As String
+        Dim strNetOverpayment As String
         Using cn As New SqlConnection(SQLNative.ConnectionString)
 
 
@@ -1041,17 +1040,17 @@ Public Class Contact
                 .Parameters.Add(New SqlParameter("@contact_id", SqlDbType.UniqueIdentifier)).Value = contact_id
                 .Parameters.Add(New SqlParameter("@ol_client_id", SqlDbType.Int)).Value = olclientID
                 .Transaction = Nothing
-                strClientCnt = cmd.ExecuteScalar().ToString()
+                strNetOverpayment = cmd.ExecuteScalar().ToString()
 
                 ' This value only decides whether refunds are subtracted below. Empty text becomes
                 ' 0 and an exact zero becomes 1, so refunds count only when the first result is
                 ' zero or positive. Example: overpayments 300 and refunds 100 give 200, so refunds
                 ' are subtracted. Overpayments 100 and refunds 300 give -200, so refunds fall to
                 ' ELSE NULL and are left out.
-                If Not IsNumeric(strClientCnt) Then
-                    strClientCnt = 0
-                ElseIf CDbl(strClientCnt) = 0 Then
-                    strClientCnt = 1
+                If Not IsNumeric(strNetOverpayment) Then
+                    strNetOverpayment = 0
+                ElseIf CDbl(strNetOverpayment) = 0 Then
+                    strNetOverpayment = 1
                 End If
                 ' Each item is rounded to two places before summing, so the total is a sum of
                 ' rounded amounts. Payment, Overpayment and Credit items add in full.
@@ -1061,7 +1060,7 @@ Public Class Contact
                                " WHEN T.trans_type = 'Credit' THEN T.amount "
                 ' Refunds enter as negative amounts only in this branch; otherwise they match no
                 ' WHEN and add nothing.
-                If CDbl(strClientCnt) > 0 Then
+                If CDbl(strNetOverpayment) > 0 Then
                     .CommandText += "   WHEN T.trans_type = 'Refund' THEN T.amount * -1 "
                 End If
                 ' Retainer items count only when the parent transaction is flagged as paid from
@@ -1224,10 +1223,10 @@ Public Class Contact
     ''' </summary>
     Public Sub DeletedocumentDetail(ByVal doc_id As Guid)
 
-        Dim param As New SQLNative
-        param.AddParameter("@doc_id", SqlDbType.UniqueIdentifier, doc_id)
+        Dim oSqlUtils As New SQLNative
+        oSqlUtils.AddParameter("@doc_id", SqlDbType.UniqueIdentifier, doc_id)
 
-        param.ExecuteSql("Delete document where document_id= @doc_id ", True)
+        oSqlUtils.ExecuteSql("Delete document where document_id= @doc_id ", True)
 
     End Sub
     ''' <summary>
@@ -1235,10 +1234,10 @@ Public Class Contact
     ''' </summary>
     Public Sub DeleteprojectDetail(ByVal id As Guid)
 
-        Dim param As New SQLNative
-        param.AddParameter("@proj_id", SqlDbType.UniqueIdentifier, id)
+        Dim oSqlUtils As New SQLNative
+        oSqlUtils.AddParameter("@proj_id", SqlDbType.UniqueIdentifier, id)
 
-        param.ExecuteSql("Delete  project where project_id=@proj_id", True)
+        oSqlUtils.ExecuteSql("Delete  project where project_id=@proj_id", True)
 
     End Sub
     ''' <summary>
