@@ -134,8 +134,8 @@ Public Class ModuleTests
             Assert.Contains("alert('Can\u0027t open it');", html)
         End Using
         ' Each quote is escaped for a single-quoted script string: one letter between two, and one at the end.
-        Assert.Equal("say \'a\' now", Alert.EscapeSingleQuotes("say 'a' now"))
-        Assert.Equal("the users\'", JS.EscapeSingleQuotes("the users'"))
+        Assert.Equal("say \'a\' now", Alert.RemoveSingleQuotes("say 'a' now"))
+        Assert.Equal("the users\'", JS.RemoveSingleQuotes("the users'"))
     End Sub
 
 End Class

@@ -38,7 +38,7 @@ Public Class Alert
         End If
     End Sub
     'Escapes the single quotes in the string
-    Public Shared Function EscapeSingleQuotes(ByVal pStringWithQuotes As String) As String
+    Public Shared Function RemoveSingleQuotes(ByVal pStringWithQuotes As String) As String
         ' A quote is escaped only when a word character, whitespace, a listed symbol or another
         ' quote comes before it and no quote comes after it, so "it's" becomes "it\'s" and a
         ' quote at the end is escaped too; what follows the quote is not taken into the match.

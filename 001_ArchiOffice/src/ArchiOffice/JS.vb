@@ -92,7 +92,7 @@ Public Class JS
 
 
     'Escapes the single quotes in the string
-    Public Shared Function EscapeSingleQuotes(ByVal pStringWithQuotes As String) As String
+    Public Shared Function RemoveSingleQuotes(ByVal pStringWithQuotes As String) As String
         Dim v_Query As New Regex("(\w'|\s'|!'|@'|#'|\$'|%'|\^'|&'|\*'|\('|\)'|\-'|\+'|='|:'|;'|""'|,'|<'|\.'|>'|/'|\?'|\['|\]'|\{'|\}'|'')(?!')")
         Dim v_Matches As MatchCollection = v_Query.Matches(pStringWithQuotes)
         Dim v_Counter As Integer
