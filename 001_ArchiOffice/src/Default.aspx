@@ -1,5 +1,5 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="ArchiOffice.SignIn" %>
-<%-- The start page: sign-in (its code is ArchiOffice/SignIn.aspx.vb). --%>
+<%-- The start page: the plain stand-in for the product's sign-in (its code is ArchiOffice/SignIn.aspx.vb). --%>
 <!DOCTYPE html>
 <html>
 <head runat="server">

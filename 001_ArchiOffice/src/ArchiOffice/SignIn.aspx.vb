@@ -3,9 +3,10 @@ Imports System.Data.SqlClient
 Namespace ArchiOffice
 
 ''' <summary>
-''' The sign-in page (markup: Default.aspx at the site root). It lists the active, licensed users and
-''' signs the chosen one in: it sets the user-level session keys every page reads, brings the database
-''' schema up to this version through DeployDatabaseChanges.ApplySchemaPatches, and opens the Dashboard.
+''' Stand-in for the product's sign-in (markup: Default.aspx at the site root). It lists the active,
+''' licensed users and signs the chosen one in: it sets the user-level session keys every page reads,
+''' brings the database schema up to this version through DeployDatabaseChanges.ApplySchemaPatches,
+''' and opens the Dashboard.
 ''' </summary>
 Public Class SignIn
     Inherits System.Web.UI.Page
